@@ -28,7 +28,7 @@ Public Class ConversionStatus
     ''' This is a fixed location under the application folder; both the size check and the
     ''' warning text use it.
     ''' </summary>
-    Private ReadOnly m_ErrorLogPath As String = Utilities.GetAppPath() + "\Conversion_Errors.xml"
+    Private ReadOnly m_ErrorLogPath As String = Utilities.GetAppPath() + "\conversion_errors.xml"
 
 #End Region
 

@@ -21,4 +21,9 @@ Public Enum LoginResult As Integer
     LoginError
     TooManyLogins
     NotEnoughLicences
+    ' The names the login form reads, joined to the results VerifyLogin returns.
+    Success = ValidPassword
+    Failure = InvalidPassword
+    [Error] = LoginError
+    TooManyAttempts = TooManyLogins
 End Enum

@@ -1,0 +1,12 @@
+''' <summary>
+''' The stages of the company selection and progress forms. Main waits while a form's state is
+''' below 3 and goes on only at 3, so Started is 3 and the closing outcomes lie above it.
+''' </summary>
+Public Enum ConversionState64
+    Null = 0
+    Initialised = 1
+    Loaded = 2
+    Started = 3
+    Cancelled = 4
+    Closing = 5
+End Enum
