@@ -18,7 +18,7 @@ Namespace Common
 
         ''' <summary>The folder the program runs from, without a trailing separator.</summary>
         Public Shared Function GetAppPath() As String
-            Return Path.GetDirectoryName(GetType(Utilities).Assembly.Location)
+            Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
         End Function
 
         ''' <summary>
