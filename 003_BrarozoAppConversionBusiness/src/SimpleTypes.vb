@@ -1132,9 +1132,9 @@ Public Class SimpleTypes
         If Len(PMdateStr) <> 8 Then Return "NULL"
 
         ' Otherwise the result joins, with slashes, the last two characters, the two characters
-        ' starting at position six, and the first four. It is wrapped in double quotes so it can
+        ' starting at position five (the month), and the first four. It is wrapped in double quotes so it can
         ' go straight into SQL text or have the quotes stripped by the caller.
-        Return ("""" & Right(PMdateStr, 2) & "/" & Mid(PMdateStr, 6, 2) & "/" & Left(PMdateStr, 4) & """")
+        Return ("""" & Right(PMdateStr, 2) & "/" & Mid(PMdateStr, 5, 2) & "/" & Left(PMdateStr, 4) & """")
     End Function
 
     ''' <summary>

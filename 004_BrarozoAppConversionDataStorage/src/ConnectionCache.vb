@@ -310,6 +310,8 @@ Public Class ConnectionCache
                 End If
 
                 m_Connections = Nothing
+                ' Emptied, so the next request sets the cache up again.
+                m_Initialised = False
             End If
         Catch ex As Exception
             ExceptionLogger.LogException(ex)

@@ -7,8 +7,8 @@ Imports Brarozo.App.Conversion.Common
 ' sources stay open once opened), from the values each test gives.
 Public Class LogInAndCompanyListTests
 
-    Private Shared ReadOnly AppPath As String = Utilities.GetAppPath
-    Private Shared ReadOnly Stubs As String = Path.GetFullPath(Path.Combine(AppPath, "../../../../stubs"))
+    Friend Shared ReadOnly AppPath As String = Utilities.GetAppPath
+    Friend Shared ReadOnly Stubs As String = Path.GetFullPath(Path.Combine(AppPath, "../../../../stubs"))
 
     Public Sub New()
         ' Earnie as shipped (no licence, no company) with the admin password "secret", and no PAYE-Master company.
@@ -90,23 +90,23 @@ Public Class LogInAndCompanyListTests
                      statuses.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("CompanyName"), r("Status"), r("Details"))))
     End Sub
 
-    Private Shared ReadOnly Property MetaFile As String
+    Friend Shared ReadOnly Property MetaFile As String
         Get
             Return Path.Combine(AppPath, "Data", "Meta.mdb")
         End Get
     End Property
 
-    Private Shared Function PMFile(ByVal number As String) As String
+    Friend Shared Function PMFile(ByVal number As String) As String
         Return Path.Combine(AppPath, "PAYE-Master", "PM" & number & ".DTA")
     End Function
 
     ''' <summary>A PAYE-Master company file from make-company.sh's values after the file name.</summary>
-    Private Shared Sub MakeCompany(ByVal number As String, ByVal ParamArray values() As String)
+    Friend Shared Sub MakeCompany(ByVal number As String, ByVal ParamArray values() As String)
         Run("bash", {Path.Combine(Stubs, "PAYE-Master/make-company.sh"), PMFile(number)}.Concat(values).ToArray())
     End Sub
 
     ''' <summary>PAYE-Master's company list from pairs of company number and name, each with its PMnnn.DTA.</summary>
-    Private Shared Sub ListCompanies(ByVal ParamArray numbersAndNames() As String)
+    Friend Shared Sub ListCompanies(ByVal ParamArray numbersAndNames() As String)
         Dim args As New List(Of String) From {Path.Combine(Stubs, "PAYE-Master/make-company-list.sh"), Path.Combine(AppPath, "PAYE-Master", "PMSystem.DTA")}
         For i As Integer = 0 To numbersAndNames.Length - 1 Step 2
             args.AddRange({numbersAndNames(i), numbersAndNames(i + 1), PMFile(numbersAndNames(i))})
@@ -114,7 +114,7 @@ Public Class LogInAndCompanyListTests
         Run("bash", args.ToArray())
     End Sub
 
-    Private Shared Function Run(ByVal program As String, ByVal ParamArray args() As String) As String
+    Friend Shared Function Run(ByVal program As String, ByVal ParamArray args() As String) As String
         Dim start As New ProcessStartInfo(program, String.Join(" ", args.Select(Function(a) """" & a & """"))) With
             {.UseShellExecute = False, .RedirectStandardOutput = True}
         Using running As Process = Process.Start(start)
