@@ -18,8 +18,8 @@ Public Class ConversionRunTests
     ' "Add New Earnie Company" left it.
     Private ReadOnly m_Stages As New List(Of String)
     Private m_Register As String
-    ' The statuses are read DISTINCT: while the second half's requests are missing from ConversionDAL.xml, each of
-    ' them re-runs the last request found, AddConversionStatus, saving the last simple status again.
+    ' The second half of the run (ComplexTypesRunTests) then writes the employees again, their EmployeeCode padded
+    ' to "    1     ", so the employee number is read trimmed.
 
     Public Sub New()
         T.Run("bash", Path.Combine(T.Stubs, "Earnie/make-central.sh"), CentralFile, "secret")
@@ -45,10 +45,10 @@ Public Class ConversionRunTests
                            String.Join("','", SimpleStages) & "') ORDER BY Status").Split(ChrW(10)))
         Assert.Equal("5|Bravo Services Ltd|456|CD12345|1", Data("SELECT CompanyNo, Name, TaxDistrictNo, TaxEmployerRef, RTIEnabled FROM Company"))
         Assert.Equal("1|Ann|Jones|QQ111111A|M" & vbLf & "2|Ben|Price|QQ222222B|M",
-                     Data("SELECT EmployeeCode, Forename1, Surname, NINo, CurrentPayFrequency FROM Employees ORDER BY EmployeeCode"))
+                     Data("SELECT trim(EmployeeCode), Forename1, Surname, NINo, CurrentPayFrequency FROM Employees ORDER BY EmployeeCode"))
         ' The NI of each employee's latest period, year to date: 2025 is the year 2024/25, month 2 is period 2024102.
         Assert.Equal("1|2024102|A|4000.00|342.80" & vbLf & "2|2024102|M|3000.00|204.80",
-                     Data("SELECT EmployeeCode, PeriodNo, NILetter, printf('%.2f', GrossNiable), printf('%.2f', EmployerYTD) " &
+                     Data("SELECT trim(EmployeeCode), PeriodNo, NILetter, printf('%.2f', GrossNiable), printf('%.2f', EmployerYTD) " &
                           "FROM EmployeeFPSNIRecords JOIN Employees USING (EmployeeNo) ORDER BY EmployeeCode"))
         Assert.Equal("EPS|2024101|EPS-2025-01|0.00" & vbLf & "EYU|2024000|EYU-2025-1|0.00" & vbLf &
                      "FPS|2024101|FPS-2025-M-01|280.80" & vbLf & "FPS|2024102|FPS-2025-M-02|280.80",
@@ -87,7 +87,7 @@ Public Class ConversionRunTests
 
         Assert.Contains("PAYE-Master Table Check|True", m_Stages)
         Assert.Equal("1" & vbLf & "2", T.Run("sqlite3", T.PMFile("101"), "SELECT EmpNo FROM EMP3 ORDER BY EmpNo"))
-        Assert.Equal("1|Ann" & vbLf & "2|Ben", Data("SELECT EmployeeCode, Forename1 FROM Employees ORDER BY EmployeeCode"))
+        Assert.Equal("1|Ann" & vbLf & "2|Ben", Data("SELECT trim(EmployeeCode), Forename1 FROM Employees ORDER BY EmployeeCode"))
     End Sub
 
     ' An employee not yet paid has no pay history, so no NI record: not an error.
@@ -99,8 +99,8 @@ Public Class ConversionRunTests
         ConvertCompany()
 
         Assert.Equal(SimpleStages.Select(Function(s) s & "|True"), m_Stages)
-        Assert.Equal("1|Ann" & vbLf & "2|Cara", Data("SELECT EmployeeCode, Forename1 FROM Employees ORDER BY EmployeeCode"))
-        Assert.Equal("1", Data("SELECT DISTINCT EmployeeCode FROM EmployeeFPSNIRecords JOIN Employees USING (EmployeeNo)"))
+        Assert.Equal("1|Ann" & vbLf & "2|Cara", Data("SELECT trim(EmployeeCode), Forename1 FROM Employees ORDER BY EmployeeCode"))
+        Assert.Equal("1", Data("SELECT DISTINCT trim(EmployeeCode) FROM EmployeeFPSNIRecords JOIN Employees USING (EmployeeNo)"))
     End Sub
 
     ' PAYE-Master's yyyymmdd becomes dd/mm/yyyy (the stand-in keeps the text the code hands it).
