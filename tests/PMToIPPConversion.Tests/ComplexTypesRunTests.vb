@@ -3,6 +3,7 @@ Imports System.Threading
 Imports Brarozo.App.Conversion.Business
 Imports Brarozo.App.Conversion.Common
 Imports T = Brarozo.App.Conversion.Tests.LogInAndCompanyListTests
+Imports Brarozo.App.Conversion.Tests.ConversionRunTests
 
 ' The second half of the conversion run: the ComplexTypes stages after SimpleTypes, on PAYE-Master company 101 made by
 ' the stand-ins' scripts (make-company.sh, add-employee.sh, add-detail.sh) from the values each test gives, converted
@@ -18,19 +19,13 @@ Public Class ComplexTypesRunTests
         "Create Payment / Deductions Complex Types", "Write Statutory Payments Complex Types", "Write Employee Defaults",
         "Write Pension Funds Complex Types", "Write Employee Auto Enrolment Audit Complex Types", "Write Employees 2 Complex Types",
         "Write AE Wizard Progress"}
-    Private Shared ReadOnly CentralFile As String = Path.Combine(T.AppPath, "Earnie", "Central.Dat")
-    Private Shared ReadOnly DataFile As String = Path.Combine(T.AppPath, "0005DATA.MDB")
     Private Shared ReadOnly LogPath As String = Path.Combine(T.AppPath, "conversion_errors.xml")
 
     ' Each ComplexTypes stage as raised to the progress window ("stage|result").
     Private ReadOnly m_Stages As New List(Of String)
 
     Public Sub New()
-        T.Run("bash", Path.Combine(T.Stubs, "Earnie/make-central.sh"), CentralFile, "secret")
-        T.Run("sqlite3", CentralFile, "INSERT INTO Companies VALUES (4, 'Existing Ltd', 'C:\Earnie')")
-        File.Delete(DataFile)
-        File.Delete(Path.Combine(T.AppPath, "0005LOG.MDB"))
-        T.MakeCompany("101", "01.14", "1", "1", "1", "", "2025", "0", "0", "2025", "Bravo Services Ltd", "456", "CD12345")
+        MakeRegisterAndCompany()
     End Sub
 
     <Fact>
@@ -233,21 +228,9 @@ Public Class ComplexTypesRunTests
         Assert.Contains("Write Company Complex Types|True", m_Stages)
     End Sub
 
-    Private Shared Sub PM(ByVal script As String, ByVal ParamArray values() As String)
-        T.Run("bash", {Path.Combine(T.Stubs, "PAYE-Master", script), T.PMFile("101")}.Concat(values).ToArray())
-    End Sub
-
-    Private Shared Sub AddEmployee(ByVal ParamArray values() As String)
-        PM("add-employee.sh", values)
-    End Sub
-
     Private Shared Sub Detail(ByVal ParamArray values() As String)
         PM("add-detail.sh", values)
     End Sub
-
-    Private Shared Function Data(ByVal sql As String) As String
-        Return T.Run("sqlite3", DataFile, sql)
-    End Function
 
     Private Shared Function LoggedErrors() As Integer
         Return If(Utilities.FileSize(LogPath) = 0, 0, XElement.Load(LogPath).Elements("Errors").Count())
@@ -255,11 +238,7 @@ Public Class ComplexTypesRunTests
 
     ''' <summary>Company 101 listed, ticked and converted as in ConversionRunTests, under en-GB.</summary>
     Private Sub ConvertCompany()
-        T.ListCompanies("101", "Bravo")
-        Dim business As New UISupport
-        Dim companies As DataTable = business.GetCompanyLocations()
-        companies.Rows(0)("Convert") = True
-        business.UpdateSelectedCompanies(companies)
+        SelectCompany()
 
         Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")

@@ -10,8 +10,8 @@ Public Class ConversionRunTests
     Private Shared ReadOnly SimpleStages() As String = {"Create New Earnie Company", "Add New Earnie Company",
         "Get PAYE-Master Company Simple Types", "PAYE-Master Table Check", "Get PAYE-Master Employee Simple Types",
         "Add Earnie Company Simple Types", "Add Earnie Employee Simple Types", "Add RTI Audit Data"}
-    Private Shared ReadOnly CentralFile As String = Path.Combine(T.AppPath, "Earnie", "Central.Dat")
-    Private Shared ReadOnly DataFile As String = Path.Combine(T.AppPath, "0005DATA.MDB")
+    Friend Shared ReadOnly CentralFile As String = Path.Combine(T.AppPath, "Earnie", "Central.Dat")
+    Friend Shared ReadOnly DataFile As String = Path.Combine(T.AppPath, "0005DATA.MDB")
     Private Shared ReadOnly LogFile As String = Path.Combine(T.AppPath, "0005LOG.MDB")
 
     ' Each SimpleTypes stage as raised to the progress window ("stage|result"), and Earnie's register as the stage
@@ -22,6 +22,11 @@ Public Class ConversionRunTests
     ' to "    1     ", so the employee number is read trimmed.
 
     Public Sub New()
+        MakeRegisterAndCompany()
+    End Sub
+
+    ''' <summary>Earnie's register holding company 4, no company 0005 files, and PAYE-Master company 101.</summary>
+    Friend Shared Sub MakeRegisterAndCompany()
         T.Run("bash", Path.Combine(T.Stubs, "Earnie/make-central.sh"), CentralFile, "secret")
         T.Run("sqlite3", CentralFile, "INSERT INTO Companies VALUES (4, 'Existing Ltd', 'C:\Earnie')")
         File.Delete(DataFile)
@@ -114,15 +119,15 @@ Public Class ConversionRunTests
         Assert.Equal("31/03/2025", Data("SELECT CeasedTrading FROM Company"))
     End Sub
 
-    Private Shared Sub PM(ByVal script As String, ByVal ParamArray values() As String)
+    Friend Shared Sub PM(ByVal script As String, ByVal ParamArray values() As String)
         T.Run("bash", {Path.Combine(T.Stubs, "PAYE-Master", script), T.PMFile("101")}.Concat(values).ToArray())
     End Sub
 
-    Private Shared Sub AddEmployee(ByVal ParamArray values() As String)
+    Friend Shared Sub AddEmployee(ByVal ParamArray values() As String)
         PM("add-employee.sh", values)
     End Sub
 
-    Private Shared Function Data(ByVal sql As String) As String
+    Friend Shared Function Data(ByVal sql As String) As String
         Return T.Run("sqlite3", DataFile, sql)
     End Function
 
@@ -132,7 +137,7 @@ Public Class ConversionRunTests
     End Sub
 
     ''' <summary>Company 101 listed and ticked, as the company selection saves it.</summary>
-    Private Shared Sub SelectCompany()
+    Friend Shared Sub SelectCompany()
         T.ListCompanies("101", "Bravo")
         Dim business As New UISupport
         Dim companies As DataTable = business.GetCompanyLocations()
