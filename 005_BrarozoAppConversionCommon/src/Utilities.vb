@@ -12,6 +12,8 @@ Namespace Common
     Public NotInheritable Class Utilities
 
         Private Const SETTINGS_FILE As String = "ConversionSettings.config"
+        ' Read once: every data request asks for a folder setting.
+        Private Shared s_Settings As XmlDocument
 
         Private Sub New()
         End Sub
@@ -27,9 +29,12 @@ Namespace Common
         ''' the application folder.
         ''' </summary>
         Public Shared Function GetConfigInfo(ByVal key As String) As String
-            Dim settings As New XmlDocument
-            settings.Load(Path.Combine(GetAppPath, SETTINGS_FILE))
-            Dim value As String = settings.SelectSingleNode("/configuration/appSettings/add[@key='" & key & "']").Attributes("value").Value
+            If s_Settings Is Nothing Then
+                Dim settings As New XmlDocument
+                settings.Load(Path.Combine(GetAppPath, SETTINGS_FILE))
+                s_Settings = settings
+            End If
+            Dim value As String = s_Settings.SelectSingleNode("/configuration/appSettings/add[@key='" & key & "']").Attributes("value").Value
             If Not Path.IsPathRooted(value) Then value = Path.Combine(GetAppPath, value)
             If Not value.EndsWith("\") AndAlso Not value.EndsWith("/") Then value &= "\"
             Return value
