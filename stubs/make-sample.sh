@@ -2,7 +2,8 @@
 # The sample Earnie and PAYE-Master data (stand-ins, see Earnie/ and PAYE-Master/) that the README's start
 # uses, made into the program's folder: Earnie/Central.Dat with admin password "admin" and no licence, and
 # PAYE-Master/PMSystem.DTA listing six companies: 001 passes every check, 002 is not finalised, 003 has an
-# old data version, 004's file is missing, 005 has ceased trading, 006's pay frequencies are in two tax years.
+# old data version, 004's file is missing, 005 has ceased trading, 006's pay frequencies are in two tax years
+# (it passes the checks of Select All, which does not ask about that, and has one employee paid monthly).
 # 001 has three employees paid monthly or weekly in 2024/25 so far, with their FPS, an EPS and an EYU, and a detail
 # of each kind add-detail.sh knows: pay codes, departments, the company's bank, pension contact, auto-enrolment
 # settings, NEST (password 'Alpha#Nest24' held encrypted) and a group personal pension fund, NEST groups, pension
@@ -59,6 +60,7 @@ detail DETAILS 3 M S 20050301 20230904 2 90.00
 rm -f "$pm/PM004.DTA"
 "$here/PAYE-Master/make-company.sh" "$pm/PM005.DTA" 01.14 1 1 1 20240930 0 0 0 2025
 "$here/PAYE-Master/make-company.sh" "$pm/PM006.DTA" 01.14 1 1 1 "" 2024 0 0 2025
+"$here/PAYE-Master/add-employee.sh" "$pm/PM006.DTA" 1 Grace Walsh QQ445566D A M 2100 230.40 3
 "$here/PAYE-Master/make-company-list.sh" "$pm/PMSystem.DTA" \
     001 "Alpha Trading Ltd" "$pm/PM001.DTA"  002 "Bravo Services" "$pm/PM002.DTA" \
     003 "Charlie & Sons" "$pm/PM003.DTA"     004 "Delta Stores" "$pm/PM004.DTA" \
