@@ -407,7 +407,7 @@ Public Class CompanySelection
             ' Matches a cell whose text equals DBNull's text, as on a padding row; Exit
             ' Function then returns the default False, so callers treat the row as not
             ' convertible.
-            If CompanySelectionGrid.Item(m_lastRow, 2).ToString = DBNull.Value.ToString Then
+            If Convert.ToString(CompanySelectionGrid.Item(m_lastRow, 2)) = DBNull.Value.ToString Then
                 'Grid is still being initialised.
                 Exit Function
             ElseIf Not CBool(CompanySelectionGrid.Item(m_lastRow, 2)) Then 'Has to be true.
@@ -549,6 +549,7 @@ Public Class CompanySelection
                                 ' Yes writes the folder into every row the bound table holds.
                                 Dim totalRecCount As Integer = DirectCast(Me.CompanySelectionGrid.DataSource, DataView).Table.Rows.Count
                                 For rowIdx As Integer = 0 To totalRecCount - 1
+                                    .CurrentRowIndex = rowIdx
                                     .Item(rowIdx, 5) = openFolder
                                     .EndEdit(m_GridTableStyle.GridColumnStyles(6), rowIdx, False)
                                 Next
@@ -745,9 +746,14 @@ Public Class CompanySelection
             For rowIdx As Integer = 0 To totalRecCount - 1
                 m_lastRow = rowIdx
                 If Me.ValidateCompany(False) Then
+                    ' The grid keeps each set value as an edit of its row until the current row
+                    ' leaves that row; the last row's edit is ended after the loop.
+                    .CurrentRowIndex = rowIdx
                     .Item(rowIdx, 6) = convertStatus
+                    .EndEdit(m_GridTableStyle.GridColumnStyles(6), rowIdx, True)
                 End If
             Next
+            Me.BindingContext(.DataSource).EndCurrentEdit()
         End With
 
     End Sub

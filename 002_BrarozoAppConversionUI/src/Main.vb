@@ -229,8 +229,9 @@ Module Main
         conversionProgressForm.Refresh()
 
         ' The conversion starts as soon as the progress form reports it has loaded, once the form
-        ' is visible and painted.
-        conversionProgressForm.Convert()
+        ' is visible and painted: through the message loop, so that Load returns and the window
+        ' is shown first.
+        conversionProgressForm.BeginInvoke(New MethodInvoker(AddressOf conversionProgressForm.Convert))
 
     End Sub
 

@@ -79,6 +79,40 @@ Public Class LogInAndCompanyListTests
         Assert.Equal("102|102 - Bravo", Run("sqlite3", MetaFile, "SELECT ID, CompanyName FROM CompanyLocations WHERE Convert"))
     End Sub
 
+    ' As the user selects them: the company selection with its Select All and Convert buttons used from behind the licence
+    ' check (which warns on loading that none can be converted). 102 is not finalised; 103's pay frequencies end in two tax
+    ' years, which Select All does not ask about.
+    <Fact>
+    Public Sub SelectAllThenConvertSavesEveryValidCompanyAndNoOther()
+        MakeCompany("101", "01.14", "1", "1", "1", "", "2025", "0", "0", "2025")
+        MakeCompany("102", "01.14", "1", "0", "1", "", "2025", "0", "0", "2025")
+        MakeCompany("103", "01.14", "1", "1", "1", "", "2024", "0", "0", "2025")
+        ListCompanies("101", "Alpha", "102", "Bravo", "103", "Charlie")
+        Dim logPath As String = Path.Combine(AppPath, "conversion_errors.xml")
+        File.WriteAllText(logPath, "")
+        Dim selection As New UI.CompanySelection
+        Using warning As New Timer With {.Interval = 100}
+            AddHandler warning.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList().ForEach(Sub(f) f.Close())
+            warning.Start()
+            selection.Show()
+        End Using
+        Dim selectAll As Button = StartUpTests.FindControl(selection, "btnSelectAll")
+        Dim convert As Button = StartUpTests.FindControl(selection, "ProceedConvert")
+        selectAll.Enabled = True
+        convert.Enabled = True
+        ' The blank rows that pad the list show no company name.
+        Assert.Equal("", CType(selection.Controls.Find("CompanySelectionGrid", True).Single(), DataGrid).Item(3, 0))
+
+        ' Each button takes the focus as a click gives it.
+        selectAll.Focus()
+        selectAll.PerformClick()
+        convert.Focus()
+        convert.PerformClick()
+
+        Assert.Equal("101|103", Run("sqlite3", MetaFile, "SELECT group_concat(ID, '|') FROM CompanyLocations WHERE Convert"))
+        Assert.Equal(0L, Utilities.FileSize(logPath))
+    End Sub
+
     <Fact>
     Public Sub TheSavedStageStatusesAreReadForTheSummary()
         Run("sqlite3", MetaFile, "DELETE FROM ConversionStatus; INSERT INTO ConversionStatus (CompanyName, Status, Details) " &
