@@ -747,7 +747,8 @@ Public Class CompanySelection
                 m_lastRow = rowIdx
                 If Me.ValidateCompany(False) Then
                     ' The grid keeps each set value as an edit of its row until the current row
-                    ' leaves that row; the last row's edit is ended after the loop.
+                    ' leaves that row; the last row's edit is ended after the loop. The convert
+                    ' column's own edit of the row is dropped, so a later EndEdit keeps the value.
                     .CurrentRowIndex = rowIdx
                     .Item(rowIdx, 6) = convertStatus
                     .EndEdit(m_GridTableStyle.GridColumnStyles(6), rowIdx, True)
