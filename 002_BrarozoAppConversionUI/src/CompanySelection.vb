@@ -398,8 +398,8 @@ Public Class CompanySelection
     ''' <summary>
     ''' Checks the row at m_lastRow in a fixed order: location found, version at least
     ''' PM_VERSION, finalised, no ceased-trading date; the first failure clears the tick and,
-    ''' when showDetails is true, explains why. A passing row is then checked for all pay
-    ''' frequencies in one tax year, and without showDetails such a row still passes.
+    ''' when showDetails is true, explains why. A passing unticked row is then checked for all
+    ''' pay frequencies in one tax year, and without showDetails such a row still passes.
     ''' </summary>
     Private Function ValidateCompany(ByVal showDetails As Boolean) As Boolean
         Dim result As Boolean = True
@@ -434,7 +434,7 @@ Public Class CompanySelection
                 If CompanySelectionGrid.Item(m_lastRow, 1).ToString.Length > 0 And showDetails Then
                     MessageBox.Show("Company has not been finalised - " + CompanySelectionGrid.Item(m_lastRow, 0).ToString + " cannot be converted.", "Invalid PAYE-Master Company", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 End If
-            ElseIf CStr(CompanySelectionGrid.Item(m_lastRow, 9)) <> "" Then 'Has to be empty
+            ElseIf Convert.ToString(CompanySelectionGrid.Item(m_lastRow, 9)) <> "" Then 'Has to be empty
                 'Company has ceased trading - Conversion Not Possible.
                 RollbackInvalidEntry()
                 result = False
@@ -445,9 +445,10 @@ Public Class CompanySelection
             End If
 
             If result Then
-                ' The tick is cleared before asking; a No answer also rolls the row back and
-                ' fails it, while Yes leaves result True.
-                If Not DataUtilities.GetSafeBoolean(CompanySelectionGrid.Item(m_lastRow, 8)) Then
+                ' Only an unticked row is asked about, so unticking needs no answer. The tick is
+                ' cleared before asking; a No answer also rolls the row back and fails it, while
+                ' Yes leaves result True.
+                If Not DataUtilities.GetSafeBoolean(CompanySelectionGrid.Item(m_lastRow, 8)) And Not DataUtilities.GetSafeBoolean(CompanySelectionGrid.Item(m_lastRow, 6)) Then
                     CompanySelectionGrid.Item(m_lastRow, 6) = False
                     If showDetails Then
                         If MessageBox.Show("All pay frequencies are not in the same tax year - this may cause issues if you have active employees on pay frequencies in different tax years." & Environment.NewLine & Environment.NewLine & "Do you want to continue?", "PAYE-Master in Multiple Tax Years", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResult.No Then

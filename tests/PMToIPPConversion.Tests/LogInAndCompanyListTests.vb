@@ -113,6 +113,41 @@ Public Class LogInAndCompanyListTests
         Assert.Equal(0L, Utilities.FileSize(logPath))
     End Sub
 
+    ' As the user unticks a company ticked by Select All, with Space on its Convert? cell: 103's pay frequencies end in two
+    ' tax years. The tick goes and its licence comes back, with no warning that none is left.
+    <Fact>
+    Public Sub UntickingACompanyInTwoTaxYearsLeavesItUntickedAndGivesBackItsLicence()
+        MakeCompany("101", "01.14", "1", "1", "1", "", "2025", "0", "0", "2025")
+        MakeCompany("103", "01.14", "1", "1", "1", "", "2024", "0", "0", "2025")
+        ListCompanies("101", "Alpha", "103", "Charlie")
+        Dim shown As New List(Of String)
+        Dim selection As New UI.CompanySelection
+        Using warning As New Timer With {.Interval = 100}
+            AddHandler warning.Tick, Sub()
+                                         For Each dialog As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList()
+                                             shown.Add(dialog.Text)
+                                             dialog.Close()
+                                         Next
+                                     End Sub
+            warning.Start()
+            selection.Show()
+            Dim selectAll As Button = StartUpTests.FindControl(selection, "btnSelectAll")
+            selectAll.Enabled = True
+            selectAll.Focus()
+            selectAll.PerformClick()
+            Dim grid As DataGrid = CType(selection.Controls.Find("CompanySelectionGrid", True).Single(), DataGrid)
+            grid.Focus()
+            grid.CurrentCell = New DataGridCell(1, 6)
+            shown.Clear()
+            grid.PreProcessMessage(Message.Create(grid.Handle, &H100, New IntPtr(Keys.Space), IntPtr.Zero))
+
+            Assert.False(CBool(grid.Item(1, 6)))
+            Assert.Equal("0001", selection.Controls.Find("Label3", True).Single().Text)
+            Assert.DoesNotContain("PAYE-Master Companies Conversion", shown)
+            StartUpTests.FindControl(selection, "CancelConversion").PerformClick()
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TheSavedStageStatusesAreReadForTheSummary()
         Run("sqlite3", MetaFile, "DELETE FROM ConversionStatus; INSERT INTO ConversionStatus (CompanyName, Status, Details) " &
