@@ -382,6 +382,7 @@ Public Class CompanySelection
         Catch ex As Exception
             MessageBox.Show("Error Locating Company Path " & ex.ToString, "Earnie Company Path Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
+        fileDiaglog.Dispose()
         Return openFolder
     End Function
 
