@@ -20,7 +20,7 @@ Module Main
     ''' </summary>
     <DllImport("user32", EntryPoint:="SetForegroundWindow", _
       ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
-    Public Function SetForegroundWindow(ByVal hwnd As Long) As Long
+    Public Function SetForegroundWindow(ByVal hwnd As IntPtr) As Boolean
     End Function
 
 #End Region
@@ -180,6 +180,7 @@ Module Main
                         ' The summary is modal; its DialogResult is passed to DeriveAppState and
                         ' that call's return value is discarded.
                         Common.Utilities.DeriveAppState(objConversionStatus.ShowDialog)
+                        objConversionStatus.Dispose()
 
                     End If
 
@@ -306,15 +307,15 @@ Module Main
     End Sub
 
     ''' <summary>
-    ''' Walks every process and stops at the first one named "PMToIPPConversion", passing its main
-    ''' window handle to SetForegroundWindow.
+    ''' Walks every process and stops at the first one named "PMToIPPConversion" other than this
+    ''' one, passing its main window handle to SetForegroundWindow.
     ''' </summary>
     Private Sub setFocusExistingInstance()
 
         Dim i As Process
         For Each i In Process.GetProcesses
-            If i.ProcessName = "PMToIPPConversion" Then
-                SetForegroundWindow(i.MainWindowHandle.ToInt32)
+            If i.ProcessName = "PMToIPPConversion" And i.Id <> Process.GetCurrentProcess().Id Then
+                SetForegroundWindow(i.MainWindowHandle)
                 Exit For
             End If
         Next
