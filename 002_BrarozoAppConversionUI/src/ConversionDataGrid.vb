@@ -40,10 +40,11 @@ Public Class ConversionDataGrid
                 If comment.Active Then comment.Active = False
                 hoverCell.RowNumber = hti.Row
                 hoverCell.ColumnNumber = hti.Column
-                ' Only indices below the visible counts get a tip; with 10 visible rows, row
-                ' index 12 is skipped though hoverCell still records it.
-                If (VisibleRowCount - 1 >= hoverCell.RowNumber And _
-                    VisibleColumnCount - 1 >= hoverCell.ColumnNumber) Then
+                ' Only cells within the visible counts from the first visible row and column
+                ' get a tip; with 10 visible rows from row 5, row index 15 is skipped though
+                ' hoverCell still records it.
+                If (VertScrollBar.Value + VisibleRowCount - 1 >= hoverCell.RowNumber And _
+                    FirstVisibleColumn + VisibleColumnCount - 1 >= hoverCell.ColumnNumber) Then
                     Dim sTip As String
                     sTip = Me.Item(hoverCell.RowNumber, hoverCell.ColumnNumber).ToString
                     If sTip.Length > 0 Then
