@@ -254,8 +254,8 @@ Partial Public Class ComplexTypes
             key = "Write Employee Auto Enrolment Audit Complex Types" : m_Statuses(key) = WriteAEAuditDetails() : stageCompletion(key)
             key = "Write Employees 2 Complex Types" : m_Statuses(key) = WriteIPPEmployees2Details() : stageCompletion(key)
             key = "Write AE Wizard Progress" : m_Statuses(key) = WriteAEWizardProgress() : stageCompletion(key)
-            m_Statuses(key) = WriteCompanySettings() : stageCompletion(key)
-            m_Statuses(key) = WriteCompanyReturns() : stageCompletion(key)
+            key = "Write Company Settings" : m_Statuses(key) = WriteCompanySettings() : stageCompletion(key)
+            key = "Write Company Returns" : m_Statuses(key) = WriteCompanyReturns() : stageCompletion(key)
 
             ' Completed is set even when some steps returned False. Only the loop below turns
             ' a failed step into a False result.
@@ -541,7 +541,7 @@ Partial Public Class ComplexTypes
                 .InputData.DataRequirement = dataRequirement
                 'copy tables 
                 For Each targetRow In .OutputData.DataTable.Rows
-                    .InputData.DataTable.Rows.Add(targetRow) 'cause the row to be dettached from the previous output data table
+                    .InputData.DataTable.ImportRow(targetRow) 'a copy of the row, which stays in the previous output data table
                 Next
                 ' After this line the input and output tables are the same instance.
                 ' ProcessData therefore receives exactly the rows the last GetPMEntities call
@@ -553,6 +553,7 @@ Partial Public Class ComplexTypes
 
             Catch ex As Exception
                 ExceptionHandler.ExceptionLogger.LogException(ex)
+                ret = False
             End Try
         End With
 
@@ -591,11 +592,10 @@ Partial Public Class ComplexTypes
 
             Try
                 ' Employee IDs are fetched on their own call, which also clears the import
-                ' output copied above.
-                ret = GetPMEntities("GetEmpIDs")
-
+                ' output copied above. A failure of either fetch or of the indexing above
+                ' leaves the step False.
                 'Populate powermate table
-                If ret = True Then
+                If GetPMEntities("GetEmpIDs") = True Then
 
                     m_EmployeeIDs = m_DALService.OutputData.DataTable.Copy
                     'Add the keys for the table for searching
@@ -609,6 +609,8 @@ Partial Public Class ComplexTypes
                     keys.SetValue(keyColumn, 0)
                     m_EmployeeIDs.PrimaryKey = keys
 
+                Else
+                    ret = False
                 End If
 
             Catch ex As Exception

@@ -18,7 +18,7 @@ Public Class ComplexTypesRunTests
         "Write Employee Payments Table Complex Types", "Write NIAdjustments Table Complex Types", "Write Previous Gross Complex Types",
         "Create Payment / Deductions Complex Types", "Write Statutory Payments Complex Types", "Write Employee Defaults",
         "Write Pension Funds Complex Types", "Write Employee Auto Enrolment Audit Complex Types", "Write Employees 2 Complex Types",
-        "Write AE Wizard Progress"}
+        "Write AE Wizard Progress", "Write Company Settings", "Write Company Returns"}
     Private Shared ReadOnly LogPath As String = Path.Combine(T.AppPath, "conversion_errors.xml")
 
     ' Each ComplexTypes stage as raised to the progress window ("stage|result").
@@ -55,9 +55,8 @@ Public Class ComplexTypesRunTests
         Dim errorsBefore As Integer = LoggedErrors()
         ConvertCompany()
 
-        ' Every stage succeeds (the last key also carries the company settings and returns), the company stays in
-        ' Earnie's register, and nothing is logged.
-        Assert.Equal(Stages.Concat({Stages.Last(), Stages.Last()}).Select(Function(s) s & "|True"), m_Stages)
+        ' Every stage succeeds, each under its own key, the company stays in Earnie's register, and nothing is logged.
+        Assert.Equal(Stages.Select(Function(s) s & "|True"), m_Stages)
         Assert.Equal(Stages.OrderBy(Function(s) s, StringComparer.Ordinal).Select(Function(s) s & "|True"),
                      T.Run("sqlite3", T.MetaFile, "SELECT Status, Details FROM ConversionStatus WHERE Status IN ('" &
                            String.Join("','", Stages) & "') ORDER BY Status").Split(ChrW(10)))
@@ -121,7 +120,7 @@ Public Class ComplexTypesRunTests
 
         Assert.Equal("1|Taxed and NIable|0|0" & vbLf & "2|Taxed only|1|0" & vbLf & "3|NIable only|2|1" & vbLf & "4|Neither|3|1",
                      Data("SELECT AdjustmentNo, Description, Category, Type FROM CompanyPayDeds ORDER BY AdjustmentNo"))
-        Assert.Equal(Stages.Concat({Stages.Last(), Stages.Last()}).Select(Function(s) s & "|True"), m_Stages)
+        Assert.Equal(Stages.Select(Function(s) s & "|True"), m_Stages)
     End Sub
 
     ' PAYE-Master's fixed pay codes 1, 2, 3, 4, 6, 7 and 8 give Earnie's auto-enrolment items 1, 6, 2, 7, 4, 3 and 5 with
