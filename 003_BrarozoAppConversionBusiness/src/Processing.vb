@@ -104,6 +104,12 @@ Public Class Processing
             RaiseEvent CompaniesSelected(m_SelectedPMCompanies.Count, m_eventArgs)
             ' Process Companies
             For i = 0 To m_SelectedPMCompanies.Count - 1
+                ' Each company starts with no result, name or locations of its own yet, so nothing
+                ' from the previous company decides its stages or its clean-up; one whose complex
+                ' stage does not run is taken out again.
+                CurrentResult = False
+                m_eventArgs.ConversionResult = False
+                PMCompanyName = ""
 
                 ' Replaced by the simple helper's adjustments later in the iteration; this new
                 ' instance is only a default.
@@ -144,7 +150,7 @@ Public Class Processing
                             ExceptionLogger.LogException(ex)
                         End Try
 
-                        ' If the lookup failed or found nothing, the helper keeps its existing
+                        ' If the lookup failed or found nothing, the helper keeps its unset
                         ' name and locations, and the conversion still goes on.
                         If (.OutputData.DataTable IsNot Nothing) AndAlso (.OutputData.DataTable.Rows.Count > 0) Then
                             Try
@@ -178,8 +184,7 @@ Public Class Processing
                         .Company = IPPCompanyNumber.ToString("0000")
                         .Process()
                         ' Validate's answer decides whether the complex stage runs. If Process
-                        ' throws first, ConversionResult keeps its previous value, which may come
-                        ' from the previous company.
+                        ' throws first, ConversionResult stays False, as set for this company.
                         m_eventArgs.ConversionResult = .Validate()
                     Catch ex As Exception
                         ExceptionLogger.LogException(ex)
@@ -212,9 +217,8 @@ Public Class Processing
                         Try
                             .Initialise(IPPCompanyNumber)
                             .Company = IPPCompanyNumber.ToString("0000")
-                            ' Only this call sets CurrentResult. It is declared outside the loop,
-                            ' so a company whose complex stage is skipped is judged by the value
-                            ' left from the previous company, or True for the first company.
+                            ' Only this call sets CurrentResult. A company whose complex stage is
+                            ' skipped keeps the False set at the start of its iteration.
                             CurrentResult = .Process()
                             m_eventArgs.ConversionResult = .Validate()
                             Application.DoEvents()
@@ -440,6 +444,7 @@ Public Class Processing
 #Region " Dispose "
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        CleanUp()
         Finalize()
         GC.SuppressFinalize(Me)
     End Sub
