@@ -32,10 +32,8 @@ Partial Public Class ComplexTypes
         ' m_EmployeeIDs and NIEarningsTable and the EmpID value in the m_NIGrossTable filter, so
         ' all three must be keyed on the same number.
         Dim sPayrollNo As String = ""             '  LComm employee NI has to be letter or spaces so get data from the Departments Field
-        ' Kept as a string but loaded into the DateTime column PayrollDate, so it relies on the
-        ' DataTable converting the text when the row is loaded; a failed conversion throws inside
-        ' the employee's Try.
-        Dim sTaxPeriodStartDate As String = ""    '  Tax year start date eg 06/04/2009
+        ' Loaded into the DateTime column PayrollDate as a Date, so no culture reads it.
+        Dim sTaxPeriodStartDate As Date           '  Tax year start date eg 06/04/2009
         Dim sEmploymentStatus As String = ""      '  1 = Ordinary, 3 = Opening Balance
         Dim sTaxCode As String = ""               '  Employee Tax Code on The Employee Defaults Screen
         Dim sPayFrequency As String = ""
@@ -59,9 +57,9 @@ Partial Public Class ComplexTypes
         ' the Decimal columns when a row is loaded.
         Dim dTaxablePayThisPeriod As Double = 0
         Dim dPeriodNo As Double = 0
-        ' Declared once, outside the employee loop, and only assigned inside the row loops. Its
-        ' value therefore carries over from the last m_NIGrossTable row read, across NI letters
-        ' and across employees, and it is 0 only before the first row is ever read.
+        ' Reset to 0 for each employee and then assigned inside the row loops. Its value
+        ' therefore carries over from the last m_NIGrossTable row read across that employee's NI
+        ' letters, oldest first, but never from another employee.
         Dim dPreviousPeriodNo As Double = 0       '  Period number of the last NI gross row processed
 
         ' Four-slot working arrays indexed 0 to 3, one slot per NI letter period, with the oldest
@@ -242,6 +240,7 @@ Partial Public Class ComplexTypes
                             dValueForPeriod(iCounterA) = 0
                             dGetTotalTaxablePayForThisPeriod(iCounterA) = 0
                         Next
+                        dPreviousPeriodNo = 0
 
                         ' Col1 is IPP employee number
                         lngEmployeeNo = CType(CType(de.Value, DataRow)("EmpNo"), Long)
@@ -276,7 +275,7 @@ Partial Public Class ComplexTypes
                         End If
 
                         ' Col3 Tax year start
-                        sTaxPeriodStartDate = "06/04/" & m_TaxYear.ToString
+                        sTaxPeriodStartDate = New Date(m_TaxYear, 4, 6)
 
                         ' The employment status is taken from the leaver status.
                         ' IPP appears to only look at 1 (=ordinary) and 3(=opening balance) and 2(no info)
@@ -467,8 +466,8 @@ Partial Public Class ComplexTypes
                                     ' before this row's pay is added to it.
                                     dGetTotalTaxablePayForThisPeriod(iNILettCounter) = Val(dGetTotalTaxablePayForThisPeriod(iNILettCounter)) + dTaxablePayThisPeriod
                                     ' Remembered for the director gap on the next row, whichever
-                                    ' letter or employee that row belongs to. Rows are taken in
-                                    ' the order Select returns them.
+                                    ' of this employee's letters that row belongs to. Rows are
+                                    ' taken in the order Select returns them.
                                     dPreviousPeriodNo = Val(drNIDataRow(iRowNo)("Prd").ToString)
                                 Next
                             Next
