@@ -98,6 +98,7 @@ Partial Public Class ComplexTypes
                 Catch ex As Exception
                     ExceptionHandler.ExceptionLogger.LogException(ex)
                     blnPreviousGross = False
+                    Continue For
                 End Try
                 intLastPeriod = CInt(strTempYear)
                 intCurrentPeriod = 1
@@ -109,14 +110,15 @@ Partial Public Class ComplexTypes
                         intPeriodFix = CInt(intLastPeriod.ToString.Substring(5, 2))
                         intPeriodFix = intPeriodFix - intPeriods
                         ' Wrapping back past period 1 moves into the previous year. For example,
-                        ' four-weekly 2015004 steps to 0, which becomes 52 and 2014052; the next
-                        ' pass reads 52 from that and gives 2014048.
+                        ' four-weekly 2015004 steps to 0, which becomes 52 and 2014052, and
+                        ' 2015002 steps to -2, which becomes 50; the next pass reads 52 from
+                        ' 2014052 and gives 2014048.
                         If intPeriodFix < 1 Then
                             If strPayFreq = "M" Then
-                                intPeriodFix = 12 - intPeriodFix
+                                intPeriodFix = 12 + intPeriodFix
                                 strPeriod = (intStartPeriod.ToString & "1" & intPeriodFix.ToString)
                             Else
-                                intPeriodFix = 52 - intPeriodFix
+                                intPeriodFix = 52 + intPeriodFix
                                 strPeriod = (intStartPeriod.ToString & "0" & intPeriodFix.ToString)
                             End If
                             intLastPeriod = CInt(strPeriod)
@@ -127,8 +129,10 @@ Partial Public Class ComplexTypes
                         End If
                         intEndPeriod = intLastPeriod
                         ' LastPaid is one further block back, e.g. 2015104 when PeriodNo is
-                        ' 2015105.
+                        ' 2015105, wrapping into the previous year as above, e.g. 2014112 when
+                        ' PeriodNo is 2015101.
                         intPeriodToStart = CInt(intLastPeriod - intPeriods)
+                        If intPeriodFix - intPeriods < 1 Then intPeriodToStart = intPeriodToStart - 1000 + If(strPayFreq = "M", 12, 52)
                         strEmpNo = CType(objEmp.Value, DataRow).Item("EmpNo").ToString
                         ' An employee missing from m_EmployeeIDs gives Nothing here, so the next
                         ' line throws and only this period is skipped.
