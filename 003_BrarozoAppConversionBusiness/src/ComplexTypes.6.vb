@@ -25,8 +25,9 @@ Partial Public Class ComplexTypes
         Dim blnOK As Boolean = True
 
         ' These values are declared once, outside the employee loop, so they keep their values
-        ' from one employee to the next. Only the bank fields, the student-loan fields and the NI
-        ' figures are explicitly reset or recomputed for each row.
+        ' from one employee to the next. Only the bank fields, the payment method, the
+        ' student-loan fields and the NI figures are explicitly reset or recomputed for each row;
+        ' an employee whose fields cannot all be read is skipped.
         Dim lngEmpNo As Long = 0,
                 strEmpCode As String = "",
                 strBankSortCode As String = "",
@@ -78,8 +79,8 @@ Partial Public Class ComplexTypes
             dbEntry As DictionaryEntry,
             strArlRef As String
 
-        ' The outer handler catches any failure that is not caught by an inner Try, such as the
-        ' pension lookups below. A failure there ends the whole run and returns False.
+        ' The outer handler catches any failure that is not caught by an inner Try. A failure
+        ' there ends the whole run and returns False.
         Try
 
             ' Loads the NI earnings rows. Only their Earnings1DTD value is used later, as the
@@ -104,9 +105,7 @@ Partial Public Class ComplexTypes
             ' Loads the pension auto-enrolment and NEST values. The employee loop reads these
             ' through EmployeeWPRTableRow, keyed by employee number.
             Dim mempNameWS As String = "EMPLOYEEWPRVALUES"
-            blnOK = GetPMEntities(mempNameWS, Nothing)
-
-            If blnOK Then
+            If GetPMEntities(mempNameWS, Nothing) Then
                 With m_DALService
                     m_EmployeeWPRTable = .OutputData.DataTable.Copy
                     For Each aCell In m_EmployeeWPRTable.Rows
@@ -115,6 +114,8 @@ Partial Public Class ComplexTypes
                         EmployeeWPRTable.Add(aCell.Item("EmpNo").ToString, aCell)
                     Next
                 End With
+            Else
+                blnOK = False
             End If
 
             ' Keys are gathered here and removed afterwards, because removing entries from
@@ -480,7 +481,9 @@ Partial Public Class ComplexTypes
                         If CType(dbEntry.Value, DataRow).Item("HoldPay").ToString = "N" Then strNextPayrollFrequency = strPayrollFrequency Else strNextPayrollFrequency = "H"
 
                         ' Several source methods share code "2", so Giro, BACS and SAGE credit
-                        ' transfer are all imported as the same payment method.
+                        ' transfer are all imported as the same payment method. Any other code,
+                        ' blank included, gives no payment method.
+                        strNextPayMethod = ""
                         Select Case CType(dbEntry.Value, DataRow).Item("PayMeth").ToString
                             Case "C" 'Cheque
                                 strNextPayMethod = "1"
@@ -614,8 +617,11 @@ Partial Public Class ComplexTypes
                         strEMailAddress = CType(dbEntry.Value, DataRow).Item("EMailAddress").ToString
 
                     Catch ex As Exception
+                        ' The employee's row is not built from values half read, and partly
+                        ' left from the previous employee.
                         ExceptionLogger.LogException(ex)
                         blnOK = False
+                        Continue For
                     End Try
 
                     ' Position 0 holds "1", and positions 1 to 7 stand for Sunday to Saturday.
@@ -714,77 +720,77 @@ Partial Public Class ComplexTypes
                     Dim blnTrvCommSent As Boolean
                     blnTrvCommSent = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("TrvCommSent"))
 
-                    Dim intPAEWorkerStatus As Integer
-                    ' This and the following pension lookups sit outside the per-employee Try
-                    ' blocks. If one throws, the remaining employees are skipped and the outer
-                    ' handler returns False.
-                    intPAEWorkerStatus = GetSafeInt(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionWorkerStatus"))
-
-                    Dim booPAEMemberOfQs As Boolean
-                    booPAEMemberOfQs = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionMemberofQualifying"))
-
-                    Dim blnPAEWorksOutsideUK As Boolean
-                    blnPAEWorksOutsideUK = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionWorksOutsideUK"))
-
-                    Dim intPAEFundNo As Integer
-                    intPAEFundNo = GetSafeInt(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionFund"))
-
-                    ' A fund number of -1 is imported as 0. The NEST group and pay source get the
-                    ' same mapping of -1 to 0 in the row values.
-                    If intPAEFundNo = -1 Then intPAEFundNo = 0
-
-                    Dim dtmPAEDate As Date
-                    dtmPAEDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionAEDate"))
-
-                    Dim dtmPAEPostponementDate As Date
-                    dtmPAEPostponementDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionPostponementDate"))
-
-                    Dim dtmPAEOptInDate As Date
-                    dtmPAEOptInDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptInDate"))
-
-                    Dim dtmPAEOptOutDate As Date
-                    dtmPAEOptOutDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptOutDate"))
-
-                    Dim strPAEOptOutRef As String
-                    strPAEOptOutRef = GetSafeString(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptOutRef"))
-
-                    Dim dtmPAEPensionInfoProvided As Date
-                    dtmPAEPensionInfoProvided = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionInfoProvided"))
-
-                    Dim intNESTGroup As Integer
-                    ' Convert.ToInt32 throws on a null (DBNull) value, and that failure ends the
-                    ' loop in the same way as the lookups above.
-                    intNESTGroup = Convert.ToInt32(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestGroup"))
-
-                    Dim dtmNESTDateGroupChanged As Date
-                    dtmNESTDateGroupChanged = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestGroupChanged"))
-
-                    Dim intNESTPaySource As Integer
-                    intNESTPaySource = Convert.ToInt32(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestPaymentSource"))
-
-                    Dim booNESTNoNINum As Boolean
-                    booNESTNoNINum = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestOverseasNational"))
-
-                    Dim dtmNESTDatePaySourceChanged As Date
-                    dtmNESTDatePaySourceChanged = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestPaymentSourceChanged"))
-
-                    Dim strP46Country As String
-                    strP46Country = GetSafeString(EmployeeWPRTableRow(lngEmpNo.ToString).Item("Country"))
-
-                    Dim dtmRTIFPSLeaveDate As Date
-
-                    ' The leaving date and the two expat flags come from the employee row itself,
-                    ' not from the pension lookup.
-                    dtmRTIFPSLeaveDate = GetSafeDateTime(CType(dbEntry.Value, DataRow).Item("RTIFPSLeavingDate"))
-
-                    blnP46ExpatEEACit = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("P46ExpatEEA"))
-                    blnP46Expatepm6Status = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("P46ExpatEPM6"))
-
                     Try
+                        Dim intPAEWorkerStatus As Integer
+                        ' This and the following pension lookups sit inside this employee's Try.
+                        ' If one throws, as it does for an employee with no pension row, only
+                        ' this employee is skipped; it is logged and the result is False.
+                        intPAEWorkerStatus = GetSafeInt(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionWorkerStatus"))
+
+                        Dim booPAEMemberOfQs As Boolean
+                        booPAEMemberOfQs = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionMemberofQualifying"))
+
+                        Dim blnPAEWorksOutsideUK As Boolean
+                        blnPAEWorksOutsideUK = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionWorksOutsideUK"))
+
+                        Dim intPAEFundNo As Integer
+                        intPAEFundNo = GetSafeInt(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionFund"))
+
+                        ' A fund number of -1 is imported as 0. The NEST group and pay source get the
+                        ' same mapping of -1 to 0 in the row values.
+                        If intPAEFundNo = -1 Then intPAEFundNo = 0
+
+                        Dim dtmPAEDate As Date
+                        dtmPAEDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionAEDate"))
+
+                        Dim dtmPAEPostponementDate As Date
+                        dtmPAEPostponementDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionPostponementDate"))
+
+                        Dim dtmPAEOptInDate As Date
+                        dtmPAEOptInDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptInDate"))
+
+                        Dim dtmPAEOptOutDate As Date
+                        dtmPAEOptOutDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptOutDate"))
+
+                        Dim strPAEOptOutRef As String
+                        strPAEOptOutRef = GetSafeString(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptOutRef"))
+
+                        Dim dtmPAEPensionInfoProvided As Date
+                        dtmPAEPensionInfoProvided = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionInfoProvided"))
+
+                        Dim intNESTGroup As Integer
+                        ' Convert.ToInt32 throws on a null (DBNull) value, and that failure skips
+                        ' this employee in the same way as the lookups above.
+                        intNESTGroup = Convert.ToInt32(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestGroup"))
+
+                        Dim dtmNESTDateGroupChanged As Date
+                        dtmNESTDateGroupChanged = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestGroupChanged"))
+
+                        Dim intNESTPaySource As Integer
+                        intNESTPaySource = Convert.ToInt32(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestPaymentSource"))
+
+                        Dim booNESTNoNINum As Boolean
+                        booNESTNoNINum = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestOverseasNational"))
+
+                        Dim dtmNESTDatePaySourceChanged As Date
+                        dtmNESTDatePaySourceChanged = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestPaymentSourceChanged"))
+
+                        Dim strP46Country As String
+                        strP46Country = GetSafeString(EmployeeWPRTableRow(lngEmpNo.ToString).Item("Country"))
+
+                        Dim dtmRTIFPSLeaveDate As Date
+
+                        ' The leaving date and the two expat flags come from the employee row itself,
+                        ' not from the pension lookup.
+                        dtmRTIFPSLeaveDate = GetSafeDateTime(CType(dbEntry.Value, DataRow).Item("RTIFPSLeavingDate"))
+
+                        blnP46ExpatEEACit = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("P46ExpatEEA"))
+                        blnP46Expatepm6Status = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("P46ExpatEPM6"))
+
                         ' Values are placed by position in the column order set above. The table
                         ' converts each value to its column type, so a string such as LastPayRun
                         ' must be a valid Integer. Passing False leaves the rows in the Added
-                        ' state. A conversion failure skips this employee and is logged.
+                        ' state. A lookup or conversion failure skips this employee and is logged.
                         .LoadDataRow( _
                              New Object() _
                              {lngEmpNo,
