@@ -254,4 +254,87 @@ Public Class ComplexTypesRunTests
         End Try
     End Sub
 
+    ' A company of a run is judged on its own stages: after one converted in full, a company whose PAYE-Master file has no
+    ' EPS table (its simple stage stops there) gets no complex stage and is taken out of Earnie's register again.
+    <Fact>
+    Public Sub ACompanyIsJudgedOnItsOwnStagesNotThePreviousCompanys()
+        Dim secondFiles() As String = {Path.Combine(T.AppPath, "0006DATA.MDB"), Path.Combine(T.AppPath, "0006LOG.MDB")}
+        Array.ForEach(secondFiles, AddressOf File.Delete)
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        T.MakeCompany("102", "01.14", "1", "1", "1", "", "2025", "0", "0", "2025", "Charlie Ltd", "789", "EF67890")
+        T.Run("sqlite3", T.PMFile("102"), "DROP TABLE RTIAuditEPS")
+        T.ListCompanies("101", "Bravo", "102", "Charlie")
+        Dim business As New UISupport
+        Dim companies As DataTable = business.GetCompanyLocations()
+        companies.Rows(0)("Convert") = True
+        companies.Rows(1)("Convert") = True
+        business.UpdateSelectedCompanies(companies)
+
+        RunUnderEnGB()
+        Array.ForEach(secondFiles, AddressOf File.Delete)
+
+        Assert.Equal("4|5", T.Run("sqlite3", CentralFile, "SELECT group_concat(ID, '|') FROM Companies"))
+        Assert.Equal("0005|True", T.Run("sqlite3", T.MetaFile, "SELECT CompanyName, Details FROM ConversionStatus WHERE Status = 'Populate Employee Tables'"))
+    End Sub
+
+    ' A director's NIable pay for the period counts the periods from his own previous NI row, not another employee's.
+    <Fact>
+    Public Sub ADirectorsNIablePayCountsOnlyHisOwnPeriods()
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        AddEmployee("2", "Ben", "Price", "QQ222222B", "A", "M", "1500", "90.40", "2")
+        Detail("DETAILS", "1", "F", "S", "19900314", "20200120", "0", "120.00")
+        Detail("DETAILS", "2", "M", "S", "19950101", "20200120", "0", "120.00")
+        T.Run("sqlite3", T.PMFile("101"), "UPDATE EMP SET Director = 1")
+
+        ConvertCompany()
+
+        Assert.Equal("1|4000" & vbLf & "2|3000", Data("SELECT EmployeeNo, GrossNIableTP FROM EmployeePayments ORDER BY EmployeeNo"))
+    End Sub
+
+    ' Previous gross pay steps back from the last period paid into the previous tax year: before monthly period 1 comes
+    ' month 12, and four weeks before four-weekly period 2 is week 50.
+    <Theory>
+    <InlineData("M", "2024102:2024101,2024101:2023112,2023112:2023111")>
+    <InlineData("4", "2024002:2023050,2023050:2023046,2023046:2023042")>
+    Public Sub PreviousGrossPayStepsBackIntoThePreviousTaxYear(ByVal frequency As String, ByVal expected As String)
+        T.MakeCompany("101", "01.14", "1", "1", "1", "", "2025", "0", "2025", "2025", "Bravo Services Ltd", "456", "CD12345")
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", frequency, "1000", "50.00", "2")
+
+        ConvertCompany()
+
+        Assert.Equal(expected, Data("SELECT group_concat(PeriodNo || ':' || LastPaid) FROM (SELECT * FROM SSPGross LIMIT 3)"))
+    End Sub
+
+    ' Each employee's row is his own: one paid by a method not listed gets none, and one whose details cannot all be read
+    ' (a blank marital status) keeps what the first half wrote; neither takes the previous employee's.
+    <Fact>
+    Public Sub AnEmployeeTakesNoDetailsFromThePreviousEmployee()
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        AddEmployee("2", "Ben", "Price", "QQ222222B", "A", "M", "1500", "90.40", "2")
+        AddEmployee("3", "Cara", "Lewis", "QQ333333C", "A", "M", "1800", "150.40", "2")
+        Detail("DETAILS", "1", "F", "", "19900314", "20200120", "0", "0")
+        Detail("DETAILS", "2", "M", "S", "19950101", "20240408", "0", "0")
+        Detail("EMPBANK", "3", "40-11-22", "87654321", "C LEWIS", "HSBC", "Leeds")
+        T.Run("sqlite3", T.PMFile("101"), "UPDATE EMP SET PayMeth = '' WHERE EmpNo = 2")
+
+        ConvertCompany()
+
+        Assert.Equal("1|||" & vbLf & "2||S|1995-01-01" & vbLf & "3|2|S|",
+                     Data("SELECT EmployeeNo, CurrentPayMethod, MaritalStatus, date(DOB) FROM Employees ORDER BY EmployeeNo"))
+        Assert.Contains("Write Employee Table Complex Types|False", m_Stages)
+    End Sub
+
+    Private Sub RunUnderEnGB()
+        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
+        Try
+            Dim conversion As New Processing
+            conversion.ConversionInitliase()
+            conversion.Convert()
+            conversion.CleanUp()
+        Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
 End Class
