@@ -513,24 +513,24 @@ Partial Public Class ComplexTypes
                         strStartDate = CType(dbEntry.Value, DataRow).Item("Jdate").ToString
                         strBACSMaritalStatus = CType(dbEntry.Value, DataRow).Item("Ldate").ToString
 
-                        ' Characters 7–8, then 5–6, then 1–4 are joined with slashes, so an
-                        ' eight-character year-month-day value becomes day/month/year for the Date
-                        ' column. A blank value becomes Nothing, and a non-blank value shorter
-                        ' than eight characters makes Substring throw.
+                        ' Characters 1–4, then 5–6, then 7–8 are joined with dashes, so an
+                        ' eight-character year-month-day value becomes year-month-day, which the
+                        ' Date column reads the same in any culture. A blank value becomes Nothing,
+                        ' and a non-blank value shorter than eight characters makes Substring throw.
                         If Not strNINumbr.Trim = "" Then
-                            strNINumbr = String.Concat(strNINumbr.Substring(6, 2), "/", strNINumbr.Substring(4, 2), "/", strNINumbr.Substring(0, 4))
+                            strNINumbr = String.Concat(strNINumbr.Substring(0, 4), "-", strNINumbr.Substring(4, 2), "-", strNINumbr.Substring(6, 2))
                         Else
                             strNINumbr = Nothing
                         End If
 
                         If Not strStartDate.Trim = "" Then
-                            strStartDate = String.Concat(strStartDate.Substring(6, 2), "/", strStartDate.Substring(4, 2), "/", strStartDate.Substring(0, 4))
+                            strStartDate = String.Concat(strStartDate.Substring(0, 4), "-", strStartDate.Substring(4, 2), "-", strStartDate.Substring(6, 2))
                         Else
                             strStartDate = Nothing
                         End If
 
                         If Not strBACSMaritalStatus.Trim = "" Then
-                            strBACSMaritalStatus = String.Concat(strBACSMaritalStatus.Substring(6, 2), "/", strBACSMaritalStatus.Substring(4, 2), "/", strBACSMaritalStatus.Substring(0, 4))
+                            strBACSMaritalStatus = String.Concat(strBACSMaritalStatus.Substring(0, 4), "-", strBACSMaritalStatus.Substring(4, 2), "-", strBACSMaritalStatus.Substring(6, 2))
                         Else
                             strBACSMaritalStatus = Nothing
                         End If
@@ -539,7 +539,7 @@ Partial Public Class ComplexTypes
                         ' P45PrevLeft.
                         strPrvNICodrF3 = CType(dbEntry.Value, DataRow).Item("PrevLDate").ToString
                         If Not strPrvNICodrF3.Trim = "" Then
-                            strPrvNICodrF3 = String.Concat(strPrvNICodrF3.Substring(6, 2), "/", strPrvNICodrF3.Substring(4, 2), "/", strPrvNICodrF3.Substring(0, 4))
+                            strPrvNICodrF3 = String.Concat(strPrvNICodrF3.Substring(0, 4), "-", strPrvNICodrF3.Substring(4, 2), "-", strPrvNICodrF3.Substring(6, 2))
                         Else
                             strPrvNICodrF3 = Nothing
                         End If
@@ -548,7 +548,7 @@ Partial Public Class ComplexTypes
                         ' P46PenPensionStartDate.
                         strNINormalLetter = CType(dbEntry.Value, DataRow).Item("P46PenDatePensionStarted").ToString
                         If Not strNINormalLetter.Trim = "" Then
-                            strNINormalLetter = String.Concat(strNINormalLetter.Substring(6, 2), "/", strNINormalLetter.Substring(4, 2), "/", strNINormalLetter.Substring(0, 4))
+                            strNINormalLetter = String.Concat(strNINormalLetter.Substring(0, 4), "-", strNINormalLetter.Substring(4, 2), "-", strNINormalLetter.Substring(6, 2))
                         Else
                             strNINormalLetter = Nothing
                         End If
@@ -607,9 +607,9 @@ Partial Public Class ComplexTypes
                             End If
                         End If
                         ' The loan end date is reformatted in the same way as the other dates,
-                        ' becoming day/month/year, or Nothing when it is blank.
+                        ' becoming year-month-day, or Nothing when it is blank.
                         If Trim(strDirectorsource) <> "" Then
-                            strDirectorsource = String.Concat(strDirectorsource.Substring(6, 2), "/", strDirectorsource.Substring(4, 2), "/", strDirectorsource.Substring(0, 4))
+                            strDirectorsource = String.Concat(strDirectorsource.Substring(0, 4), "-", strDirectorsource.Substring(4, 2), "-", strDirectorsource.Substring(6, 2))
                         Else
                             strDirectorsource = Nothing
                         End If
