@@ -25,8 +25,9 @@ Partial Public Class ComplexTypes
         Dim blnOK As Boolean = True
 
         ' These values are declared once, outside the employee loop, so they keep their values
-        ' from one employee to the next. Only the bank fields, the student-loan fields and the NI
-        ' figures are explicitly reset or recomputed for each row.
+        ' from one employee to the next. Only the bank fields, the payment method, the
+        ' student-loan fields and the NI figures are explicitly reset or recomputed for each row;
+        ' an employee whose fields cannot all be read is skipped.
         Dim lngEmpNo As Long = 0,
                 strEmpCode As String = "",
                 strBankSortCode As String = "",
@@ -78,8 +79,8 @@ Partial Public Class ComplexTypes
             dbEntry As DictionaryEntry,
             strArlRef As String
 
-        ' The outer handler catches any failure that is not caught by an inner Try, such as the
-        ' pension lookups below. A failure there ends the whole run and returns False.
+        ' The outer handler catches any failure that is not caught by an inner Try. A failure
+        ' there ends the whole run and returns False.
         Try
 
             ' Loads the NI earnings rows. Only their Earnings1DTD value is used later, as the
@@ -104,9 +105,7 @@ Partial Public Class ComplexTypes
             ' Loads the pension auto-enrolment and NEST values. The employee loop reads these
             ' through EmployeeWPRTableRow, keyed by employee number.
             Dim mempNameWS As String = "EMPLOYEEWPRVALUES"
-            blnOK = GetPMEntities(mempNameWS, Nothing)
-
-            If blnOK Then
+            If GetPMEntities(mempNameWS, Nothing) Then
                 With m_DALService
                     m_EmployeeWPRTable = .OutputData.DataTable.Copy
                     For Each aCell In m_EmployeeWPRTable.Rows
@@ -115,6 +114,8 @@ Partial Public Class ComplexTypes
                         EmployeeWPRTable.Add(aCell.Item("EmpNo").ToString, aCell)
                     Next
                 End With
+            Else
+                blnOK = False
             End If
 
             ' Keys are gathered here and removed afterwards, because removing entries from
@@ -480,7 +481,9 @@ Partial Public Class ComplexTypes
                         If CType(dbEntry.Value, DataRow).Item("HoldPay").ToString = "N" Then strNextPayrollFrequency = strPayrollFrequency Else strNextPayrollFrequency = "H"
 
                         ' Several source methods share code "2", so Giro, BACS and SAGE credit
-                        ' transfer are all imported as the same payment method.
+                        ' transfer are all imported as the same payment method. Any other code,
+                        ' blank included, gives no payment method.
+                        strNextPayMethod = ""
                         Select Case CType(dbEntry.Value, DataRow).Item("PayMeth").ToString
                             Case "C" 'Cheque
                                 strNextPayMethod = "1"
@@ -510,24 +513,24 @@ Partial Public Class ComplexTypes
                         strStartDate = CType(dbEntry.Value, DataRow).Item("Jdate").ToString
                         strBACSMaritalStatus = CType(dbEntry.Value, DataRow).Item("Ldate").ToString
 
-                        ' Characters 7–8, then 5–6, then 1–4 are joined with slashes, so an
-                        ' eight-character year-month-day value becomes day/month/year for the Date
-                        ' column. A blank value becomes Nothing, and a non-blank value shorter
-                        ' than eight characters makes Substring throw.
+                        ' Characters 1–4, then 5–6, then 7–8 are joined with dashes, so an
+                        ' eight-character year-month-day value becomes year-month-day, which the
+                        ' Date column reads the same in any culture. A blank value becomes Nothing,
+                        ' and a non-blank value shorter than eight characters makes Substring throw.
                         If Not strNINumbr.Trim = "" Then
-                            strNINumbr = String.Concat(strNINumbr.Substring(6, 2), "/", strNINumbr.Substring(4, 2), "/", strNINumbr.Substring(0, 4))
+                            strNINumbr = String.Concat(strNINumbr.Substring(0, 4), "-", strNINumbr.Substring(4, 2), "-", strNINumbr.Substring(6, 2))
                         Else
                             strNINumbr = Nothing
                         End If
 
                         If Not strStartDate.Trim = "" Then
-                            strStartDate = String.Concat(strStartDate.Substring(6, 2), "/", strStartDate.Substring(4, 2), "/", strStartDate.Substring(0, 4))
+                            strStartDate = String.Concat(strStartDate.Substring(0, 4), "-", strStartDate.Substring(4, 2), "-", strStartDate.Substring(6, 2))
                         Else
                             strStartDate = Nothing
                         End If
 
                         If Not strBACSMaritalStatus.Trim = "" Then
-                            strBACSMaritalStatus = String.Concat(strBACSMaritalStatus.Substring(6, 2), "/", strBACSMaritalStatus.Substring(4, 2), "/", strBACSMaritalStatus.Substring(0, 4))
+                            strBACSMaritalStatus = String.Concat(strBACSMaritalStatus.Substring(0, 4), "-", strBACSMaritalStatus.Substring(4, 2), "-", strBACSMaritalStatus.Substring(6, 2))
                         Else
                             strBACSMaritalStatus = Nothing
                         End If
@@ -536,7 +539,7 @@ Partial Public Class ComplexTypes
                         ' P45PrevLeft.
                         strPrvNICodrF3 = CType(dbEntry.Value, DataRow).Item("PrevLDate").ToString
                         If Not strPrvNICodrF3.Trim = "" Then
-                            strPrvNICodrF3 = String.Concat(strPrvNICodrF3.Substring(6, 2), "/", strPrvNICodrF3.Substring(4, 2), "/", strPrvNICodrF3.Substring(0, 4))
+                            strPrvNICodrF3 = String.Concat(strPrvNICodrF3.Substring(0, 4), "-", strPrvNICodrF3.Substring(4, 2), "-", strPrvNICodrF3.Substring(6, 2))
                         Else
                             strPrvNICodrF3 = Nothing
                         End If
@@ -545,7 +548,7 @@ Partial Public Class ComplexTypes
                         ' P46PenPensionStartDate.
                         strNINormalLetter = CType(dbEntry.Value, DataRow).Item("P46PenDatePensionStarted").ToString
                         If Not strNINormalLetter.Trim = "" Then
-                            strNINormalLetter = String.Concat(strNINormalLetter.Substring(6, 2), "/", strNINormalLetter.Substring(4, 2), "/", strNINormalLetter.Substring(0, 4))
+                            strNINormalLetter = String.Concat(strNINormalLetter.Substring(0, 4), "-", strNINormalLetter.Substring(4, 2), "-", strNINormalLetter.Substring(6, 2))
                         Else
                             strNINormalLetter = Nothing
                         End If
@@ -604,9 +607,9 @@ Partial Public Class ComplexTypes
                             End If
                         End If
                         ' The loan end date is reformatted in the same way as the other dates,
-                        ' becoming day/month/year, or Nothing when it is blank.
+                        ' becoming year-month-day, or Nothing when it is blank.
                         If Trim(strDirectorsource) <> "" Then
-                            strDirectorsource = String.Concat(strDirectorsource.Substring(6, 2), "/", strDirectorsource.Substring(4, 2), "/", strDirectorsource.Substring(0, 4))
+                            strDirectorsource = String.Concat(strDirectorsource.Substring(0, 4), "-", strDirectorsource.Substring(4, 2), "-", strDirectorsource.Substring(6, 2))
                         Else
                             strDirectorsource = Nothing
                         End If
@@ -614,8 +617,11 @@ Partial Public Class ComplexTypes
                         strEMailAddress = CType(dbEntry.Value, DataRow).Item("EMailAddress").ToString
 
                     Catch ex As Exception
+                        ' The employee's row is not built from values half read, and partly
+                        ' left from the previous employee.
                         ExceptionLogger.LogException(ex)
                         blnOK = False
+                        Continue For
                     End Try
 
                     ' Position 0 holds "1", and positions 1 to 7 stand for Sunday to Saturday.
@@ -714,77 +720,77 @@ Partial Public Class ComplexTypes
                     Dim blnTrvCommSent As Boolean
                     blnTrvCommSent = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("TrvCommSent"))
 
-                    Dim intPAEWorkerStatus As Integer
-                    ' This and the following pension lookups sit outside the per-employee Try
-                    ' blocks. If one throws, the remaining employees are skipped and the outer
-                    ' handler returns False.
-                    intPAEWorkerStatus = GetSafeInt(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionWorkerStatus"))
-
-                    Dim booPAEMemberOfQs As Boolean
-                    booPAEMemberOfQs = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionMemberofQualifying"))
-
-                    Dim blnPAEWorksOutsideUK As Boolean
-                    blnPAEWorksOutsideUK = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionWorksOutsideUK"))
-
-                    Dim intPAEFundNo As Integer
-                    intPAEFundNo = GetSafeInt(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionFund"))
-
-                    ' A fund number of -1 is imported as 0. The NEST group and pay source get the
-                    ' same mapping of -1 to 0 in the row values.
-                    If intPAEFundNo = -1 Then intPAEFundNo = 0
-
-                    Dim dtmPAEDate As Date
-                    dtmPAEDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionAEDate"))
-
-                    Dim dtmPAEPostponementDate As Date
-                    dtmPAEPostponementDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionPostponementDate"))
-
-                    Dim dtmPAEOptInDate As Date
-                    dtmPAEOptInDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptInDate"))
-
-                    Dim dtmPAEOptOutDate As Date
-                    dtmPAEOptOutDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptOutDate"))
-
-                    Dim strPAEOptOutRef As String
-                    strPAEOptOutRef = GetSafeString(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptOutRef"))
-
-                    Dim dtmPAEPensionInfoProvided As Date
-                    dtmPAEPensionInfoProvided = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionInfoProvided"))
-
-                    Dim intNESTGroup As Integer
-                    ' Convert.ToInt32 throws on a null (DBNull) value, and that failure ends the
-                    ' loop in the same way as the lookups above.
-                    intNESTGroup = Convert.ToInt32(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestGroup"))
-
-                    Dim dtmNESTDateGroupChanged As Date
-                    dtmNESTDateGroupChanged = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestGroupChanged"))
-
-                    Dim intNESTPaySource As Integer
-                    intNESTPaySource = Convert.ToInt32(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestPaymentSource"))
-
-                    Dim booNESTNoNINum As Boolean
-                    booNESTNoNINum = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestOverseasNational"))
-
-                    Dim dtmNESTDatePaySourceChanged As Date
-                    dtmNESTDatePaySourceChanged = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestPaymentSourceChanged"))
-
-                    Dim strP46Country As String
-                    strP46Country = GetSafeString(EmployeeWPRTableRow(lngEmpNo.ToString).Item("Country"))
-
-                    Dim dtmRTIFPSLeaveDate As Date
-
-                    ' The leaving date and the two expat flags come from the employee row itself,
-                    ' not from the pension lookup.
-                    dtmRTIFPSLeaveDate = GetSafeDateTime(CType(dbEntry.Value, DataRow).Item("RTIFPSLeavingDate"))
-
-                    blnP46ExpatEEACit = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("P46ExpatEEA"))
-                    blnP46Expatepm6Status = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("P46ExpatEPM6"))
-
                     Try
+                        Dim intPAEWorkerStatus As Integer
+                        ' This and the following pension lookups sit inside this employee's Try.
+                        ' If one throws, as it does for an employee with no pension row, only
+                        ' this employee is skipped; it is logged and the result is False.
+                        intPAEWorkerStatus = GetSafeInt(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionWorkerStatus"))
+
+                        Dim booPAEMemberOfQs As Boolean
+                        booPAEMemberOfQs = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionMemberofQualifying"))
+
+                        Dim blnPAEWorksOutsideUK As Boolean
+                        blnPAEWorksOutsideUK = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionWorksOutsideUK"))
+
+                        Dim intPAEFundNo As Integer
+                        intPAEFundNo = GetSafeInt(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionFund"))
+
+                        ' A fund number of -1 is imported as 0. The NEST group and pay source get the
+                        ' same mapping of -1 to 0 in the row values.
+                        If intPAEFundNo = -1 Then intPAEFundNo = 0
+
+                        Dim dtmPAEDate As Date
+                        dtmPAEDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionAEDate"))
+
+                        Dim dtmPAEPostponementDate As Date
+                        dtmPAEPostponementDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionPostponementDate"))
+
+                        Dim dtmPAEOptInDate As Date
+                        dtmPAEOptInDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptInDate"))
+
+                        Dim dtmPAEOptOutDate As Date
+                        dtmPAEOptOutDate = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptOutDate"))
+
+                        Dim strPAEOptOutRef As String
+                        strPAEOptOutRef = GetSafeString(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionOptOutRef"))
+
+                        Dim dtmPAEPensionInfoProvided As Date
+                        dtmPAEPensionInfoProvided = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRPensionInfoProvided"))
+
+                        Dim intNESTGroup As Integer
+                        ' Convert.ToInt32 throws on a null (DBNull) value, and that failure skips
+                        ' this employee in the same way as the lookups above.
+                        intNESTGroup = Convert.ToInt32(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestGroup"))
+
+                        Dim dtmNESTDateGroupChanged As Date
+                        dtmNESTDateGroupChanged = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestGroupChanged"))
+
+                        Dim intNESTPaySource As Integer
+                        intNESTPaySource = Convert.ToInt32(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestPaymentSource"))
+
+                        Dim booNESTNoNINum As Boolean
+                        booNESTNoNINum = GetSafeBoolean(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestOverseasNational"))
+
+                        Dim dtmNESTDatePaySourceChanged As Date
+                        dtmNESTDatePaySourceChanged = GetSafeDateTime(EmployeeWPRTableRow(lngEmpNo.ToString).Item("WPRNestPaymentSourceChanged"))
+
+                        Dim strP46Country As String
+                        strP46Country = GetSafeString(EmployeeWPRTableRow(lngEmpNo.ToString).Item("Country"))
+
+                        Dim dtmRTIFPSLeaveDate As Date
+
+                        ' The leaving date and the two expat flags come from the employee row itself,
+                        ' not from the pension lookup.
+                        dtmRTIFPSLeaveDate = GetSafeDateTime(CType(dbEntry.Value, DataRow).Item("RTIFPSLeavingDate"))
+
+                        blnP46ExpatEEACit = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("P46ExpatEEA"))
+                        blnP46Expatepm6Status = GetSafeBoolean(CType(dbEntry.Value, DataRow).Item("P46ExpatEPM6"))
+
                         ' Values are placed by position in the column order set above. The table
                         ' converts each value to its column type, so a string such as LastPayRun
                         ' must be a valid Integer. Passing False leaves the rows in the Added
-                        ' state. A conversion failure skips this employee and is logged.
+                        ' state. A lookup or conversion failure skips this employee and is logged.
                         .LoadDataRow( _
                              New Object() _
                              {lngEmpNo,

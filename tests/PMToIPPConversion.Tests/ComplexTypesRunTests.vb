@@ -18,7 +18,7 @@ Public Class ComplexTypesRunTests
         "Write Employee Payments Table Complex Types", "Write NIAdjustments Table Complex Types", "Write Previous Gross Complex Types",
         "Create Payment / Deductions Complex Types", "Write Statutory Payments Complex Types", "Write Employee Defaults",
         "Write Pension Funds Complex Types", "Write Employee Auto Enrolment Audit Complex Types", "Write Employees 2 Complex Types",
-        "Write AE Wizard Progress"}
+        "Write AE Wizard Progress", "Write Company Settings", "Write Company Returns"}
     Private Shared ReadOnly LogPath As String = Path.Combine(T.AppPath, "conversion_errors.xml")
 
     ' Each ComplexTypes stage as raised to the progress window ("stage|result").
@@ -55,9 +55,8 @@ Public Class ComplexTypesRunTests
         Dim errorsBefore As Integer = LoggedErrors()
         ConvertCompany()
 
-        ' Every stage succeeds (the last key also carries the company settings and returns), the company stays in
-        ' Earnie's register, and nothing is logged.
-        Assert.Equal(Stages.Concat({Stages.Last(), Stages.Last()}).Select(Function(s) s & "|True"), m_Stages)
+        ' Every stage succeeds, each under its own key, the company stays in Earnie's register, and nothing is logged.
+        Assert.Equal(Stages.Select(Function(s) s & "|True"), m_Stages)
         Assert.Equal(Stages.OrderBy(Function(s) s, StringComparer.Ordinal).Select(Function(s) s & "|True"),
                      T.Run("sqlite3", T.MetaFile, "SELECT Status, Details FROM ConversionStatus WHERE Status IN ('" &
                            String.Join("','", Stages) & "') ORDER BY Status").Split(ChrW(10)))
@@ -121,7 +120,7 @@ Public Class ComplexTypesRunTests
 
         Assert.Equal("1|Taxed and NIable|0|0" & vbLf & "2|Taxed only|1|0" & vbLf & "3|NIable only|2|1" & vbLf & "4|Neither|3|1",
                      Data("SELECT AdjustmentNo, Description, Category, Type FROM CompanyPayDeds ORDER BY AdjustmentNo"))
-        Assert.Equal(Stages.Concat({Stages.Last(), Stages.Last()}).Select(Function(s) s & "|True"), m_Stages)
+        Assert.Equal(Stages.Select(Function(s) s & "|True"), m_Stages)
     End Sub
 
     ' PAYE-Master's fixed pay codes 1, 2, 3, 4, 6, 7 and 8 give Earnie's auto-enrolment items 1, 6, 2, 7, 4, 3 and 5 with
@@ -247,6 +246,89 @@ Public Class ComplexTypesRunTests
             AddHandler conversion.TypeStageComplete, Sub(sender, e)
                                                          If TypeOf sender Is ComplexTypes Then m_Stages.Add(e.StageDescription & "|" & e.ConversionResult.ToString())
                                                      End Sub
+            conversion.ConversionInitliase()
+            conversion.Convert()
+            conversion.CleanUp()
+        Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    ' A company of a run is judged on its own stages: after one converted in full, a company whose PAYE-Master file has no
+    ' EPS table (its simple stage stops there) gets no complex stage and is taken out of Earnie's register again.
+    <Fact>
+    Public Sub ACompanyIsJudgedOnItsOwnStagesNotThePreviousCompanys()
+        Dim secondFiles() As String = {Path.Combine(T.AppPath, "0006DATA.MDB"), Path.Combine(T.AppPath, "0006LOG.MDB")}
+        Array.ForEach(secondFiles, AddressOf File.Delete)
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        T.MakeCompany("102", "01.14", "1", "1", "1", "", "2025", "0", "0", "2025", "Charlie Ltd", "789", "EF67890")
+        T.Run("sqlite3", T.PMFile("102"), "DROP TABLE RTIAuditEPS")
+        T.ListCompanies("101", "Bravo", "102", "Charlie")
+        Dim business As New UISupport
+        Dim companies As DataTable = business.GetCompanyLocations()
+        companies.Rows(0)("Convert") = True
+        companies.Rows(1)("Convert") = True
+        business.UpdateSelectedCompanies(companies)
+
+        RunUnderEnGB()
+        Array.ForEach(secondFiles, AddressOf File.Delete)
+
+        Assert.Equal("4|5", T.Run("sqlite3", CentralFile, "SELECT group_concat(ID, '|') FROM Companies"))
+        Assert.Equal("0005|True", T.Run("sqlite3", T.MetaFile, "SELECT CompanyName, Details FROM ConversionStatus WHERE Status = 'Populate Employee Tables'"))
+    End Sub
+
+    ' A director's NIable pay for the period counts the periods from his own previous NI row, not another employee's.
+    <Fact>
+    Public Sub ADirectorsNIablePayCountsOnlyHisOwnPeriods()
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        AddEmployee("2", "Ben", "Price", "QQ222222B", "A", "M", "1500", "90.40", "2")
+        Detail("DETAILS", "1", "F", "S", "19900314", "20200120", "0", "120.00")
+        Detail("DETAILS", "2", "M", "S", "19950101", "20200120", "0", "120.00")
+        T.Run("sqlite3", T.PMFile("101"), "UPDATE EMP SET Director = 1")
+
+        ConvertCompany()
+
+        Assert.Equal("1|4000" & vbLf & "2|3000", Data("SELECT EmployeeNo, GrossNIableTP FROM EmployeePayments ORDER BY EmployeeNo"))
+    End Sub
+
+    ' Previous gross pay steps back from the last period paid into the previous tax year: before monthly period 1 comes
+    ' month 12, and four weeks before four-weekly period 2 is week 50.
+    <Theory>
+    <InlineData("M", "2024102:2024101,2024101:2023112,2023112:2023111")>
+    <InlineData("4", "2024002:2023050,2023050:2023046,2023046:2023042")>
+    Public Sub PreviousGrossPayStepsBackIntoThePreviousTaxYear(ByVal frequency As String, ByVal expected As String)
+        T.MakeCompany("101", "01.14", "1", "1", "1", "", "2025", "0", "2025", "2025", "Bravo Services Ltd", "456", "CD12345")
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", frequency, "1000", "50.00", "2")
+
+        ConvertCompany()
+
+        Assert.Equal(expected, Data("SELECT group_concat(PeriodNo || ':' || LastPaid) FROM (SELECT * FROM SSPGross LIMIT 3)"))
+    End Sub
+
+    ' Each employee's row is his own: one paid by a method not listed gets none, and one whose details cannot all be read
+    ' (a blank marital status) keeps what the first half wrote; neither takes the previous employee's.
+    <Fact>
+    Public Sub AnEmployeeTakesNoDetailsFromThePreviousEmployee()
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        AddEmployee("2", "Ben", "Price", "QQ222222B", "A", "M", "1500", "90.40", "2")
+        AddEmployee("3", "Cara", "Lewis", "QQ333333C", "A", "M", "1800", "150.40", "2")
+        Detail("DETAILS", "1", "F", "", "19900314", "20200120", "0", "0")
+        Detail("DETAILS", "2", "M", "S", "19950101", "20240408", "0", "0")
+        Detail("EMPBANK", "3", "40-11-22", "87654321", "C LEWIS", "HSBC", "Leeds")
+        T.Run("sqlite3", T.PMFile("101"), "UPDATE EMP SET PayMeth = '' WHERE EmpNo = 2")
+
+        ConvertCompany()
+
+        Assert.Equal("1|||" & vbLf & "2||S|1995-01-01" & vbLf & "3|2|S|",
+                     Data("SELECT EmployeeNo, CurrentPayMethod, MaritalStatus, date(DOB) FROM Employees ORDER BY EmployeeNo"))
+        Assert.Contains("Write Employee Table Complex Types|False", m_Stages)
+    End Sub
+
+    Private Sub RunUnderEnGB()
+        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
+        Try
+            Dim conversion As New Processing
             conversion.ConversionInitliase()
             conversion.Convert()
             conversion.CleanUp()
