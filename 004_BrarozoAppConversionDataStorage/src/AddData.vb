@@ -45,7 +45,7 @@ Public Class AddData
                 .Append(" ) VALUES ( ")
 
             Catch ex As Exception
-                ExceptionLogger.LogException(ex)
+                Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.AddData: CreateSQL()")
             End Try
 
             'Process all the variant data types
@@ -59,8 +59,10 @@ Public Class AddData
                             strArg = "?"
                         Case GetType(DBNull).ToString
                             strArg = "NULL"
+                        Case GetType(Decimal).ToString, GetType(Double).ToString, GetType(Single).ToString
+                            strArg = Convert.ToString(DataSQL.DataEntityValues.Item(i), Globalization.CultureInfo.InvariantCulture)
                         Case GetType(DateTime).ToString
-                            If strArg = "01/01/0001 00:00:00" Then
+                            If CDate(DataSQL.DataEntityValues.Item(i)) = Date.MinValue Then
                                 strArg = "NULL"
                             Else
                                 strArg = """" & FormatDateTime(CDate(strArg), DateFormat.GeneralDate) & """"
@@ -68,7 +70,7 @@ Public Class AddData
                     End Select
                     .Append(strArg & ", ")
                 Catch ex As Exception
-                    ExceptionLogger.LogException(ex)
+                    Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.AddData: CreateSQL()")
                 End Try
             Next i
 

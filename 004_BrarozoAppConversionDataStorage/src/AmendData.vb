@@ -43,7 +43,7 @@ Public Class AmendData
                     .Append("[" & DataSQL.DataHolder.Item(i).ToString & "], ")
                 Next
             Catch ex As Exception
-                ExceptionLogger.LogException(ex)
+                Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.AmendData: CreateSQL()")
             End Try
             .Remove(SQL.Length - 2, 2)
             .Append(" SET ")
@@ -60,8 +60,10 @@ Public Class AmendData
                             strArg = "?"
                         Case GetType(DBNull).ToString
                             strArg = "NULL"
+                        Case GetType(Decimal).ToString, GetType(Double).ToString, GetType(Single).ToString
+                            strArg = Convert.ToString(DataSQL.DataEntityValues.Item(i), Globalization.CultureInfo.InvariantCulture)
                         Case GetType(DateTime).ToString
-                            If strArg = "01/01/0001 00:00:00" Then
+                            If CDate(DataSQL.DataEntityValues.Item(i)) = Date.MinValue Then
                                 strArg = "NULL"
                             Else
                                 strArg = """" & FormatDateTime(CDate(strArg), DateFormat.GeneralDate) & """"
@@ -69,7 +71,7 @@ Public Class AmendData
                     End Select
                     .Append(strArg & ", ")
                 Catch ex As Exception
-                    ExceptionLogger.LogException(ex)
+                    Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.AmendData: CreateSQL()")
                 End Try
 
             Next i

@@ -92,9 +92,8 @@ Public Class GetData
             'Remove the last two digits (ending with ", ") 
             sqlBuilder.Remove(SQL.Length - 2, 2)
         Catch ex As Exception
-            ' Errors here are only logged and not rethrown, so ProcessData carries on with
-            ' whatever text was built.
-            ExceptionLogger.LogException(ex)
+            ' Errors here are rethrown, so an unfinished statement is never run.
+            Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.GetData: CreateSQL()")
         End Try
         ' Setting the local to Nothing drops only this variable's reference and does not empty the
         ' builder.
@@ -123,9 +122,9 @@ Public Class GetData
             'Put result into the ResultSet dataSet
             Me.DataSQL.ResultSet = dataHolder
         Catch ex As OleDb.OleDbException
-            ' Unlike CreateSQL, this method does not swallow failures. Both catches rethrow them
-            ' as a ConversionException that carries the connection string, the connection state
-            ' and the command text.
+            ' Unlike CreateSQL's column loop, this method does not swallow failures. Both catches
+            ' rethrow them as a ConversionException that carries the connection string, the
+            ' connection state and the command text.
             Throw New ConversionException(ex.ToString, ex, sqlCommand.Connection.ConnectionString, sqlCommand.Connection.State.ToString, sqlCommand.CommandText, "Brarozo.App.Conversion.DataStorage.GetData: ExecuteSQL()")
         Catch ex As Exception
             Throw New ConversionException(ex.ToString, ex, sqlCommand.Connection.ConnectionString, sqlCommand.Connection.State.ToString, sqlCommand.CommandText, "Brarozo.App.Conversion.DataStorage.GetData: ExecuteSQL()")
@@ -153,10 +152,10 @@ Public Class GetData
                     'Sets up the defaults here, IsDBNull changed from 
                     '   Length <= 0 Or col.ToString = "NULL"
                     'to defaulting Empty strings to "" or (Zero) 0 depending on fieldtype.
-                    If IsDBNull(col) Then
+                    If IsDBNull(row.Item(col2)) Then
                         ' The replacement value is picked from the column's declared type: 0 for
-                        ' Decimal, Int16, Int32 and DateTime, and "" for String. Columns of any
-                        ' other type are left unchanged.
+                        ' Decimal, Int16 and Int32, "" for String and Date.MinValue for DateTime.
+                        ' Columns of any other type are left unchanged.
                         If col.DataType Is GetType(Decimal) Then
                             row.Item(col2) = 0
                         ElseIf col.DataType Is GetType(Int16) Then
@@ -166,9 +165,8 @@ Public Class GetData
                         ElseIf col.DataType Is GetType(String) Then
                             row.Item(col2) = ""
                         ElseIf col.DataType Is GetType(System.DateTime) Then
-                            'Left so time can be countered for, so long
-                            'as 30/12/1899 is seen a zero (effecitvely).
-                            row.Item(col2) = 0
+                            'The empty date, which AddData and AmendData write back as NULL.
+                            row.Item(col2) = Date.MinValue
                         End If
                     End If
                 Next col2

@@ -36,22 +36,15 @@ Public Class RemoveData
     ''' <remarks>Be aware that the statement will affect one or many records depending
     ''' on the WHERE statement used.  That's the open door I'm afraid.</remarks>
     Friend Overrides Sub CreateSQL()
-        Dim intCounter As Integer
-
         ' Only the first DataHolder entry is used as the target table, and it is bracketed as in
-        ' GetData, e.g. "Orders" gives "DELETE FROM [Orders] ".
+        ' GetData, e.g. "Orders" gives "DELETE FROM [Orders] ". A DELETE removes whole rows, so
+        ' no column names follow it.
         Dim sqlBuilder As System.Text.StringBuilder = SQL
 
         'Append the start of the SQL statement
         sqlBuilder.Append("DELETE FROM ")
         'Append the table name
         sqlBuilder.Append("[" & Me.DataSQL.DataHolder(0).ToString & "] ")
-        'Cycle through the column names creating the column entities here
-        For intCounter = 0 To Me.DataSQL.DataEntities.Count - 1
-            ' Each DataEntities name is appended in brackets with a trailing ", ", e.g. "Id" gives
-            ' "[Id], ".
-            sqlBuilder.Append("[" & Me.DataSQL.DataEntities(intCounter).ToString & "], ")
-        Next
         ' Setting the local to Nothing drops only this variable's reference, not the text that was
         ' built.
         sqlBuilder = Nothing
