@@ -270,6 +270,8 @@ Public MustInherit Class ActionBase
                         ExceptionLogger.LogException(ex)
                     End Try
 
+                Else
+                    sqlDSConnection = ConnectionCache.GetConnection(DataSourceType)
                 End If
             Else
                 sqlDSConnection = ConnectionCache.GetConnection(DataSourceType)
@@ -278,7 +280,7 @@ Public MustInherit Class ActionBase
             sqlCommand = New OleDbCommand(SQL.ToString, sqlDSConnection.DSConnection)
 
         Catch ex As Exception
-            ExceptionLogger.LogException(ex)
+            Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.ActionBase: SetupOLEDB()")
         End Try
 
     End Sub
@@ -311,7 +313,7 @@ Public MustInherit Class ActionBase
                                          " AND " _
                                          )
                         Catch ex As Exception
-                            ExceptionLogger.LogException(ex)
+                            Throw
                         End Try
                     Next
 
@@ -321,7 +323,7 @@ Public MustInherit Class ActionBase
             End With
 
         Catch ex As Exception
-            ExceptionLogger.LogException(ex)
+            Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.ActionBase: CreateSQLWhere()")
         End Try
 
     End Sub
@@ -340,20 +342,21 @@ Public MustInherit Class ActionBase
                 If .DataSortedBy.Count > 0 Then
 
                     SQL.Append(" ORDER BY ")
-                    For i As Integer = 0 To 0
+                    For i As Integer = 0 To .DataSortedBy.Count - 1
                         Try
                             Dim strArg As String = .DataSortedBy.Item(i).ToString
 
                             If strArg.IndexOf(" ASC") > 0 Or strArg.IndexOf(" DESC") > 0 Then
-                                SQL.Append(.DataSortedBy.Item(i).ToString & "")
+                                SQL.Append(.DataSortedBy.Item(i).ToString & ", ")
                             Else
-                                SQL.Append(.DataSortedBy.Item(i).ToString & "")
+                                SQL.Append(.DataSortedBy.Item(i).ToString & ", ")
                             End If
 
                         Catch ex As Exception
                             ExceptionLogger.LogException(ex)
                         End Try
                     Next
+                    SQL.Remove(SQL.Length - 2, 2)
 
                 End If
 
