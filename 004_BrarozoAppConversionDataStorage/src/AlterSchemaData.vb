@@ -39,7 +39,7 @@ Public Class AlterSchemaData
                 .Remove(SQL.Length - 2, 2)
                 .Append(" ( ")
             Catch ex As Exception
-                ExceptionLogger.LogException(ex)
+                Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.AlterSchemaData: CreateSQL()")
             End Try
 
             Try
@@ -51,7 +51,7 @@ Public Class AlterSchemaData
                 .Remove(SQL.Length - 2, 2)
                 .Append(" ) ")
             Catch ex As Exception
-                ExceptionLogger.LogException(ex)
+                Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.AlterSchemaData: CreateSQL()")
             End Try
 
         End With
@@ -72,7 +72,7 @@ Public Class AlterSchemaData
             m_RecordsAffected = sqlCommand.ExecuteNonQuery
 
         Catch ex As Exception
-            ExceptionLogger.LogException(ex)
+            Throw New ConversionException(ex.ToString, ex, sqlCommand.Connection.ConnectionString, sqlCommand.Connection.State.ToString, sqlCommand.CommandText, "Brarozo.App.Conversion.DataStorage.AlterSchemaData: ExecuteSQL()")
         End Try
 
     End Sub

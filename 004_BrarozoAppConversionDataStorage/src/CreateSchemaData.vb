@@ -50,7 +50,7 @@ Public Class CreateSchemaData
             ' Drops the final ", " after the last table name.
             sqlBuilder.Remove(SQL.Length - 2, 2)
         Catch ex As Exception
-            ExceptionLogger.LogException(ex)
+            Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.CreateSchemaData: CreateSQL()")
         End Try
 
         sqlBuilder.Append(" ( ")
@@ -63,15 +63,15 @@ Public Class CreateSchemaData
             sqlBuilder.Remove(SQL.Length - 2, 2)
             sqlBuilder.Append(" ) ")
         Catch ex As Exception
-            ExceptionLogger.LogException(ex)
+            Throw New ConversionException(ex.ToString, ex, "", "", SQL.ToString, "Brarozo.App.Conversion.DataStorage.CreateSchemaData: CreateSQL()")
         End Try
 
     End Sub
 
 
     ''' <summary>
-    ''' Runs whatever text sqlCommand already holds. On failure the error is logged, and
-    ''' m_RecordsAffected keeps its earlier value.
+    ''' Runs whatever text sqlCommand already holds. On failure a ConversionException is thrown,
+    ''' and m_RecordsAffected keeps its earlier value.
     ''' </summary>
     Friend Overrides Sub ExecuteSQL()
 
@@ -82,7 +82,7 @@ Public Class CreateSchemaData
 
             m_RecordsAffected = sqlCommand.ExecuteNonQuery()
         Catch ex As Exception
-            ExceptionLogger.LogException(ex)
+            Throw New ConversionException(ex.ToString, ex, sqlCommand.Connection.ConnectionString, sqlCommand.Connection.State.ToString, sqlCommand.CommandText, "Brarozo.App.Conversion.DataStorage.CreateSchemaData: ExecuteSQL()")
         End Try
 
     End Sub

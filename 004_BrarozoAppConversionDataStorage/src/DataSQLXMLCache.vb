@@ -79,7 +79,7 @@ Public Class DataSQLXMLCache
                 datatorageDocument = New XPathDocument(configReader)
             End Using
         Catch ex As Exception
-            ExceptionLogger.LogException(ex)
+            Throw New ConversionException(ex.ToString, ex, "", "", "", "Brarozo.App.Conversion.DataStorage.DataSQLXMLCache: StoreXMLCache()")
         End Try
 
         datatorageNavigator = datatorageDocument.CreateNavigator

@@ -24,8 +24,8 @@ Public Class IOServices
     ''' which can be cleaned up later.</summary>
     ''' <param name="databaseFilePath"></param>
     Public Function CreateDatabase(ByVal databaseFilePath As String) As Boolean
-        ' The result is True whenever both templates exist, even if the copy was skipped or
-        ' failed. If a template is missing, the method throws instead of returning False.
+        ' The result is True when both templates exist and the copy was done or skipped, and False
+        ' when it failed. If a template is missing, the method throws instead of returning False.
         CreateDatabase = False
         Dim strMdbDataBlankFile As String = "XDATA_BLK.MDB"
         Dim strMdbLogBlankFile As String = "XLOG_BLK.MDB"
@@ -50,9 +50,10 @@ Public Class IOServices
                     'If not then copy in the files
                     File.Copy(strMdbDataBlankFileFullPath, strDataFilePath)
                     ' If the first copy succeeds and this one fails, DATA.MDB is left without a
-                    ' LOG.MDB, and the error is only logged.
+                    ' LOG.MDB, the error is logged and the result is False.
                     File.Copy(strMdbLogBlankFileFullPath, strLogFilePath)
                 End If
+                CreateDatabase = True
             Catch ioEx As IOException
                 'Exception provides information ..nothing more I can do really.
                 'Unauthorised, not found, already exists, disk full etc.
@@ -60,7 +61,6 @@ Public Class IOServices
             Catch ex As Exception
                 ExceptionLogger.LogException(ex)
             End Try
-            CreateDatabase = True
         Else
             Throw New ConversionException("Files cannot be found, so not created")
         End If
@@ -102,8 +102,7 @@ Public Class IOServices
     Public Function InitialiseErrorsLog() As Boolean
         Dim strFullFilePath As String
 
-        ' The result becomes True only when an old log existed, even if deleting it failed. On a
-        ' first run it stays False, although the file is still created below.
+        ' The result becomes True only when the empty log has been created below.
         InitialiseErrorsLog = False
 
         strFullFilePath = m_appPath & "\" & "conversion_errors.xml"
@@ -127,12 +126,12 @@ Public Class IOServices
             Catch ex As Exception
                 ExceptionLogger.LogException(ex)
             End Try
-            InitialiseErrorsLog = True
         End If
         Try
             ' File.Create makes an empty file, or truncates one left behind by a failed delete.
             ' Close releases the handle so that the log can be opened again later.
             File.Create(strFullFilePath).Close()
+            InitialiseErrorsLog = True
         Catch fileNotFound As FileNotFoundException
             'Exception provides information ..nothing more I can do really.
             'Unauthorised, not found, already exists, disk full etc.
