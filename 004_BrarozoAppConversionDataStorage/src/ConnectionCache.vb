@@ -54,7 +54,8 @@ Public Class ConnectionCache
 
     ''' <summary>
     ''' Builds both tables, then reads the mapping table through its own connection. Any failure is
-    ''' logged, not thrown, and whatever was added so far stays in place.
+    ''' logged, not thrown, and whatever was added so far stays in place; the mapping connection is
+    ''' closed either way.
     ''' </summary>
     Private Shared Sub Initialise()
         Try
@@ -71,14 +72,14 @@ Public Class ConnectionCache
             m_MappingConnection.OpenConnection()
 
             PopulateCacheWithMapings()
-
-            ' Closing disposes the OleDbConnection; the mapping entry stays in the table and
-            ' reopens when its DSConnection is next read.
-            m_MappingConnection.CloseConnection()
         Catch caEx As ConversionException
             ExceptionLogger.LogException(caEx)
         Catch ex As Exception
             ExceptionLogger.LogException(ex)
+        Finally
+            ' Closing disposes the OleDbConnection; the mapping entry stays in the table and
+            ' reopens when its DSConnection is next read.
+            If m_MappingConnection IsNot Nothing Then m_MappingConnection.CloseConnection()
         End Try
     End Sub
 
@@ -179,6 +180,9 @@ Public Class ConnectionCache
             End Try
 
         Loop
+
+        readerObject.Close()
+        objComm.Dispose()
 
     End Sub
 
@@ -281,7 +285,8 @@ Public Class ConnectionCache
                     ' the Catch and leaves the whole list in place.
                     m_IPPErrorFiles.Clear()
                 End If
-                m_Connections = Nothing
+                ' The connections are released and the cache set up again on the next request.
+                RemoveAll()
             End If
         Catch ex As Exception
             ExceptionLogger.LogException(ex)
