@@ -68,11 +68,11 @@ Partial Public Class ComplexTypes
                                 ' The key is the EmpID plus the Type, e.g. 1-1  (EmpID 1, Type 1)
                                 If attachmentRow.Item("Type").ToString = "1" Then 'S/Loan deduction method
                                     ' The existence check and the summing below both read
-                                    ' AttachmentsTable under this suffixed key.
-                                    If Not Me.AttachmentsTable.ContainsKey(attachmentRow("EmpID").ToString + "-1") Then
+                                    ' StudentLoanTable under this suffixed key.
+                                    If Not Me.StudentLoanTable.ContainsKey(attachmentRow("EmpID").ToString + "-1") Then
                                         Me.StudentLoanTable.Add(attachmentRow("EmpID").ToString + "-1", attachmentRow)
                                     Else
-                                        Dim workingRow As DataRow = CType(Me.AttachmentsTable(attachmentRow("EmpID").ToString + "-1"), DataRow)
+                                        Dim workingRow As DataRow = CType(Me.StudentLoanTable(attachmentRow("EmpID").ToString + "-1"), DataRow)
                                         ' The stored DataRow is a row of m_AttachmentsTable, so
                                         ' the amounts are summed in place. For example, stored
                                         ' values of 100 and 40 become 140. A DBNull amount fails
@@ -82,20 +82,21 @@ Partial Public Class ComplexTypes
                                     End If
                                 End If
                                 If attachmentRow.Item("Type").ToString = "12" Then 'PiA
-                                    If Not Me.AttachmentsTable.ContainsKey(attachmentRow("EmpID").ToString + "-12") Then
+                                    If Not Me.StudentLoanTable.ContainsKey(attachmentRow("EmpID").ToString + "-12") Then
                                         Me.StudentLoanTable.Add(attachmentRow("EmpID").ToString + "-12", attachmentRow)
                                     Else
-                                        Dim workingRow As DataRow = CType(Me.AttachmentsTable(attachmentRow("EmpID").ToString + "-12"), DataRow)
+                                        Dim workingRow As DataRow = CType(Me.StudentLoanTable(attachmentRow("EmpID").ToString + "-12"), DataRow)
                                         workingRow.Item("AmtDedYTD") = CType(attachmentRow("AmtDedYTD"), Decimal) + CType(workingRow.Item("AmtDedYTD"), Decimal)
                                         workingRow.Item("RefundAmountTD") = CType(attachmentRow("RefundAmountTD"), Decimal) + CType(workingRow.Item("RefundAmountTD"), Decimal)
                                     End If
                                 End If
-                                ' Type 1 rows are indexed a second time under the bare EmpID. The
-                                ' first row for an employee is stored, and each later one adds
-                                ' only AmtDedYTD into it; RefundAmountTD is left as it was.
+                                ' Type 1 rows are indexed a second time under the bare EmpID. A
+                                ' copy of the first row for an employee is stored, as the row itself
+                                ' is summed under the "-1" key above, and each later one adds only
+                                ' AmtDedYTD into it; RefundAmountTD is left as it was.
                                 If attachmentRow.Item("Type").ToString = "1" Then 'S/Loan deduction method and PiA in test data
                                     If Not Me.AttachmentsTable.ContainsKey(attachmentRow("EmpID").ToString) Then
-                                        Me.AttachmentsTable.Add(attachmentRow("EmpID").ToString, attachmentRow)
+                                        Me.AttachmentsTable.Add(attachmentRow("EmpID").ToString, m_AttachmentsTable.Clone.LoadDataRow(attachmentRow.ItemArray, True))
                                     Else
                                         ' PiA in test data only
                                         Dim workingRow As DataRow = CType(Me.AttachmentsTable(attachmentRow("EmpID").ToString), DataRow)

@@ -228,6 +228,20 @@ Public Class ComplexTypesRunTests
         Assert.Contains("Write Company Complex Types|True", m_Stages)
     End Sub
 
+    ' Two student loan attachments of one employee are one loan with both deductions to date.
+    <Fact>
+    Public Sub TwoStudentLoanAttachmentsOfAnEmployeeAreSummed()
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        Detail("DETAILS", "1", "F", "S", "19900314", "20200120", "0", "120.00")
+        Detail("ATTACH", "1", "1", "0", "", "20240406", "0", "0", "0", "100", "0", "0", "2")
+        Detail("ATTACH", "1", "1", "0", "", "20240406", "0", "0", "0", "40", "0", "0", "2")
+
+        ConvertCompany()
+
+        Assert.Contains("Write Attachments|True", m_Stages)
+        Assert.Equal("140|140|0", Data("SELECT StudentLoanYTD, SLYearToDate, PGLYearToDate FROM EmployeePayments"))
+    End Sub
+
     Private Shared Sub Detail(ByVal ParamArray values() As String)
         PM("add-detail.sh", values)
     End Sub
