@@ -5,6 +5,7 @@ Partial Public Class ComplexTypes
 
     Private Function WriteStatutoryPaymentsTables() As Boolean
         Dim Result As Boolean = True
+        Dim AllCounted As Boolean = True
         Dim outputPMPeriods As New DataTable
         Dim outputPMAbsences As New DataTable
         Dim paymentInfo As New DataTable
@@ -135,11 +136,12 @@ Partial Public Class ComplexTypes
                     Else
                         SMPAveragePay = CDec(row.Item("AverageWeeklyGrossPay"))
                     End If
-                    ' Result is overwritten for every absence, so after the loop it reflects only
-                    ' the last FindSPNoWeeks call. weeksToMatch receives the number of unpaid
-                    ' periods.
-                    Result = FindSPNoWeeks(paymentInfo, CInt(row.Item("ID")), NoHighPaid, NoLowPaid, weeksToMatch, HighValue)
-                    If Result AndAlso weeksToMatch > 0 Then
+                    ' An absence whose payments cannot be counted is skipped and clears
+                    ' AllCounted, so the others are still saved and the method returns False.
+                    ' weeksToMatch receives the number of unpaid periods.
+                    If Not FindSPNoWeeks(paymentInfo, CInt(row.Item("ID")), NoHighPaid, NoLowPaid, weeksToMatch, HighValue) Then
+                        AllCounted = False
+                    ElseIf weeksToMatch > 0 Then
                         'At this stage we need to work out what is left and only charge that
                         EmployeeID = row.Item("EmployeeID").ToString
                         ' Find returns Nothing for an unknown ID, so the next line throws. The
@@ -243,7 +245,7 @@ Partial Public Class ComplexTypes
             Result = False
         End Try
 
-        Return Result
+        Return Result AndAlso AllCounted
     End Function
 
     ''' <summary>
@@ -293,8 +295,8 @@ Partial Public Class ComplexTypes
     End Function
 
     ''' <summary>
-    ''' The first call creates the list, records that code and returns False. Every later call only
-    ''' looks the code up and adds nothing.
+    ''' The first call creates the list. A code not yet in the list is recorded and gives False; a
+    ''' code recorded before gives True.
     ''' </summary>
     Private Function PayCodeExists(ByVal payCode As Integer) As Boolean
 
@@ -307,6 +309,7 @@ Partial Public Class ComplexTypes
             If m_PayCodes.ContainsKey(payCode) Then
                 Return True
             Else
+                m_PayCodes.Add(payCode, payCode)
                 Return False
             End If
         Catch ex As Exception

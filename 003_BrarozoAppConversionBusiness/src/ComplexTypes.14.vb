@@ -17,6 +17,8 @@ Partial Public Class ComplexTypes
   Private Function WritePayDedsTables() As Boolean
 
     Dim blnReturnStatus As Boolean = True
+    ' Keeps a section's failure that the next read's result would otherwise replace.
+    Dim blnEarlierStatus As Boolean = True
 
     Dim strDescription As String
 
@@ -118,10 +120,9 @@ Partial Public Class ComplexTypes
     tmpAttachments = New DataTable()
     tmpPENs = New DataTable()
 
-    ' Both arrays get indexes 0 to 99. A pay code number above 99 used as an index throws, and
-    ' the surrounding Try logs it as a failure.
-    ReDim decCodeRates(99)
-    ReDim booValue(99)
+    ' Both arrays get indexes 0 to 999, one for each pay code number.
+    ReDim decCodeRates(999)
+    ReDim booValue(999)
 
     Try
       ' Every LoadDataRow call below fills these columns by position, so this order fixes which
@@ -261,6 +262,7 @@ Partial Public Class ComplexTypes
                                    , False, False, False, False, False, False, False, False, 0, False, 0 _
                                    , cadj.SubClassification, intAdjustmentAddedCount, False, False, 0.0}, True)
     Next
+    blnEarlierStatus = blnReturnStatus
     ' The three reads are chained: each runs only when the one before it succeeded, and the
     ' block below checks the result of the last one attempted.
     blnReturnStatus = GetPMEntities("GetEmployeeRates", Nothing)
@@ -340,7 +342,6 @@ Partial Public Class ComplexTypes
 
         blnReturnStatus = GetPMEntities("GetEmployeeVAR", Nothing)
         If blnReturnStatus = True Then
-          m_PayCodes = Nothing
           m_EmployVAR = m_DALService.OutputData.DataTable.Copy
 
           Dim decVarValue As Decimal
@@ -366,12 +367,15 @@ Partial Public Class ComplexTypes
             drowEmployee = m_EmployeeIDs.Rows.Find(strEmpID.Trim())
             intEmployeeNo = Val(drowEmployee("EmployeeNo").ToString)
             blnValue = False
+            ' Repeated codes are looked for within each employee's own slots.
+            m_PayCodes = Nothing
             For i As Short = 1 To 15
 
               intRateNo = dRe("PayCod" & Format(i, "00"))
 
               ' Codes 10 and below are skipped, as are codes for which PayCodeExists returns
-              ' True. Only the rest become hours rates or standard deductions.
+              ' True, those already in an earlier slot of this employee. Only the rest become
+              ' hours rates or standard deductions.
               If intRateNo > 10 Then
                 If Not PayCodeExists(intRateNo) Then
 
@@ -524,6 +528,7 @@ Partial Public Class ComplexTypes
         decAmtOriginal = 0
 
         'Get priority order information before pension info. so that indicator can be applied.
+        blnEarlierStatus = blnEarlierStatus And blnReturnStatus
         blnReturnStatus = GetPMEntities("GetAttachments", Nothing)
         If blnReturnStatus = True Then
           Try
@@ -558,6 +563,8 @@ Partial Public Class ComplexTypes
                   ' month and 7 to 8 the day. A non-numeric value throws and ends this section
                   ' through its Try.
                   datIssueDate = DateSerial(Mid(drowEmp("StartDate").ToString, 1, 4), Mid(drowEmp("StartDate").ToString, 5, 2), Mid(drowEmp("StartDate").ToString, 7, 2))
+                Else
+                  datIssueDate = #12:00:00 AM#
                 End If
 
                 ' Both flags are reset for each row, so only types 2 and 10 set CSA or CSA60PEP.
@@ -585,14 +592,14 @@ Partial Public Class ComplexTypes
                     blnPercentOfBasicHours = False
                     blnCSA60PEP = True
                   ' Start dates are compared as text, which orders correctly because the values
-                  ' are equal-length yyyyMMdd strings. A date before "20070101" ends with code
-                  ' "09", and a later date or a blank one ends with "15".
+                  ' are equal-length yyyyMMdd strings. A date before "19981001" ends with code
+                  ' "08", a later one before "20070101" with "09", and a later date or a blank
+                  ' one with "15".
                   Case 3, 4 ' Debt repayment Any ref. number length & CCCS/Debt Agency Contrib. Code
                     strStartDate = drowEmp("StartDate").ToString 'Get start date because only three options available after DataStart v3.5
                     If strStartDate < "19981001" Then
                       strCodeType = "08" '  Exclusive LGFC(Local Government Finance Charge aka Poll/Community Charge)
-                    End If
-                    If strStartDate < "20070101" Then
+                    ElseIf strStartDate < "20070101" Then
                       strCodeType = "09" ' Community Charge DSCourt Order Code. council_tax applies from 1 April 1993
                     End If
                     If strStartDate > "20070100" Or strStartDate = "" Then
@@ -747,6 +754,7 @@ Partial Public Class ComplexTypes
         ' "#" plus a 13-character key.
         intParameters = 14
 
+        blnEarlierStatus = blnEarlierStatus And blnReturnStatus
         blnReturnStatus = GetPMEntities("GetEmployeePEN", Nothing)
         If blnReturnStatus = True Then
           Try
@@ -1128,11 +1136,11 @@ Partial Public Class ComplexTypes
                      CDec(drow("AUTOERContrib")) <> 0 Or CDec(drow("AUTOERYTD")) <> 0 Then
 
                   ' The calculation basis comes from the fund's pension type: 7, 8 and 9 give
-                  ' "09", and 1, 2, 3 and 6 give "10".
+                  ' "09", and any other, such as 1, 2, 3 and 6, gives "10".
                   Select Case GetSafeInt(drow("PFCOContPensionType")) 'DataStart pension types are Final Salary, Money Purchase, Seperate Assets, Directors, Non-Qualifing, Seperate Assets DC Final Salary, Seperate Assets DC Money Purchase.
                     Case 7, 8, 9 ' SA
                       strCalcBasis = "09"
-                    Case 1, 2, 3, 6 ' FS, MP, Directors, NonQualifing
+                    Case Else ' FS, MP, Directors, NonQualifing (1, 2, 3, 6) and any other type
                       strCalcBasis = "10"
                   End Select
                   If GetSafeBoolean(drow("PFCOSpecialTax")) Then
@@ -1140,8 +1148,10 @@ Partial Public Class ComplexTypes
                   Else
                     strSubtractTax = "0"
                   End If
-                  ' Same 13-character layout, ending in "A", and found again with intParameters.
-                  strCCCSLoanNo = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & "A"
+                  ' Same 13-character layout, ending in "A", or in "N" for an employee with NI
+                  ' savings, whose codes are followed by the saving code, and found again with
+                  ' intParameters.
+                  strCCCSLoanNo = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & IIf(blnEmpNISavings, "N", "A")
                   intAdjNo = InStr(strCompPayThing, "#" & strCCCSLoanNo)
                   If intAdjNo = 0 Then
                     'Pension Ees
@@ -1158,11 +1168,11 @@ Partial Public Class ComplexTypes
                     ' The auto Ees code carries ContEEContrib as DefaultValue and intSeq as
                     ' ReportGroup. The Ers code is Type 1, unlike other employer codes, and
                     ' carries ContERContrib and intSeq + 1.
-                    tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " " & strAUTOName & " Ees", CType(strCodeType, Int32), 1, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, intSeq, strSubtractTax = "1", True, intFundNo, decContEEContrib, 0, 0}, True)
+                    tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " " & strAUTOName & " Ees", CType(strCodeType, Int32), 1, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnContEEPercent, blnContEEPercent, blnContEEPercent, blnContEEPercent, blnContEEPercent, blnContEEPercent, intSeq, strSubtractTax = "1", True, intFundNo, decContEEContrib, 0, 0}, True)
                     strCompPayThing = strCompPayThing & "#" & strCCCSLoanNo & Format(intCount, "000")
                     intAdjNo = intCount
                     intCount = intCount + 1
-                    tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " " & strAUTOName & " Ers", 4, 1, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, (intSeq + 1), False, True, intFundNo, decContERContrib, 0, 0}, True)
+                    tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " " & strAUTOName & " Ers", 4, 1, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnContERPercent, blnContERPercent, blnContERPercent, blnContERPercent, blnContERPercent, blnContERPercent, (intSeq + 1), False, True, intFundNo, decContERContrib, 0, 0}, True)
 
                     ' With NI savings a third code follows at intAdjNo + 2. It is Category 4,
                     ' Type 1 and basis 2, has every percentage flag True, takes
@@ -1403,9 +1413,9 @@ Partial Public Class ComplexTypes
       ExceptionLogger.LogException(ex)
     End Try
 
-    ' No read follows the write passes, so a False set by any write row is what the caller
-    ' receives.
-    WritePayDedsTables = blnReturnStatus
+    ' No read follows the write passes, so a False set by any write row, or kept from an earlier
+    ' section, is what the caller receives.
+    WritePayDedsTables = blnReturnStatus And blnEarlierStatus
 
   End Function
 

@@ -112,14 +112,13 @@ Partial Public Class ComplexTypes
     End Function
 
     ''' <summary>
-    ''' Doubles every single and double quote so a value can sit inside a quoted SQL literal; O'Neil
-    ''' becomes O''Neil.
+    ''' Returns the text as it is: the data layer hands text values to the SQL as parameters, not
+    ''' inside quoted literals, so no quote is doubled; O'Neil stays O'Neil.
     ''' </summary>
     Private Function SafeSQL(ByVal OriginalSQL As String) As String
         Dim pattern As String
 
-        pattern = Replace(OriginalSQL, "'", "''")
-        pattern = Replace(pattern, """", """""")
+        pattern = OriginalSQL
 
         Return pattern
     End Function

@@ -242,6 +242,62 @@ Public Class ComplexTypesRunTests
         Assert.Equal("140|140|0", Data("SELECT StudentLoanYTD, SLYearToDate, PGLYearToDate FROM EmployeePayments"))
     End Sub
 
+    ' Each employee's standing pay codes give his hours rates once each, whichever codes another employee has, up to
+    ' code 999; a description keeps its apostrophe.
+    <Fact>
+    Public Sub EachEmployeesStandingPayCodesGiveHisRatesOnce()
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        AddEmployee("2", "Ben", "Price", "QQ222222B", "A", "W", "430", "26.00", "3")
+        Detail("PAY", "11", "Overtime", "A", "1", "1", "1", "0", "1.5")
+        Detail("PAY", "12", "Saturday's", "A", "1", "1", "1", "0", "2")
+        Detail("PAY", "120", "Call out", "A", "1", "1", "1", "0", "3")
+        Detail("VAR", "1", "11", "1", "0", "2", "12", "1", "0", "3", "12", "1", "0", "3")
+        Detail("VAR", "2", "11", "1", "0", "4", "120", "1", "0", "5")
+
+        ConvertCompany()
+
+        Assert.Contains("Create Payment / Deductions Complex Types|True", m_Stages)
+        Assert.Equal("1|2|2" & vbLf & "1|3|3" & vbLf & "2|2|4" & vbLf & "2|4|5",
+                     Data("SELECT EmployeeNo, RateNo, Hours FROM EmployeeRates WHERE RateNo > 1 ORDER BY EmployeeNo, RateNo"))
+        Assert.Equal("Overtime|Saturday's|Call out", Data("SELECT group_concat(Description, '|') FROM CompanyPayDeds"))
+        Assert.Contains("Saturday's", Data("SELECT Narrative FROM CompanyRateFactorNarratives"))
+    End Sub
+
+    ' Auto-enrolment codes: their percentage flags from the scheme's own contributions, the basis of a fund of any
+    ' pension type, and an employee's NI saving on a code of its own next to his scheme's.
+    <Fact>
+    Public Sub AutoEnrolmentCodesFollowTheSchemeAndItsNISaving()
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        AddEmployee("2", "Ben", "Price", "QQ222222B", "A", "M", "2000", "190.40", "2")
+        Detail("FUND", "1", "Group plan", "0", "GPP1", "u1", "", "0", "4", "", "", "")
+        Detail("AUTOPEN", "1", "1", "N", "5", "3", "148.00", "88.80")
+        Detail("AUTOPEN", "2", "1", "N", "5", "3", "148.00", "88.80")
+        T.Run("sqlite3", T.PMFile("101"), "UPDATE PEN SET ContERPercent = 0 WHERE EmpID = 1; UPDATE PEN SET ContEEPercent = 0, " &
+              "EmpNISavings = 1, EmpNISavingPercent = 1.5, AutoNISavingYTD = 12 WHERE EmpID = 2")
+
+        ConvertCompany()
+
+        Assert.Contains("Create Payment / Deductions Complex Types|True", m_Stages)
+        Assert.Equal("1|Group plan Auto Normal Ees|10|1|1" & vbLf & "2|Group plan Auto Normal Ers|10|0|0" & vbLf &
+                     "3|Group plan Auto Normal Ees|10|0|0" & vbLf & "4|Group plan Auto Normal Ers|10|1|1" & vbLf &
+                     "5|Group plan Auto Normal Ers Saving|2|1|1",
+                     Data("SELECT AdjustmentNo, Description, CalculationBasis, PercentOfBasicHours, PercentOfHoliday FROM CompanyPayDeds ORDER BY AdjustmentNo"))
+        Assert.Equal("1|1|5|-148" & vbLf & "1|2|3|-88.8" & vbLf & "2|3|5|-148" & vbLf & "2|4|3|-88.8" & vbLf & "2|5|1.5|12",
+                     Data("SELECT EmployeeNo, AdjustmentNo, Standard, ValueTodate FROM EmployeeStandardPayDeds ORDER BY EmployeeNo, AdjustmentNo"))
+    End Sub
+
+    ' An attachment that cannot be converted, here one left for an employee who is no longer on file, fails the pay
+    ' and deductions stage, whatever is read after it.
+    <Fact>
+    Public Sub AnAttachmentThatCannotBeConvertedFailsThePayAndDeductionsStage()
+        AddEmployee("1", "Ann", "Jones", "QQ111111A", "A", "M", "2000", "190.40", "2")
+        Detail("ATTACH", "9", "5", "0", "EA1", "20240406", "900", "50", "800", "100", "0", "0", "0")
+
+        ConvertCompany()
+
+        Assert.Contains("Create Payment / Deductions Complex Types|False", m_Stages)
+    End Sub
+
     Private Shared Sub Detail(ByVal ParamArray values() As String)
         PM("add-detail.sh", values)
     End Sub
