@@ -92,9 +92,10 @@ Partial Public Class ComplexTypes
                                     ' grouping path uses the keys "1" to "12". The two kinds of
                                     ' row share a bucket only when Prd renders as one of those
                                     ' exact strings; for example, a monthly Prd of 7 becomes "7"
-                                    ' and joins periods 25 to 28. A key that isn't an integer from
-                                    ' 0 to 12 makes the copy into the ArrayLists throw further
-                                    ' down.
+                                    ' and joins periods 25 to 28. A Prd that isn't an integer
+                                    ' throws when it would be stored, dropping the row as on the
+                                    ' grouping path; an integer outside 0 to 12 makes the copy
+                                    ' into the ArrayLists throw further down.
                                     If CompCompTable.ContainsKey(dr("Prd").ToString) Then
 
                                         ' Every column follows the same read-add-write pattern:
@@ -147,7 +148,7 @@ Partial Public Class ComplexTypes
                                         ' of its values. Its eight amounts become the starting
                                         ' totals, and later rows for the same key are added into
                                         ' it.
-                                        CompCompTable.Add(dr("Prd").ToString, dr)
+                                        CompCompTable.Add(CType(dr("Prd"), Integer).ToString, dr)
                                     End If
                                 Else
                                     ' Every non-"M" row is grouped by four consecutive period
@@ -824,9 +825,9 @@ Partial Public Class ComplexTypes
                     ' Copies each bucket's eight final values to the list slot numbered by its
                     ' key, for example key "12" to index 12. The first assignment converts the key
                     ' explicitly, and the rest pass the string and rely on Visual Basic's implicit
-                    ' conversion to the Integer index. A key outside 0 to 12, or one that isn't
-                    ' numeric, throws here. This is outside the per-row Try, so the outer catch
-                    ' logs it, status becomes False, and nothing is written.
+                    ' conversion to the Integer index. A key outside 0 to 12 throws here. This
+                    ' is outside the per-row Try, so the outer catch logs it, status becomes
+                    ' False, and nothing is written.
                     For Each amntEntry In CompCompTable
                         SMPTotalArr(CType(amntEntry.Key, Integer)) = CType(amntEntry.Value, DataRow)("SMPTP")
                         SMPRTotalArr(amntEntry.Key.ToString) = CType(amntEntry.Value, DataRow)("SMPRecTP")

@@ -326,7 +326,7 @@ Partial Public Class ComplexTypes
 
                 ' This default is written as MaxApprenticeshipLevy whenever the allowance lookup
                 ' fails or returns no rows.
-                Dim dApprenticeshipLevy As Decimal = 1234
+                Dim dApprenticeshipLevy As Decimal = 0
 
                 If blnOK Then
                     With m_DALService
@@ -530,7 +530,7 @@ Partial Public Class ComplexTypes
 
             ' Must run before the row is built, because it resets and refills m_PayBill,
             ' m_AppLevyAllow and m_AppLevyPaid, which the row reads.
-            GetAppLevyValues()
+            blnOK = GetAppLevyValues()
 
             With dt
                 .Columns.Add("TaxYear", GetType(Integer))

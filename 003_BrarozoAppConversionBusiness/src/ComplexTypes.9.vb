@@ -31,8 +31,10 @@ Partial Public Class ComplexTypes
         Dim nestTable As DataTable
         Dim nestRows As DataRow
         ' Starts True and is set False by any logged row error. The fetch result is also
-        ' assigned straight to it in each pass.
+        ' assigned straight to it in each pass, so the groups pass's result is kept in
+        ' groupsSuccess before the sources fetch.
         Dim success As Boolean = True
+        Dim groupsSuccess As Boolean
 
         'Nest Groups
         Try
@@ -150,6 +152,7 @@ Partial Public Class ComplexTypes
 
             ' Same fetch-and-reshape pattern as the groups pass, this time using the sources
             ' query.
+            groupsSuccess = success
             success = GetPMEntities("GetNestSources", Nothing)
 
             If success = True Then
@@ -212,7 +215,7 @@ Partial Public Class ComplexTypes
             Return success
         End Try
 
-        Return success
+        Return success And groupsSuccess
 
     End Function
 
@@ -667,6 +670,9 @@ Partial Public Class ComplexTypes
             ExceptionLogger.LogException(ex)
             success = False
             Return success
+        Finally
+            ' The legacy connection is closed here too when building the rows failed.
+            If sqlCommand.Connection IsNot Nothing Then closePMConnection(sqlCommand.Connection)
         End Try
 
         Return success

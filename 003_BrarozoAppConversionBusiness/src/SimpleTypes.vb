@@ -2361,10 +2361,9 @@ Public Class SimpleTypes
                 CommandIPP.Parameters.AddWithValue("TotalEmployersNI", DataUtilities.GetSafeDecimal(0))
                 CommandIPP.Parameters.AddWithValue("TotalEmployeesNI", DataUtilities.GetSafeDecimal(0))
                 CommandIPP.Parameters.AddWithValue("TotalStudentLoan", DataUtilities.GetSafeDecimal(0))
-                ' The header period is the tax year base with no period part: taxYear 2016 builds
-                ' the text "2015000" for GetSafeLong. It uses the year from STAT, not the row's
-                ' own TaxYear.
-                CommandIPP.Parameters.AddWithValue("Period", DataUtilities.GetSafeLong((taxYear - 1).ToString("0000") & "000"))
+                ' The header period is the tax year base with no period part: the row's TaxYear
+                ' 2016 builds the text "2015000" for GetSafeLong.
+                CommandIPP.Parameters.AddWithValue("Period", DataUtilities.GetSafeLong((DataUtilities.GetSafeInt(.Item("TaxYear")) - 1).ToString("0000") & "000"))
                 CommandIPP.Parameters.AddWithValue("IsFinal", False)
                 CommandIPP.Parameters.AddWithValue("EmployeeCode", DataUtilities.GetSafeString(.Item("EmpId")))
                 ' Forename and surname are joined with a single space, so a missing forename

@@ -124,6 +124,7 @@ Public Class UISupport
             If ColumnsCount > 0 Then
                 For Each row As DataRow In dt.Rows
                     Dim companyid As String = Nothing
+                    companyexists = False
                     row.AcceptChanges()
                     row.BeginEdit()
                     Try
