@@ -297,33 +297,6 @@ Public Class ComplexTypesRunTests
         Assert.Contains("Create Payment / Deductions Complex Types|False", m_Stages)
     End Sub
 
-    Private Shared Sub Detail(ByVal ParamArray values() As String)
-        PM("add-detail.sh", values)
-    End Sub
-
-    Private Shared Function LoggedErrors() As Integer
-        Return If(Utilities.FileSize(LogPath) = 0, 0, XElement.Load(LogPath).Elements("Errors").Count())
-    End Function
-
-    ''' <summary>Company 101 listed, ticked and converted as in ConversionRunTests, under en-GB.</summary>
-    Private Sub ConvertCompany()
-        SelectCompany()
-
-        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
-        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
-        Try
-            Dim conversion As New Processing
-            AddHandler conversion.TypeStageComplete, Sub(sender, e)
-                                                         If TypeOf sender Is ComplexTypes Then m_Stages.Add(e.StageDescription & "|" & e.ConversionResult.ToString())
-                                                     End Sub
-            conversion.ConversionInitliase()
-            conversion.Convert()
-            conversion.CleanUp()
-        Finally
-            Thread.CurrentThread.CurrentCulture = culture
-        End Try
-    End Sub
-
     ' A company of a run is judged on its own stages: after one converted in full, a company whose PAYE-Master file has no
     ' EPS table (its simple stage stops there) gets no complex stage and is taken out of Earnie's register again.
     <Fact>
@@ -394,11 +367,29 @@ Public Class ComplexTypesRunTests
         Assert.Contains("Write Employee Table Complex Types|False", m_Stages)
     End Sub
 
+    Private Shared Sub Detail(ByVal ParamArray values() As String)
+        PM("add-detail.sh", values)
+    End Sub
+
+    Private Shared Function LoggedErrors() As Integer
+        Return If(Utilities.FileSize(LogPath) = 0, 0, XElement.Load(LogPath).Elements("Errors").Count())
+    End Function
+
+    ''' <summary>Company 101 listed, ticked and converted as in ConversionRunTests, under en-GB.</summary>
+    Private Sub ConvertCompany()
+        SelectCompany()
+        RunUnderEnGB()
+    End Sub
+
+    ''' <summary>The selected companies converted as the progress window starts it, under en-GB.</summary>
     Private Sub RunUnderEnGB()
         Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
         Try
             Dim conversion As New Processing
+            AddHandler conversion.TypeStageComplete, Sub(sender, e)
+                                                         If TypeOf sender Is ComplexTypes Then m_Stages.Add(e.StageDescription & "|" & e.ConversionResult.ToString())
+                                                     End Sub
             conversion.ConversionInitliase()
             conversion.Convert()
             conversion.CleanUp()
