@@ -116,11 +116,7 @@ Partial Public Class ComplexTypes
     ''' inside quoted literals, so no quote is doubled; O'Neil stays O'Neil.
     ''' </summary>
     Private Function SafeSQL(ByVal OriginalSQL As String) As String
-        Dim pattern As String
-
-        pattern = OriginalSQL
-
-        Return pattern
+        Return OriginalSQL
     End Function
 
     Private Function GetEmployeeNo(ByVal EmployeeCode As String) As Integer
