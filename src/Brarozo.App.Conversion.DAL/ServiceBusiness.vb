@@ -315,11 +315,11 @@ Public Class ServiceBusiness
         CreateIPPDatabases = False
         Dim locIOServices As New IOServices
         Try
-            ' The company folder is Location plus the number padded to four digits, so Location
+            ' The company files' name prefix is Location plus the number padded to four digits, so Location
             ' "D" and company 12 give "D\0012". Any exception is logged and the function returns
             ' False.
-            Dim locDirectory As String = Location & "\" & NextCompanyNo.ToString("0000")
-            CreateIPPDatabases = locIOServices.CreateDatabase(locDirectory)
+            Dim locFilePrefix As String = Location & "\" & NextCompanyNo.ToString("0000")
+            CreateIPPDatabases = locIOServices.CreateDatabase(locFilePrefix)
         Catch ex As Exception
             ExceptionLogger.LogException(ex)
         Finally
@@ -333,10 +333,10 @@ Public Class ServiceBusiness
     Public Function DeleteIPPDatabase(ByVal NextCompanyNo As Integer, ByRef Location As String) As Boolean
         DeleteIPPDatabase = False
         Try
-            ' Uses the same four-digit folder naming as CreateIPPDatabases. Exceptions are logged
+            ' Uses the same four-digit file naming as CreateIPPDatabases. Exceptions are logged
             ' and the result stays False.
-            Dim locDirectory As String = Location & "\" & NextCompanyNo.ToString("0000")
-            DeleteIPPDatabase = ConnectionCache.AddIPPErrorFiles(locDirectory)
+            Dim locFilePrefix As String = Location & "\" & NextCompanyNo.ToString("0000")
+            DeleteIPPDatabase = ConnectionCache.AddIPPErrorFiles(locFilePrefix)
         Catch ex As Exception
             ExceptionLogger.LogException(ex)
         End Try
