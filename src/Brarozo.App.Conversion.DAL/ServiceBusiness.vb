@@ -154,7 +154,7 @@ Public Class ServiceBusiness
                                 m_OutputData.DataCollection = New Hashtable
                                 Dim i As Integer
                                 For i = 0 To .Columns.Count - 1
-                                    m_OutputData.DataCollection.Add(CObj(.Columns(i).ToString), CObj(.Rows(0).Item(i).ToString))
+                                    m_OutputData.DataCollection.Add(.Columns(i).ToString, .Rows(0).Item(i).ToString)
                                 Next
                             End With
                         Else
@@ -307,7 +307,6 @@ Public Class ServiceBusiness
     End Sub
 
     Public Function CheckPMCompanyExist(ByVal PMCompany As String) As Boolean
-        Dim locIOServices As New IOServices
         Return Utilities.CheckFileExists(PMCompany)
     End Function
 
