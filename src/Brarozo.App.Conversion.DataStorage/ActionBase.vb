@@ -377,7 +377,7 @@ Public MustInherit Class ActionBase
 
             Dim ApplicationLocation As String = GetAppPath()
 
-            Select Case dataSourceType.ToString.ToUpper
+            Select Case dataSourceType.ToUpper
                 Case "PM"
                     ReMapConnectionString = _
                         Replace(connectionString, "PMxxx.DTA", "PM" & m_Company & ".DTA")

@@ -61,8 +61,6 @@ Public Class AlterSchemaData
     '##ModelId=40A9D70D0181
     Friend Overrides Sub ExecuteSQL()
 
-        Dim strTemp As String = SQL.ToString
-
         Try
 
             'assign the command type to text - as we no longer support pegasus stored procedures

@@ -85,8 +85,6 @@ Public Class AmendData
     '##ModelId=3DEC670E01FA
     Friend Overrides Sub ExecuteSQL()
 
-        Dim strTemp As String = SQL.ToString
-
         'has to be one of the messiest bits of code living
 
         Try

@@ -75,8 +75,6 @@ Public Class CreateSchemaData
     ''' </summary>
     Friend Overrides Sub ExecuteSQL()
 
-        Dim strCreateSQL As String = SQL.ToString
-
         Try
             sqlCommand.CommandType = CommandType.Text
 

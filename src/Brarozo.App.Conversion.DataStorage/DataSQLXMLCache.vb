@@ -156,7 +156,7 @@ Public Class DataSQLXMLCache
                         ByVal currentDataRequirement As String)
 
         Try
-            Select Case nodeName.ToString
+            Select Case nodeName
                 Case "ServiceTypeDescription"
                     m_DataSQLInstance.ServiceTypeDescription = nodeValue
                 Case "DataSourceType"
