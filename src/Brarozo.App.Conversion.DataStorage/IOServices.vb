@@ -29,8 +29,9 @@ Public Class IOServices
         CreateDatabase = False
         Dim strMdbDataBlankFile As String = "XDATA_BLK.MDB"
         Dim strMdbLogBlankFile As String = "XLOG_BLK.MDB"
-        ' Paths are joined by plain concatenation, so both the DataLocation setting and
-        ' databaseFilePath must end in a separator, e.g. "C:\Conv\" gives "C:\Conv\DATA.MDB".
+        ' Paths are joined by plain concatenation, so the DataLocation setting must end in a
+        ' separator, and databaseFilePath is the start of the file names, e.g. "C:\Conv\0012" gives
+        ' "C:\Conv\0012DATA.MDB".
         Dim strMdbDataBlankFileFullPath As String = Utilities.GetConfigInfo("DataLocation") & strMdbDataBlankFile
         Dim strMdbLogBlankFileFullPath As String = Utilities.GetConfigInfo("DataLocation") & strMdbLogBlankFile
         Dim strDataFilePath As String = databaseFilePath & "DATA.MDB"
