@@ -50,7 +50,7 @@ Public Class CompanySelection
     ''' Progress marker exposed through State: Initialised and Loaded during Load, then
     ''' Cancelled, Closing or Started when the form ends.
     ''' </summary>
-    Private m_State As Integer = ConversionState64.Null
+    Private m_State As Integer = ConversionState.Null
     ''' <summary>
     ''' Set once the apply-to-all question has been asked, so it is shown at most once per form
     ''' instance.
@@ -108,7 +108,7 @@ Public Class CompanySelection
         ' Close raises Closing, which sets State to Closing and calls CleanUp again; since the
         ' state is then no longer Cancelled, the nested call does not call Close a second
         ' time.
-        If Me.State = ConversionState64.Cancelled Then
+        If Me.State = ConversionState.Cancelled Then
             Me.Close()
         End If
 
@@ -570,7 +570,7 @@ Public Class CompanySelection
 
     Private Sub CancelConversion_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelConversion.Click
         ' Setting Cancelled first makes CleanUp close the form before disposing it.
-        Me.m_State = ConversionState64.Cancelled
+        Me.m_State = ConversionState.Cancelled
         Me.CleanUp()
     End Sub
 
@@ -604,7 +604,7 @@ Public Class CompanySelection
         Catch ex As Exception
             ExceptionLogger.LogException(ex)
             MessageBox.Show("A critical Error has occurred and the conversion can not proceed - please refer to conversion_errors.xml.", "PAYE-Master Companies Conversion", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Me.m_State = ConversionState64.Cancelled
+            Me.m_State = ConversionState.Cancelled
             Me.CleanUp()
             Exit Sub
         End Try
@@ -640,7 +640,7 @@ Public Class CompanySelection
             Me.CleanUp()
 
             ' Set after CleanUp, so Started is the last state recorded.
-            m_State = ConversionState64.Started
+            m_State = ConversionState.Started
         End If
     End Sub
 
@@ -655,7 +655,7 @@ Public Class CompanySelection
     ''' </summary>
     Private Sub CompanySelection_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Me.Label4.Text = "Version " & Application.ProductVersion
-        m_State = ConversionState64.Initialised
+        m_State = ConversionState.Initialised
         Me.m_ConversionBusiness = New UISupport
         Me.m_CompanyData = m_ConversionBusiness.GetCompanyLocations
         Dim totalPMCompanies As Short = 0
@@ -682,7 +682,7 @@ Public Class CompanySelection
             End If
         End With
 
-        Me.m_State = ConversionState64.Loaded
+        Me.m_State = ConversionState.Loaded
 
         Me.Refresh()
         ' Processes pending messages so the repaint happens before Loaded handlers run.
@@ -723,7 +723,7 @@ Public Class CompanySelection
     Private Sub CompanySelection_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         ' Setting Closing before CleanUp stops CleanUp from calling Close again while the form
         ' is already closing.
-        Me.m_State = ConversionState64.Closing
+        Me.m_State = ConversionState.Closing
 
         Me.CleanUp()
     End Sub

@@ -2,7 +2,7 @@
 ''' The stages of the company selection and progress forms. Main waits while a form's state is
 ''' below 3 and goes on only at 3, so Started is 3 and the closing outcomes lie above it.
 ''' </summary>
-Public Enum ConversionState64
+Public Enum ConversionState
     Null = 0
     Initialised = 1
     Loaded = 2
