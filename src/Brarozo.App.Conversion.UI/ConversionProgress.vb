@@ -21,7 +21,7 @@ Public Class ConversionProgress
     Private m_ConversionBusinessProcess As Business.Processing
     Private m_Stages As Hashtable
     Private m_Completed As Boolean = False
-    Private m_State As Integer = 0
+    Private m_State As Integer = ConversionState.Null
 
     Public Event Loaded(ByVal sender As Object, ByVal e As EventArgs)
 
@@ -76,7 +76,7 @@ Public Class ConversionProgress
     ''' </summary>
     Public Sub Convert()
         m_Stages = m_ConversionBusinessProcess.Convert()
-        m_State = 3
+        m_State = ConversionState.Started
     End Sub
 
 #End Region
@@ -84,12 +84,12 @@ Public Class ConversionProgress
 #Region " Window event "
 
     Private Sub ConversionProgress_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        m_State = 1
+        m_State = ConversionState.Initialised
         Initialise()
         Me.Focus()
         Me.BringToFront()
         Me.CenterToScreen()
-        m_State = 2
+        m_State = ConversionState.Loaded
         Me.Refresh()
         ' DoEvents lets the centred, refreshed window paint before any Loaded handler runs.
         Application.DoEvents()

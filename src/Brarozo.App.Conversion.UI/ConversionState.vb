@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The stages of the company selection and progress forms. Main waits while a form's state is
-''' below 3 and goes on only at 3, so Started is 3 and the closing outcomes lie above it.
+''' below Started and goes on only at Started, so the closing outcomes lie above it.
 ''' </summary>
 Public Enum ConversionState
     Null = 0

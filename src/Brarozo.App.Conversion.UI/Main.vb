@@ -133,7 +133,7 @@ Module Main
             companySelectionForm.Show()
 
             'Loop awaiting end/change of state from conversion form
-            Do While companySelectionForm.State < 3
+            Do While companySelectionForm.State < ConversionState.Started
                 Application.DoEvents()
 
             Loop
@@ -144,9 +144,9 @@ Module Main
             companySelectionForm.Dispose()
             companySelectionForm = Nothing
 
-            ' The progress stage and the summary stage use the same literal threshold of 3 as
+            ' The progress stage and the summary stage use the same threshold, Started, as
             ' company selection.
-            If (intResult = 3) Then
+            If (intResult = ConversionState.Started) Then
 
                 conversionProgressForm = New ConversionProgress            'Ok to convert or Exit
 
@@ -161,7 +161,7 @@ Module Main
                     conversionProgressForm.Show()
 
                     'Loop awaiting end/change of state from conversion form
-                    Do While conversionProgressForm.State < 3
+                    Do While conversionProgressForm.State < ConversionState.Started
                         Application.DoEvents()
 
                     Loop
@@ -172,7 +172,7 @@ Module Main
                     conversionProgressForm.Dispose()
                     conversionProgressForm = Nothing
 
-                    If (intResult = 3) = True Then
+                    If (intResult = ConversionState.Started) = True Then
 
                         'Display summary screen
                         objConversionStatus = New ConversionStatus
