@@ -391,8 +391,8 @@ Public Class CompanySelection
     ''' moves the current row back to m_lastRow.
     ''' </summary>
     Private Sub RollbackInvalidEntry()
-        CompanySelectionGrid.Item(m_lastRow, 6) = False
-        CompanySelectionGrid.EndEdit(m_GridTableStyle.GridColumnStyles(6), m_lastRow, False)
+        CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Convert) = False
+        CompanySelectionGrid.EndEdit(m_GridTableStyle.GridColumnStyles(CompanySelectionColumns.Convert), m_lastRow, False)
         CompanySelectionGrid.CurrentRowIndex = m_lastRow 'Rollback next accepted row.
     End Sub
 
@@ -408,40 +408,40 @@ Public Class CompanySelection
             ' Matches a cell whose text equals DBNull's text, as on a padding row; Exit
             ' Function then returns the default False, so callers treat the row as not
             ' convertible.
-            If Convert.ToString(CompanySelectionGrid.Item(m_lastRow, 2)) = DBNull.Value.ToString Then
+            If Convert.ToString(CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.CompanyExists)) = DBNull.Value.ToString Then
                 'Grid is still being initialised.
                 Exit Function
-            ElseIf Not CBool(CompanySelectionGrid.Item(m_lastRow, 2)) Then 'Has to be true.
+            ElseIf Not CBool(CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.CompanyExists)) Then 'Has to be true.
                 'Company Location is not valid - Conversion Not Possible.
                 RollbackInvalidEntry()
                 result = False
-                CompanySelectionGrid.Item(m_lastRow, 6) = False
+                CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Convert) = False
                 If showDetails Then
-                    MessageBox.Show("Company's location can not be found - " + CompanySelectionGrid.Item(m_lastRow, 0).ToString + " cannot be converted.", "Invalid PAYE-Master Company", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                    MessageBox.Show("Company's location can not be found - " + CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.CompanyName).ToString + " cannot be converted.", "Invalid PAYE-Master Company", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 End If
-            ElseIf Convert.ToString(CompanySelectionGrid.Item(m_lastRow, 3)) < PM_VERSION Then
+            ElseIf Convert.ToString(CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Version)) < PM_VERSION Then
                 RollbackInvalidEntry()
                 result = False
-                CompanySelectionGrid.Item(m_lastRow, 6) = False
+                CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Convert) = False
                 If showDetails Then
-                    MessageBox.Show("The Company data version " & CompanySelectionGrid.Item(m_lastRow, 3).ToString & " is not compatible with this conversion tool. " & Environment.NewLine & Environment.NewLine & "Version 01.14 is required." & Environment.NewLine & Environment.NewLine & "If the company version is lower upgrade the company's data file." & Environment.NewLine & "If the company version is higher an up to date conversion tool is required.", "Invalid PAYE-Master Company", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                    MessageBox.Show("The Company data version " & CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Version).ToString & " is not compatible with this conversion tool. " & Environment.NewLine & Environment.NewLine & "Version 01.14 is required." & Environment.NewLine & Environment.NewLine & "If the company version is lower upgrade the company's data file." & Environment.NewLine & "If the company version is higher an up to date conversion tool is required.", "Invalid PAYE-Master Company", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 End If
-            ElseIf Not CBool(CompanySelectionGrid.Item(m_lastRow, 4)) Then 'Has to be true.
+            ElseIf Not CBool(CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Finalised)) Then 'Has to be true.
                 'Company is not finalised - Conversion Not Possible.
                 RollbackInvalidEntry()
                 result = False
-                CompanySelectionGrid.Item(m_lastRow, 6) = False
+                CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Convert) = False
                 ' Column 1 is empty on padding rows, so no message is shown for them.
-                If CompanySelectionGrid.Item(m_lastRow, 1).ToString.Length > 0 And showDetails Then
-                    MessageBox.Show("Company has not been finalised - " + CompanySelectionGrid.Item(m_lastRow, 0).ToString + " cannot be converted.", "Invalid PAYE-Master Company", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                If CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.PMDataLocation).ToString.Length > 0 And showDetails Then
+                    MessageBox.Show("Company has not been finalised - " + CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.CompanyName).ToString + " cannot be converted.", "Invalid PAYE-Master Company", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 End If
-            ElseIf Convert.ToString(CompanySelectionGrid.Item(m_lastRow, 9)) <> "" Then 'Has to be empty
+            ElseIf Convert.ToString(CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.CeasedTradingDate)) <> "" Then 'Has to be empty
                 'Company has ceased trading - Conversion Not Possible.
                 RollbackInvalidEntry()
                 result = False
-                CompanySelectionGrid.Item(m_lastRow, 6) = False
-                If CompanySelectionGrid.Item(m_lastRow, 1).ToString.Length > 0 And showDetails Then
-                    MessageBox.Show("Company has ceased trading - " + CompanySelectionGrid.Item(m_lastRow, 0).ToString + " cannot be converted.", "Invalid PAYE-Master Company", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Convert) = False
+                If CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.PMDataLocation).ToString.Length > 0 And showDetails Then
+                    MessageBox.Show("Company has ceased trading - " + CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.CompanyName).ToString + " cannot be converted.", "Invalid PAYE-Master Company", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 End If
             End If
 
@@ -449,8 +449,8 @@ Public Class CompanySelection
                 ' Only an unticked row is asked about, so unticking needs no answer. The tick is
                 ' cleared before asking; a No answer also rolls the row back and fails it, while
                 ' Yes leaves result True.
-                If Not DataUtilities.GetSafeBoolean(CompanySelectionGrid.Item(m_lastRow, 8)) And Not DataUtilities.GetSafeBoolean(CompanySelectionGrid.Item(m_lastRow, 6)) Then
-                    CompanySelectionGrid.Item(m_lastRow, 6) = False
+                If Not DataUtilities.GetSafeBoolean(CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.AllInSameTaxYear)) And Not DataUtilities.GetSafeBoolean(CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Convert)) Then
+                    CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.Convert) = False
                     If showDetails Then
                         If MessageBox.Show("All pay frequencies are not in the same tax year - this may cause issues if you have active employees on pay frequencies in different tax years." & Environment.NewLine & Environment.NewLine & "Do you want to continue?", "PAYE-Master in Multiple Tax Years", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResult.No Then
                             RollbackInvalidEntry()
@@ -501,38 +501,38 @@ Public Class CompanySelection
         With CompanySelectionGrid
             ' Highlights the whole row only when column 0 has text, so padding rows are not
             ' selected.
-            If Not Convert.ToString(.Item(.CurrentCell.RowNumber, 0)) = "" Then
+            If Not Convert.ToString(.Item(.CurrentCell.RowNumber, CompanySelectionColumns.CompanyName)) = "" Then
                 .Select(.CurrentCell.RowNumber)
             End If
             m_lastRow = .CurrentCell.RowNumber
             m_lastCol = .CurrentCell.ColumnNumber
             Select Case m_lastCol
-                Case 6
+                Case CompanySelectionColumns.Convert
                     ' Only a valid row may change. Example: with Label3 at 0003, ticking a row
                     ' sets it True and shows 0002, unticking shows 0003 again, and at 0000 a
                     ' tick is refused with a warning.
                     If ValidateCompany(True) Then
-                        If DirectCast(.Item(m_lastRow, 6), Boolean) Then
+                        If DirectCast(.Item(m_lastRow, CompanySelectionColumns.Convert), Boolean) Then
                             'Reset the convert click to false
-                            .Item(m_lastRow, 6) = False
+                            .Item(m_lastRow, CompanySelectionColumns.Convert) = False
                             Label3.Text = (CType(Label3.Text, Integer) + 1).ToString("0000")
                         ElseIf CType(Label3.Text, Integer) > 0 Then
-                            .Item(m_lastRow, 6) = True
+                            .Item(m_lastRow, CompanySelectionColumns.Convert) = True
                             Label3.Text = (CType(Label3.Text, Integer) - 1).ToString("0000")
                         Else
-                            .Item(m_lastRow, 6) = False
+                            .Item(m_lastRow, CompanySelectionColumns.Convert) = False
                             MessageBox.Show("You do not have enough Earnie Licences to choose this Company for conversion.", "PAYE-Master Companies Conversion", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         End If
                     Else
                         ' Invalid rows always end unticked.
-                        .Item(m_lastRow, 6) = False
+                        .Item(m_lastRow, CompanySelectionColumns.Convert) = False
                     End If
                     ' Commits the edited cell so the value reaches the DataView.
-                    .EndEdit(m_GridTableStyle.GridColumnStyles(6), m_lastRow, False)
-                Case 5
+                    .EndEdit(m_GridTableStyle.GridColumnStyles(CompanySelectionColumns.Convert), m_lastRow, False)
+                Case CompanySelectionColumns.IPPDataLocation
                     ' Single clicks on column 5 do nothing.
                     If isDoubleClick Then
-                        If CompanySelectionGrid.Item(m_lastRow, 1).ToString.Length > 0 Then
+                        If CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.PMDataLocation).ToString.Length > 0 Then
 
                             Dim openFolder As String = OpenFileDiaglog()
                             ' The question is asked only the first time a non-empty folder is
@@ -544,16 +544,16 @@ Public Class CompanySelection
                             End If
                             If dlgr = DialogResult.No Then
                                 If openFolder.Trim.Length > 0 Then
-                                    .Item(m_lastRow, 5) = openFolder
-                                    .EndEdit(m_GridTableStyle.GridColumnStyles(5), m_lastRow, False)
+                                    .Item(m_lastRow, CompanySelectionColumns.IPPDataLocation) = openFolder
+                                    .EndEdit(m_GridTableStyle.GridColumnStyles(CompanySelectionColumns.IPPDataLocation), m_lastRow, False)
                                 End If
                             Else
                                 ' Yes writes the folder into every row the bound table holds.
                                 Dim totalRecCount As Integer = DirectCast(Me.CompanySelectionGrid.DataSource, DataView).Table.Rows.Count
                                 For rowIdx As Integer = 0 To totalRecCount - 1
                                     .CurrentRowIndex = rowIdx
-                                    .Item(rowIdx, 5) = openFolder
-                                    .EndEdit(m_GridTableStyle.GridColumnStyles(6), rowIdx, False)
+                                    .Item(rowIdx, CompanySelectionColumns.IPPDataLocation) = openFolder
+                                    .EndEdit(m_GridTableStyle.GridColumnStyles(CompanySelectionColumns.Convert), rowIdx, False)
                                 Next
                             End If
                             .CurrentRowIndex = m_lastRow 'Rollback next accepted row.
@@ -564,7 +564,7 @@ Public Class CompanySelection
             ' Repaints and commits the convert column for m_lastRow on every path, including
             ' columns with no action.
             .Update()
-            .EndEdit(m_GridTableStyle.GridColumnStyles(6), m_lastRow, False)
+            .EndEdit(m_GridTableStyle.GridColumnStyles(CompanySelectionColumns.Convert), m_lastRow, False)
         End With
     End Sub
 
@@ -711,7 +711,7 @@ Public Class CompanySelection
         If msg.Msg = 256 OrElse msg.Msg = 260 Then 'WM_KEYDOWN, WM_SYSKEYDOWN
             Select Case keyData
                 Case Keys.Space, Keys.Return
-                    If Me.CompanySelectionGrid.CurrentCell.ColumnNumber = 6 Then
+                    If Me.CompanySelectionGrid.CurrentCell.ColumnNumber = CompanySelectionColumns.Convert Then
                         InputControl()
                         handled = True
                     End If
@@ -752,8 +752,8 @@ Public Class CompanySelection
                     ' leaves that row; the last row's edit is ended after the loop. The convert
                     ' column's own edit of the row is dropped, so a later EndEdit keeps the value.
                     .CurrentRowIndex = rowIdx
-                    .Item(rowIdx, 6) = convertStatus
-                    .EndEdit(m_GridTableStyle.GridColumnStyles(6), rowIdx, True)
+                    .Item(rowIdx, CompanySelectionColumns.Convert) = convertStatus
+                    .EndEdit(m_GridTableStyle.GridColumnStyles(CompanySelectionColumns.Convert), rowIdx, True)
                 End If
             Next
             Me.BindingContext(.DataSource).EndCurrentEdit()
