@@ -96,7 +96,7 @@ Public Class Login
         Dim lgiLogin As LoginResult
 
         'Validate login password.
-        lgiLogin = m_ConversionBusiness.VerifyLogin(TextBox1.Text.ToString())
+        lgiLogin = m_ConversionBusiness.VerifyLogin(TextBox1.Text)
 
         'Clear ReturnValue to ensure subsequent ShowDialog statements return the correct value.
         Me.DialogResult = System.Windows.Forms.DialogResult.None

@@ -290,7 +290,7 @@ Module Main
                 sdrLinkAppsRunning.Append(vbNewLine)
 
                 For Each strApp In colLinkAppsRunning
-                    sdrLinkAppsRunning.Append(strApp.ToString())
+                    sdrLinkAppsRunning.Append(strApp)
                     sdrLinkAppsRunning.Append(vbNewLine)
                 Next
 
