@@ -52,7 +52,6 @@ Public Class ConversionProgress
     End Sub
 
     Private Sub Initialise()
-        Dim initialised As Boolean = False
         m_ConversionBusinessProcess = New Business.Processing()
         ' CompletedStage and TypeStageComplete both go to CompletedStageUI, so each of them
         ' advances the bar by one step.
