@@ -214,15 +214,15 @@ Public Class ConversionStatus
     ''' error is logged and 0 is returned, which suppresses the warning.
     ''' </summary>
     Private Function CheckErrorLogSize() As Long
-        Dim Overflow As Long = 0
+        Dim logSize As Long = 0
 
         Try
-            Overflow = Utilities.FileSize(m_ErrorLogPath)
+            logSize = Utilities.FileSize(m_ErrorLogPath)
         Catch ex As Exception
             ExceptionLogger.LogException(ex)
         End Try
 
-        Return Overflow
+        Return logSize
 
     End Function
 
