@@ -244,7 +244,6 @@ Public Class SimpleTypes
     Public Function Validate() As Boolean Implements IFlow.Validate
 
         Dim flowItem As DictionaryEntry
-        Dim result As Boolean = False
         Dim validated As Boolean
         Dim currentRow As DataRow
         Dim inputRow As Object()
@@ -438,7 +437,6 @@ Public Class SimpleTypes
         Dim PermReader As OleDbDataReader
         Dim sbPerm1 As New StringBuilder
         Dim sbPerm2 As New StringBuilder
-        Dim permEnd As Decimal = 0D
         Dim NewYTD As Decimal = 0D
         Dim sweepPeriod As Integer
         Dim incPeriod As Short
@@ -1381,7 +1379,6 @@ Public Class SimpleTypes
     ''' </summary>
     Private Function UpdateDatabase(ByVal Company As String) As Boolean
         Dim lastTable As String = ""
-        Dim altSQL As New StringBuilder
         Dim fieldsList As New ArrayList
 
         With m_DALService
@@ -2401,8 +2398,6 @@ Public Class SimpleTypes
 
         Dim CommandPM As New OleDb.OleDbCommand
         Dim PMStatDataAdapter As New OleDb.OleDbDataAdapter
-
-        Dim SQLstring As New StringBuilder
         Dim yearEndW As Integer
 
         yearEndW = 0

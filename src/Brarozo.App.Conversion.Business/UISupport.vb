@@ -123,7 +123,6 @@ Public Class UISupport
 
             If ColumnsCount > 0 Then
                 For Each row As DataRow In dt.Rows
-                    Dim companyid As String = Nothing
                     companyexists = False
                     row.AcceptChanges()
                     row.BeginEdit()
@@ -306,8 +305,6 @@ Public Class UISupport
     End Function
 
     Public Sub UpdateSelectedCompanies(ByVal userChanges As DataTable)
-
-        Dim isDone As Boolean = False
 
         With m_DataConversionLayer
             .InputData.DataRequirement = "UpdateSelectedCompanies"
