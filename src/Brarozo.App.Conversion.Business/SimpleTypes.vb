@@ -879,7 +879,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
 
         Dim index As Integer = 0
-        Dim number0 As Integer
         Dim strName As String = ""
         Dim strFirstName As String = ""
         Dim strSurname As String = ""
@@ -1028,7 +1027,7 @@ Public Class SimpleTypes
                 'Create IPP records
                 CommandNew.Connection = OpenIPPConnection()
                 CommandNew.CommandText = SQLstring.ToString()
-                number0 = CommandNew.ExecuteNonQuery
+                CommandNew.ExecuteNonQuery()
                 ' result is never set back to False, so one successful row is enough for the stage
                 ' to pass. Success is judged by the absence of an exception, not by the row count.
                 result = True
@@ -1153,7 +1152,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
         'Add to the employees table
         Dim index As Integer = 0
-        Dim number0 As Integer
 
         For index = 0 To dtPMEmployees.Rows.Count - 1
             'Reset
@@ -1259,7 +1257,7 @@ Public Class SimpleTypes
                 CommandNew.Connection = OpenIPPConnection()
 
                 CommandNew.CommandText = SQLstring.ToString()
-                number0 = CommandNew.ExecuteNonQuery
+                CommandNew.ExecuteNonQuery()
                 result = True
             Catch ex As ConversionException
                 'Not available
@@ -1346,7 +1344,6 @@ Public Class SimpleTypes
     ''' </summary>
     Private Function CheckEMP3Table() As Boolean
 
-        Dim number0 As Integer
         Dim result As Boolean = True
         Dim CommandNew As New OleDb.OleDbCommand
         Dim sqlString As String
@@ -1357,7 +1354,7 @@ Public Class SimpleTypes
             'Add any missing EMP3 records
             CommandNew.Connection = OpenPMConnection()
             CommandNew.CommandText = sqlString.ToString()
-            number0 = CommandNew.ExecuteNonQuery
+            CommandNew.ExecuteNonQuery()
 
         Catch ex As Exception
             result = False
@@ -1542,7 +1539,6 @@ Public Class SimpleTypes
         Dim taxYear As New Integer
 
         Dim index As Integer
-        Dim number0 As Integer
 
         'Get the current tax year from STAT. We will use this value to grab only relevant records
         'so that we don't confuse the field, firstly in the main query and secondly when we add data back
@@ -1622,7 +1618,7 @@ Public Class SimpleTypes
 
             Try
                 CommandIPP.CommandText = SQLstring.ToString()
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
 
             Catch cex As ExceptionHandler.ConversionException
                 ExceptionLogger.LogException(cex)
@@ -1731,7 +1727,7 @@ Public Class SimpleTypes
 
             Try
                 'Create IPP records
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
 
             Catch cex As ExceptionHandler.ConversionException
                 ExceptionLogger.LogException(cex)
@@ -1794,7 +1790,6 @@ Public Class SimpleTypes
         Dim taxYear As New Integer
 
         Dim index As Integer
-        Dim number0 As Integer
 
         'Get the current tax year from STAT. We will use this value to grab only relevant records
         'so that we don't confuse the field, firstly in the main query and secondly when we add data back
@@ -1894,7 +1889,7 @@ Public Class SimpleTypes
 
             Try
                 CommandIPP.CommandText = SQLstring.ToString
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
             Catch cex As ExceptionHandler.ConversionException
                 result = False
                 ExceptionLogger.LogException(cex)
@@ -2083,7 +2078,7 @@ Public Class SimpleTypes
                 Try
                     'Create IPP records
                     CommandIPP.CommandText = SQLstring.ToString()
-                    number0 = CommandIPP.ExecuteNonQuery
+                    CommandIPP.ExecuteNonQuery()
                 Catch cex As ExceptionHandler.ConversionException
                     result = False
                     ExceptionLogger.LogException(cex)
@@ -2178,8 +2173,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
         Dim PMRtiEYUDataAdapter As New OleDb.OleDbDataAdapter
         Dim taxYear As New Integer
-
-        Dim number0 As Integer
 
         'Get the current tax year from STAT. We will use this value to grab only relevant records
         'so that we don't confuse the field, firstly in the main query and secondly when we add data back
@@ -2313,7 +2306,7 @@ Public Class SimpleTypes
 
             Try
                 'Create IPP records
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
             Catch cex As ExceptionHandler.ConversionException
                 ExceptionLogger.LogException(cex)
             Catch sqlEx As OleDbException
@@ -2372,7 +2365,7 @@ Public Class SimpleTypes
 
             Try
                 'Create IPP records
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
             Catch cex As ExceptionHandler.ConversionException
                 ExceptionLogger.LogException(cex)
             Catch sqlEx As OleDbException
