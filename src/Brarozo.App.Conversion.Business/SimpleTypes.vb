@@ -492,7 +492,7 @@ Public Class SimpleTypes
                 ' The one parameter added here stays on the command and also fills the "?" in the
                 ' UPDATE that follows.
                 PermCommand2.Parameters.Clear()
-                PermCommand2.Parameters.AddWithValue("NILetter", P3Reader.GetString(4).ToString)
+                PermCommand2.Parameters.AddWithValue("NILetter", P3Reader.GetString(4))
                 PermCommand2.CommandText = sbPerm1.ToString
                 PermReader = PermCommand2.ExecuteReader
 
@@ -1070,11 +1070,11 @@ Public Class SimpleTypes
                         If dcCol.DataType Is GetType(Decimal) Then
                             drRow(colcount) = CDec(0)
                         ElseIf dcCol.DataType Is GetType(Int16) Then
-                            drRow(colcount) = CInt(0)
+                            drRow(colcount) = 0
                         ElseIf dcCol.DataType Is GetType(Int32) Then
-                            drRow(colcount) = CInt(0)
+                            drRow(colcount) = 0
                         ElseIf dcCol.DataType Is GetType(String) Then
-                            drRow(colcount) = CStr("")
+                            drRow(colcount) = ""
                         ElseIf dcCol.DataType Is GetType(Date) Then
                             drRow(colcount) = CDate(Nothing)
                         End If
@@ -1353,7 +1353,7 @@ Public Class SimpleTypes
 
             'Add any missing EMP3 records
             CommandNew.Connection = OpenPMConnection()
-            CommandNew.CommandText = sqlString.ToString()
+            CommandNew.CommandText = sqlString
             CommandNew.ExecuteNonQuery()
 
         Catch ex As Exception
@@ -2296,7 +2296,7 @@ Public Class SimpleTypes
                 CommandIPP.Parameters.AddWithValue("BenefitsTaxed", 0.0)
                 CommandIPP.Parameters.AddWithValue("SCONNo", "")
                 ' The payment indicator is always written as False for converted records.
-                CommandIPP.Parameters.AddWithValue("PmtNonInd", CBool(False))
+                CommandIPP.Parameters.AddWithValue("PmtNonInd", False)
                 CommandIPP.Parameters.AddWithValue("NIPay1", DataUtilities.GetSafeDecimal(.Item("NIPay1")))
                 CommandIPP.Parameters.AddWithValue("NIPay2", DataUtilities.GetSafeDecimal(.Item("NIPay2")))
                 CommandIPP.Parameters.AddWithValue("NIPay3", DataUtilities.GetSafeDecimal(.Item("NIPay3")))

@@ -131,10 +131,10 @@ Public Class UISupport
                         row.Item("CompanyName") = row.Item("ID").ToString & " - " & row.Item("CompanyName").ToString
                         row.Item("Finalised") = False
                         row.Item("CompanyExists") = False
-                        row.Item("IPPDataLocation") = Common.Utilities.GetAppPath().ToString
+                        row.Item("IPPDataLocation") = Common.Utilities.GetAppPath()
                         row.Item("Convert") = False
                         companyexists = .CheckPMCompanyExist(pmdblocation)
-                        row.Item("CompanyExists") = CBool(companyexists)
+                        row.Item("CompanyExists") = companyexists
                         row.Item("CeasedTradingDate") = ""
                     Catch ex As Exception
                         ExceptionHandler.ExceptionLogger.LogException(ex)
