@@ -693,7 +693,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
 
         'Get data from Company table in PAYE-Master
-        SQLstring = New StringBuilder
         SQLstring.Append("SELECT [CoAddr1], [CoAddr2], [CoAddr3], [CoAddr4], [CoDistName], ")
         SQLstring.Append("[CoECON], [CoEmpCode], [CoName], [CoPCode], [CoPermitNo], ")
         SQLstring.Append("[CoTaxDistrict], [CoTaxRef], [FBIContactName], [FBIContactEmail], [FBIContactPhone], ")
@@ -763,7 +762,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
 
         'Get data from Employee table in PAYE-Master
-        SQLstring = New StringBuilder
         SQLstring.Append("SELECT 0, EMP.[Addr1], EMP.[Addr2], EMP.[Addr3], EMP.[Addr4], ")
         SQLstring.Append("EMP.[Director], EMP.[EmpNo], EMP.[FirstName], EMP.[HolsAll], EMP.[HolsTD], ")
         SQLstring.Append("EMP.[KnownAs], EMP.[NiNo], EMP.[PayFreq], EMP.[Pcode], EMP.[PrvTaxCode], ")
@@ -1304,7 +1302,6 @@ Public Class SimpleTypes
                 .DataRequirement = "ADDNEWIPPCOMPANY"
 
                 'Create table structure...
-                .DataTable = Nothing
 
                 ' The input table is replaced rather than cleared so its columns match this
                 ' request exactly. _inputData must follow the same column order: id, name,

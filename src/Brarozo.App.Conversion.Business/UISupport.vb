@@ -258,8 +258,6 @@ Public Class UISupport
                     .ErrorDesc = ""
                     Try
                         .InputData.DataRequirement = "AddConversionCompanyLocations"
-                        .InputData.DataTable = Nothing
-                        .InputData.DataTable = New DataTable()
                         .InputData.DataTable = dt
                         .CurrentRow = row
                         .ProcessData()
