@@ -102,10 +102,10 @@ Public Class UISupport
             Catch ex As Exception
                 ExceptionHandler.ExceptionLogger.LogException(ex)
             End Try
-            Dim ColumnsCount As Integer
+            Dim RowsCount As Integer
             Try
                 dt = .OutputData.DataTable.Copy()
-                ColumnsCount = dt.Rows.Count()
+                RowsCount = dt.Rows.Count()
                 dt.Columns.Add("CompanyExists", Type.GetType("System.Boolean"))
                 dt.Columns.Add("IPPDataLocation", Type.GetType("System.String"))
                 dt.Columns.Add("Finalised", Type.GetType("System.Boolean"))
@@ -121,7 +121,7 @@ Public Class UISupport
             Dim pmdblocation As String = ""
             Dim companyexists As Boolean = False
 
-            If ColumnsCount > 0 Then
+            If RowsCount > 0 Then
                 For Each row As DataRow In dt.Rows
                     companyexists = False
                     row.AcceptChanges()
