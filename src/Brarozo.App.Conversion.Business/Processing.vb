@@ -45,8 +45,8 @@ Public Class Processing
     Private m_SelectedPMCompanies As ArrayList
     Private m_SelectedPMCompanyNames As ArrayList
     Private m_SelectedIPPCompanies As ArrayList
-    Private m_SelectedCompanies As Integer = 0
-    Private m_SimpleStage As Integer = 0
+    Private m_SelectedCompanyCount As Integer = 0
+    Private m_TypeStagesCompleted As Integer = 0
 #End Region
 
 #Region " Constructor "
@@ -298,13 +298,13 @@ Public Class Processing
     Private Sub ProcessCompaniesSelected(ByVal sender As Object, ByVal e As ConversionEventArgs)
         ' Reads the list size directly rather than the sender, although Convert also sets the
         ' sender to that count.
-        m_SelectedCompanies = m_SelectedPMCompanies.Count
+        m_SelectedCompanyCount = m_SelectedPMCompanies.Count
     End Sub
 
     Private Sub TypesCompletedStage(ByVal sender As Object, ByVal e As ConversionEventArgs)
         ' Counts stage events across all companies and is never reset, then forwards the helper's
         ' own sender and args unchanged.
-        m_SimpleStage += 1
+        m_TypeStagesCompleted += 1
 
         RaiseEvent TypeStageComplete(sender, e)
     End Sub
