@@ -1529,7 +1529,7 @@ Public Class SimpleTypes
         Dim CommandPM As New OleDb.OleDbCommand
         Dim CommandIPP As New OleDb.OleDbCommand
         Dim PMdata As New DataTable
-        Dim IPPdata As New DataTable
+        Dim PMEpsData As New DataTable
         Dim SQLstring As New StringBuilder
         Dim PMRtiEpsDataAdapter As New OleDb.OleDbDataAdapter
         Dim RtiEpsDataAdapter As New OleDb.OleDbDataAdapter
@@ -1644,7 +1644,7 @@ Public Class SimpleTypes
             CommandPM.Connection = OpenPMConnection()
             CommandPM.CommandText = SQLstring.ToString()
             RtiEpsDataAdapter.SelectCommand = CommandPM
-            RtiEpsDataAdapter.Fill(IPPdata)
+            RtiEpsDataAdapter.Fill(PMEpsData)
         Catch cex As ExceptionHandler.ConversionException
             ExceptionLogger.LogException(cex)
         Catch sqlEx As OleDbException
@@ -1654,7 +1654,7 @@ Public Class SimpleTypes
         End Try
 
         'now add the data into ipp
-        For Each EpsRow As DataRow In IPPdata.Rows
+        For Each EpsRow As DataRow In PMEpsData.Rows
             'Reset
             SQLstring.Length = 0
 
@@ -1739,7 +1739,7 @@ Public Class SimpleTypes
         ' is only logged and does not change the result.
         Try
             PMdata = Nothing
-            IPPdata = Nothing
+            PMEpsData = Nothing
 
             CommandPM.Dispose()
             PMRtiEpsDataAdapter.Dispose()
