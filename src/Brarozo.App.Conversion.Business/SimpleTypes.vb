@@ -1843,7 +1843,7 @@ Public Class SimpleTypes
             SQLstring.Length = 0
             ' Reset for each row, so a weekly row after a monthly one does not inherit the offset
             ' or the month name.
-            Dim PayPeriod As Short = 0
+            Dim PeriodOffset As Short = 0
             Dim PayPeriodText As String = "0"
 
             With PMdata.Rows(index)
@@ -1853,7 +1853,7 @@ Public Class SimpleTypes
                     ' For a monthly FPS, the trimmed PayPeriod indexes the month names, so 12
                     ' gives "March". Other frequencies keep the text "0" and no offset.
                     PayPeriodText = PeriodNames(CInt(Trim(.Item("PayPeriod").ToString)))
-                    PayPeriod = 100
+                    PeriodOffset = 100
                 End If
 
                 SQLstring.Append("INSERT INTO RTIAudit ( ")
@@ -1880,7 +1880,7 @@ Public Class SimpleTypes
                 CommandIPP.Parameters.AddWithValue("TotalStudentLoan", ValueOrNull(.Item("TotalStudentLoan")))
                 ' Worked example: TaxYear 2016 with monthly period 12 gives 2015000 + 100 + 12 =
                 ' 2015112. Weekly period 12 gives 2015012.
-                CommandIPP.Parameters.AddWithValue("Period", ((CInt(.Item("TaxYear").ToString) - 1) * 1000 + PayPeriod + CInt(.Item("PayPeriod").ToString)))
+                CommandIPP.Parameters.AddWithValue("Period", ((CInt(.Item("TaxYear").ToString) - 1) * 1000 + PeriodOffset + CInt(.Item("PayPeriod").ToString)))
                 CommandIPP.Parameters.AddWithValue("IsFinal", CBool(.Item("FinalForYear")))
             End With
 
@@ -2046,15 +2046,15 @@ Public Class SimpleTypes
 
                 With NIDataTable.Rows(index0)
                     'Monthly periods get the monthly period offset
-                    Dim PayPeriod As Int16 = 0
+                    Dim PeriodOffset As Int16 = 0
 
                     If .Item("PayFrequency").ToString = "M" Then
-                        PayPeriod = 100
+                        PeriodOffset = 100
                     End If
                     CommandIPP.Parameters.AddWithValue("EmployeeNo", EmployeeNo)
                     ' Same period coding as the audit rows: pay year 2016 with monthly tax period
                     ' 4 gives 2015104.
-                    CommandIPP.Parameters.AddWithValue("PeriodNo", ((CInt(.Item("PayYear").ToString) - 1) * 1000 + PayPeriod + CInt(.Item("PayTaxPeriod").ToString)))
+                    CommandIPP.Parameters.AddWithValue("PeriodNo", ((CInt(.Item("PayYear").ToString) - 1) * 1000 + PeriodOffset + CInt(.Item("PayTaxPeriod").ToString)))
                     CommandIPP.Parameters.AddWithValue("NILetterNo", ValueOrNull(.Item("NILetterNo")))
                     CommandIPP.Parameters.AddWithValue("NILetter", .Item("NILetter").ToString)
                     ' GrossNiable and GrossNIableYTD both take the PM year-to-date figure. The
