@@ -1,6 +1,5 @@
 Imports System.Windows.Forms
 Imports Brarozo.App.Conversion.DAL
-Imports Brarozo.App.Conversion.Common
 Imports Brarozo.App.Conversion.ExceptionHandler
 
 ''' <summary>

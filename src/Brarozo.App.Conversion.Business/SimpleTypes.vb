@@ -3,7 +3,6 @@ Imports System.Text
 Imports Brarozo.App.Conversion.Common
 Imports Brarozo.App.Conversion.ExceptionHandler
 Imports Brarozo.App.Conversion.DAL
-Imports System.IO
 
 ''' <summary>
 ''' Converts the payroll data from PAYE-Master to IP-Payroll
