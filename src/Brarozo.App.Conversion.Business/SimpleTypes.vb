@@ -3,7 +3,6 @@ Imports System.Text
 Imports Brarozo.App.Conversion.Common
 Imports Brarozo.App.Conversion.ExceptionHandler
 Imports Brarozo.App.Conversion.DAL
-Imports System.IO
 
 ''' <summary>
 ''' Converts the payroll data from PAYE-Master to IP-Payroll
@@ -244,7 +243,6 @@ Public Class SimpleTypes
     Public Function Validate() As Boolean Implements IFlow.Validate
 
         Dim flowItem As DictionaryEntry
-        Dim result As Boolean = False
         Dim validated As Boolean
         Dim currentRow As DataRow
         Dim inputRow As Object()
@@ -438,7 +436,6 @@ Public Class SimpleTypes
         Dim PermReader As OleDbDataReader
         Dim sbPerm1 As New StringBuilder
         Dim sbPerm2 As New StringBuilder
-        Dim permEnd As Decimal = 0D
         Dim NewYTD As Decimal = 0D
         Dim sweepPeriod As Integer
         Dim incPeriod As Short
@@ -494,7 +491,7 @@ Public Class SimpleTypes
                 ' The one parameter added here stays on the command and also fills the "?" in the
                 ' UPDATE that follows.
                 PermCommand2.Parameters.Clear()
-                PermCommand2.Parameters.AddWithValue("NILetter", P3Reader.GetString(4).ToString)
+                PermCommand2.Parameters.AddWithValue("NILetter", P3Reader.GetString(4))
                 PermCommand2.CommandText = sbPerm1.ToString
                 PermReader = PermCommand2.ExecuteReader
 
@@ -695,7 +692,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
 
         'Get data from Company table in PAYE-Master
-        SQLstring = New StringBuilder
         SQLstring.Append("SELECT [CoAddr1], [CoAddr2], [CoAddr3], [CoAddr4], [CoDistName], ")
         SQLstring.Append("[CoECON], [CoEmpCode], [CoName], [CoPCode], [CoPermitNo], ")
         SQLstring.Append("[CoTaxDistrict], [CoTaxRef], [FBIContactName], [FBIContactEmail], [FBIContactPhone], ")
@@ -765,7 +761,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
 
         'Get data from Employee table in PAYE-Master
-        SQLstring = New StringBuilder
         SQLstring.Append("SELECT 0, EMP.[Addr1], EMP.[Addr2], EMP.[Addr3], EMP.[Addr4], ")
         SQLstring.Append("EMP.[Director], EMP.[EmpNo], EMP.[FirstName], EMP.[HolsAll], EMP.[HolsTD], ")
         SQLstring.Append("EMP.[KnownAs], EMP.[NiNo], EMP.[PayFreq], EMP.[Pcode], EMP.[PrvTaxCode], ")
@@ -881,7 +876,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
 
         Dim index As Integer = 0
-        Dim number0 As Integer
         Dim strName As String = ""
         Dim strFirstName As String = ""
         Dim strSurname As String = ""
@@ -1030,7 +1024,7 @@ Public Class SimpleTypes
                 'Create IPP records
                 CommandNew.Connection = OpenIPPConnection()
                 CommandNew.CommandText = SQLstring.ToString()
-                number0 = CommandNew.ExecuteNonQuery
+                CommandNew.ExecuteNonQuery()
                 ' result is never set back to False, so one successful row is enough for the stage
                 ' to pass. Success is judged by the absence of an exception, not by the row count.
                 result = True
@@ -1073,11 +1067,11 @@ Public Class SimpleTypes
                         If dcCol.DataType Is GetType(Decimal) Then
                             drRow(colcount) = CDec(0)
                         ElseIf dcCol.DataType Is GetType(Int16) Then
-                            drRow(colcount) = CInt(0)
+                            drRow(colcount) = 0
                         ElseIf dcCol.DataType Is GetType(Int32) Then
-                            drRow(colcount) = CInt(0)
+                            drRow(colcount) = 0
                         ElseIf dcCol.DataType Is GetType(String) Then
-                            drRow(colcount) = CStr("")
+                            drRow(colcount) = ""
                         ElseIf dcCol.DataType Is GetType(Date) Then
                             drRow(colcount) = CDate(Nothing)
                         End If
@@ -1155,7 +1149,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
         'Add to the employees table
         Dim index As Integer = 0
-        Dim number0 As Integer
 
         For index = 0 To dtPMEmployees.Rows.Count - 1
             'Reset
@@ -1261,7 +1254,7 @@ Public Class SimpleTypes
                 CommandNew.Connection = OpenIPPConnection()
 
                 CommandNew.CommandText = SQLstring.ToString()
-                number0 = CommandNew.ExecuteNonQuery
+                CommandNew.ExecuteNonQuery()
                 result = True
             Catch ex As ConversionException
                 'Not available
@@ -1308,7 +1301,6 @@ Public Class SimpleTypes
                 .DataRequirement = "ADDNEWIPPCOMPANY"
 
                 'Create table structure...
-                .DataTable = Nothing
 
                 ' The input table is replaced rather than cleared so its columns match this
                 ' request exactly. _inputData must follow the same column order: id, name,
@@ -1348,7 +1340,6 @@ Public Class SimpleTypes
     ''' </summary>
     Private Function CheckEMP3Table() As Boolean
 
-        Dim number0 As Integer
         Dim result As Boolean = True
         Dim CommandNew As New OleDb.OleDbCommand
         Dim sqlString As String
@@ -1358,8 +1349,8 @@ Public Class SimpleTypes
 
             'Add any missing EMP3 records
             CommandNew.Connection = OpenPMConnection()
-            CommandNew.CommandText = sqlString.ToString()
-            number0 = CommandNew.ExecuteNonQuery
+            CommandNew.CommandText = sqlString
+            CommandNew.ExecuteNonQuery()
 
         Catch ex As Exception
             result = False
@@ -1381,7 +1372,6 @@ Public Class SimpleTypes
     ''' </summary>
     Private Function UpdateDatabase(ByVal Company As String) As Boolean
         Dim lastTable As String = ""
-        Dim altSQL As New StringBuilder
         Dim fieldsList As New ArrayList
 
         With m_DALService
@@ -1538,14 +1528,13 @@ Public Class SimpleTypes
         Dim CommandPM As New OleDb.OleDbCommand
         Dim CommandIPP As New OleDb.OleDbCommand
         Dim PMdata As New DataTable
-        Dim IPPdata As New DataTable
+        Dim PMEpsData As New DataTable
         Dim SQLstring As New StringBuilder
         Dim PMRtiEpsDataAdapter As New OleDb.OleDbDataAdapter
         Dim RtiEpsDataAdapter As New OleDb.OleDbDataAdapter
         Dim taxYear As New Integer
 
         Dim index As Integer
-        Dim number0 As Integer
 
         'Get the current tax year from STAT. We will use this value to grab only relevant records
         'so that we don't confuse the field, firstly in the main query and secondly when we add data back
@@ -1625,7 +1614,7 @@ Public Class SimpleTypes
 
             Try
                 CommandIPP.CommandText = SQLstring.ToString()
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
 
             Catch cex As ExceptionHandler.ConversionException
                 ExceptionLogger.LogException(cex)
@@ -1654,7 +1643,7 @@ Public Class SimpleTypes
             CommandPM.Connection = OpenPMConnection()
             CommandPM.CommandText = SQLstring.ToString()
             RtiEpsDataAdapter.SelectCommand = CommandPM
-            RtiEpsDataAdapter.Fill(IPPdata)
+            RtiEpsDataAdapter.Fill(PMEpsData)
         Catch cex As ExceptionHandler.ConversionException
             ExceptionLogger.LogException(cex)
         Catch sqlEx As OleDbException
@@ -1664,7 +1653,7 @@ Public Class SimpleTypes
         End Try
 
         'now add the data into ipp
-        For Each EpsRow As DataRow In IPPdata.Rows
+        For Each EpsRow As DataRow In PMEpsData.Rows
             'Reset
             SQLstring.Length = 0
 
@@ -1734,7 +1723,7 @@ Public Class SimpleTypes
 
             Try
                 'Create IPP records
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
 
             Catch cex As ExceptionHandler.ConversionException
                 ExceptionLogger.LogException(cex)
@@ -1749,7 +1738,7 @@ Public Class SimpleTypes
         ' is only logged and does not change the result.
         Try
             PMdata = Nothing
-            IPPdata = Nothing
+            PMEpsData = Nothing
 
             CommandPM.Dispose()
             PMRtiEpsDataAdapter.Dispose()
@@ -1797,7 +1786,6 @@ Public Class SimpleTypes
         Dim taxYear As New Integer
 
         Dim index As Integer
-        Dim number0 As Integer
 
         'Get the current tax year from STAT. We will use this value to grab only relevant records
         'so that we don't confuse the field, firstly in the main query and secondly when we add data back
@@ -1854,7 +1842,7 @@ Public Class SimpleTypes
             SQLstring.Length = 0
             ' Reset for each row, so a weekly row after a monthly one does not inherit the offset
             ' or the month name.
-            Dim PayPeriod As Short = 0
+            Dim PeriodOffset As Short = 0
             Dim PayPeriodText As String = "0"
 
             With PMdata.Rows(index)
@@ -1864,7 +1852,7 @@ Public Class SimpleTypes
                     ' For a monthly FPS, the trimmed PayPeriod indexes the month names, so 12
                     ' gives "March". Other frequencies keep the text "0" and no offset.
                     PayPeriodText = PeriodNames(CInt(Trim(.Item("PayPeriod").ToString)))
-                    PayPeriod = 100
+                    PeriodOffset = 100
                 End If
 
                 SQLstring.Append("INSERT INTO RTIAudit ( ")
@@ -1891,13 +1879,13 @@ Public Class SimpleTypes
                 CommandIPP.Parameters.AddWithValue("TotalStudentLoan", ValueOrNull(.Item("TotalStudentLoan")))
                 ' Worked example: TaxYear 2016 with monthly period 12 gives 2015000 + 100 + 12 =
                 ' 2015112. Weekly period 12 gives 2015012.
-                CommandIPP.Parameters.AddWithValue("Period", ((CInt(.Item("TaxYear").ToString) - 1) * 1000 + PayPeriod + CInt(.Item("PayPeriod").ToString)))
+                CommandIPP.Parameters.AddWithValue("Period", ((CInt(.Item("TaxYear").ToString) - 1) * 1000 + PeriodOffset + CInt(.Item("PayPeriod").ToString)))
                 CommandIPP.Parameters.AddWithValue("IsFinal", CBool(.Item("FinalForYear")))
             End With
 
             Try
                 CommandIPP.CommandText = SQLstring.ToString
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
             Catch cex As ExceptionHandler.ConversionException
                 result = False
                 ExceptionLogger.LogException(cex)
@@ -2057,15 +2045,15 @@ Public Class SimpleTypes
 
                 With NIDataTable.Rows(index0)
                     'Monthly periods get the monthly period offset
-                    Dim PayPeriod As Int16 = 0
+                    Dim PeriodOffset As Int16 = 0
 
                     If .Item("PayFrequency").ToString = "M" Then
-                        PayPeriod = 100
+                        PeriodOffset = 100
                     End If
                     CommandIPP.Parameters.AddWithValue("EmployeeNo", EmployeeNo)
                     ' Same period coding as the audit rows: pay year 2016 with monthly tax period
                     ' 4 gives 2015104.
-                    CommandIPP.Parameters.AddWithValue("PeriodNo", ((CInt(.Item("PayYear").ToString) - 1) * 1000 + PayPeriod + CInt(.Item("PayTaxPeriod").ToString)))
+                    CommandIPP.Parameters.AddWithValue("PeriodNo", ((CInt(.Item("PayYear").ToString) - 1) * 1000 + PeriodOffset + CInt(.Item("PayTaxPeriod").ToString)))
                     CommandIPP.Parameters.AddWithValue("NILetterNo", ValueOrNull(.Item("NILetterNo")))
                     CommandIPP.Parameters.AddWithValue("NILetter", .Item("NILetter").ToString)
                     ' GrossNiable and GrossNIableYTD both take the PM year-to-date figure. The
@@ -2086,7 +2074,7 @@ Public Class SimpleTypes
                 Try
                     'Create IPP records
                     CommandIPP.CommandText = SQLstring.ToString()
-                    number0 = CommandIPP.ExecuteNonQuery
+                    CommandIPP.ExecuteNonQuery()
                 Catch cex As ExceptionHandler.ConversionException
                     result = False
                     ExceptionLogger.LogException(cex)
@@ -2181,8 +2169,6 @@ Public Class SimpleTypes
         Dim SQLstring As New StringBuilder
         Dim PMRtiEYUDataAdapter As New OleDb.OleDbDataAdapter
         Dim taxYear As New Integer
-
-        Dim number0 As Integer
 
         'Get the current tax year from STAT. We will use this value to grab only relevant records
         'so that we don't confuse the field, firstly in the main query and secondly when we add data back
@@ -2306,7 +2292,7 @@ Public Class SimpleTypes
                 CommandIPP.Parameters.AddWithValue("BenefitsTaxed", 0.0)
                 CommandIPP.Parameters.AddWithValue("SCONNo", "")
                 ' The payment indicator is always written as False for converted records.
-                CommandIPP.Parameters.AddWithValue("PmtNonInd", CBool(False))
+                CommandIPP.Parameters.AddWithValue("PmtNonInd", False)
                 CommandIPP.Parameters.AddWithValue("NIPay1", DataUtilities.GetSafeDecimal(.Item("NIPay1")))
                 CommandIPP.Parameters.AddWithValue("NIPay2", DataUtilities.GetSafeDecimal(.Item("NIPay2")))
                 CommandIPP.Parameters.AddWithValue("NIPay3", DataUtilities.GetSafeDecimal(.Item("NIPay3")))
@@ -2316,7 +2302,7 @@ Public Class SimpleTypes
 
             Try
                 'Create IPP records
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
             Catch cex As ExceptionHandler.ConversionException
                 ExceptionLogger.LogException(cex)
             Catch sqlEx As OleDbException
@@ -2375,7 +2361,7 @@ Public Class SimpleTypes
 
             Try
                 'Create IPP records
-                number0 = CommandIPP.ExecuteNonQuery
+                CommandIPP.ExecuteNonQuery()
             Catch cex As ExceptionHandler.ConversionException
                 ExceptionLogger.LogException(cex)
             Catch sqlEx As OleDbException
@@ -2401,8 +2387,6 @@ Public Class SimpleTypes
 
         Dim CommandPM As New OleDb.OleDbCommand
         Dim PMStatDataAdapter As New OleDb.OleDbDataAdapter
-
-        Dim SQLstring As New StringBuilder
         Dim yearEndW As Integer
 
         yearEndW = 0

@@ -102,10 +102,10 @@ Public Class UISupport
             Catch ex As Exception
                 ExceptionHandler.ExceptionLogger.LogException(ex)
             End Try
-            Dim ColumnsCount As Integer
+            Dim RowsCount As Integer
             Try
                 dt = .OutputData.DataTable.Copy()
-                ColumnsCount = dt.Rows.Count()
+                RowsCount = dt.Rows.Count()
                 dt.Columns.Add("CompanyExists", Type.GetType("System.Boolean"))
                 dt.Columns.Add("IPPDataLocation", Type.GetType("System.String"))
                 dt.Columns.Add("Finalised", Type.GetType("System.Boolean"))
@@ -121,9 +121,8 @@ Public Class UISupport
             Dim pmdblocation As String = ""
             Dim companyexists As Boolean = False
 
-            If ColumnsCount > 0 Then
+            If RowsCount > 0 Then
                 For Each row As DataRow In dt.Rows
-                    Dim companyid As String = Nothing
                     companyexists = False
                     row.AcceptChanges()
                     row.BeginEdit()
@@ -132,10 +131,10 @@ Public Class UISupport
                         row.Item("CompanyName") = row.Item("ID").ToString & " - " & row.Item("CompanyName").ToString
                         row.Item("Finalised") = False
                         row.Item("CompanyExists") = False
-                        row.Item("IPPDataLocation") = Common.Utilities.GetAppPath().ToString
+                        row.Item("IPPDataLocation") = Common.Utilities.GetAppPath()
                         row.Item("Convert") = False
                         companyexists = .CheckPMCompanyExist(pmdblocation)
-                        row.Item("CompanyExists") = CBool(companyexists)
+                        row.Item("CompanyExists") = companyexists
                         row.Item("CeasedTradingDate") = ""
                     Catch ex As Exception
                         ExceptionHandler.ExceptionLogger.LogException(ex)
@@ -259,8 +258,6 @@ Public Class UISupport
                     .ErrorDesc = ""
                     Try
                         .InputData.DataRequirement = "AddConversionCompanyLocations"
-                        .InputData.DataTable = Nothing
-                        .InputData.DataTable = New DataTable()
                         .InputData.DataTable = dt
                         .CurrentRow = row
                         .ProcessData()
@@ -306,8 +303,6 @@ Public Class UISupport
     End Function
 
     Public Sub UpdateSelectedCompanies(ByVal userChanges As DataTable)
-
-        Dim isDone As Boolean = False
 
         With m_DataConversionLayer
             .InputData.DataRequirement = "UpdateSelectedCompanies"
