@@ -16,14 +16,9 @@ Public Interface IFlow
 
 End Interface
 Public Enum LoginResult As Integer
-    InvalidPassword
-    ValidPassword
-    LoginError
-    TooManyLogins
+    Failure
+    Success
+    [Error]
+    TooManyAttempts
     NotEnoughLicences
-    ' The names the login form reads, joined to the results VerifyLogin returns.
-    Success = ValidPassword
-    Failure = InvalidPassword
-    [Error] = LoginError
-    TooManyAttempts = TooManyLogins
 End Enum

@@ -19,7 +19,7 @@ Public Class UISupport
     ' Checks the password entered by the client, against the records on the BRAROZO server
     ' to verify if they are vaid or not. Validates against Logon table.
     Public Function VerifyLogin(ByVal Password As String) As LoginResult
-        Dim res As LoginResult = LoginResult.LoginError
+        Dim res As LoginResult = LoginResult.Error
 
         m_ErrorDescription = "An Error occurred when initialising Earnie conversion process - Please see conversion_errors.xml"
 
@@ -36,11 +36,11 @@ Public Class UISupport
                 If (.OutputData.DataCollection IsNot Nothing) Then
                     If .OutputData.DataCollection.ContainsValue(Password) Then
                         m_ErrorDescription = ""
-                        res = LoginResult.ValidPassword
+                        res = LoginResult.Success
                     Else
                         If .OutputData.DataCollection.Count Then
                             m_ErrorDescription = ""
-                            res = LoginResult.InvalidPassword
+                            res = LoginResult.Failure
                         End If
                     End If
                 End If
