@@ -340,9 +340,9 @@ CREATE TABLE [EmployeeFPSNIRecords] (
     [GrossNIableYTD] CURRENCY
 );
 
--- The stages of ComplexTypes (ComplexTypes.vb, .2 to .15): the tables each writes, named by its request.
+-- The stages of ComplexTypes (ComplexTypes.vb and its partial files ComplexTypes.*.vb): the tables each writes, named by its request.
 
--- WRITERATES (2.vb: rate 1 per kept employee; 14.vb: hour-based standing pay); read back by GetEmployeeRates.
+-- WRITERATES (ComplexTypes.SalaryAndSettings.vb: rate 1 per kept employee; ComplexTypes.PayAndDeductions.vb: hour-based standing pay); read back by GetEmployeeRates.
 CREATE TABLE [EmployeeRates] (
     [EmployeeNo] LONG,
     [RateNo] SHORT,
@@ -351,7 +351,7 @@ CREATE TABLE [EmployeeRates] (
     [FactorNo] SHORT
 );
 
--- WRITECOMPANYRATES (2.vb: RateNo 1; 14.vb: RateNo 2 up).
+-- WRITECOMPANYRATES (ComplexTypes.SalaryAndSettings.vb: RateNo 1; ComplexTypes.PayAndDeductions.vb: RateNo 2 up).
 CREATE TABLE [CompanyRates] (
     [RateNo] SHORT,
     [NarrativeNo] LONG,
@@ -359,15 +359,15 @@ CREATE TABLE [CompanyRates] (
     [PensionableEarnings] LONG
 );
 
--- WRITECOMPANYFACTORS (2.vb, no FactorNo sent: autonumber 1) and WRITECOMPANYFACTORS2 (14.vb, explicit 2..12).
+-- WRITECOMPANYFACTORS (ComplexTypes.SalaryAndSettings.vb, no FactorNo sent: autonumber 1) and WRITECOMPANYFACTORS2 (ComplexTypes.PayAndDeductions.vb, explicit 2..12).
 CREATE TABLE [CompanyFactors] (
     [FactorNo] INTEGER PRIMARY KEY AUTOINCREMENT,
     [NarrativeNo] LONG,
     [FactorValue] CURRENCY
 );
 
--- WRITECOMPANYRATEFACTORNARRATIVES / WRITEBLANKRATEFACTORNARRATIVE (2.vb, autonumber IDs 1 "Basic Pay",
--- 2 "Basic", 3 "") and WRITECOMPANYRATEFACTORNARRATIVES2 (14.vb, explicit IDs from 4).
+-- WRITECOMPANYRATEFACTORNARRATIVES / WRITEBLANKRATEFACTORNARRATIVE (ComplexTypes.SalaryAndSettings.vb, autonumber IDs 1 "Basic Pay",
+-- 2 "Basic", 3 "") and WRITECOMPANYRATEFACTORNARRATIVES2 (ComplexTypes.PayAndDeductions.vb, explicit IDs from 4).
 CREATE TABLE [CompanyRateFactorNarratives] (
     [ID] INTEGER PRIMARY KEY AUTOINCREMENT,
     [Narrative] TEXT(255)
@@ -379,14 +379,14 @@ CREATE TABLE [AEWizardProgress] (
     [Value] TEXT(255)
 );
 
--- WRITEAEPensionSettings (2.vb WritePensionSettings, called from 14.vb).
+-- WRITEAEPensionSettings (ComplexTypes.SalaryAndSettings.vb WritePensionSettings, called from ComplexTypes.PayAndDeductions.vb).
 CREATE TABLE [AEPensionSettings] (
     [Item] TEXT(255),
     [QualifyingEarnings] YESNO DEFAULT 0,
     [PensionableEarnings] YESNO DEFAULT 0
 );
 
--- WRITEEMPLOYEEPAYMENTS (4.vb): up to 4 rows per employee (one per NI letter).
+-- WRITEEMPLOYEEPAYMENTS (ComplexTypes.EmployeePayments.vb): up to 4 rows per employee (one per NI letter).
 CREATE TABLE [EmployeePayments] (
     [PayrunPeriodNo] LONG,
     [EmployeeNo] LONG,
@@ -443,7 +443,7 @@ CREATE TABLE [EmployeePayments] (
     [PGLYearToDate] CURRENCY
 );
 
--- WriteNIAdjustTable (5.vb; Process marks its stage done without calling it).
+-- WriteNIAdjustTable (ComplexTypes.NIAdjustments.vb; Process marks its stage done without calling it).
 CREATE TABLE [NIAdjustments] (
     [EmployeeNo] LONG,
     [PeriodNo] LONG,
@@ -461,7 +461,7 @@ CREATE TABLE [NIAdjustments] (
 );
 
 
--- WRITESSPGROSS (7.vb WritePreviousGross): 8 rows per employee.
+-- WRITESSPGROSS (ComplexTypes.PreviousGrossAndCalendar.vb WritePreviousGross): 8 rows per employee.
 CREATE TABLE [SSPGross] (
     [EmployeeNo] LONG,
     [PeriodNo] LONG,
@@ -471,7 +471,7 @@ CREATE TABLE [SSPGross] (
     [WeeklyPay] YESNO DEFAULT 0
 );
 
--- WritePayCalendar (7.vb).
+-- WritePayCalendar (ComplexTypes.PreviousGrossAndCalendar.vb).
 CREATE TABLE [PayCalendar] (
     [PayFrequency] TEXT(255),
     [PayPeriod] LONG,
@@ -481,13 +481,13 @@ CREATE TABLE [PayCalendar] (
 );
 
 
--- WRITESETTINGS (8.vb): Name "NESTContPayFreq".
+-- WRITESETTINGS (ComplexTypes.Company.vb): Name "NESTContPayFreq".
 CREATE TABLE [Settings] (
     [Name] TEXT(255),
     [Value] TEXT(255)
 );
 
--- WRITECOMPANYRETURNS (8.vb WriteCompanyReturns).
+-- WRITECOMPANYRETURNS (ComplexTypes.Company.vb WriteCompanyReturns).
 CREATE TABLE [CompanyReturns] (
     [TaxYear] LONG,
     [MonthNo] LONG,
@@ -501,7 +501,7 @@ CREATE TABLE [CompanyReturns] (
     [EmployerNI] CURRENCY
 );
 
--- WRITENESTGROUPS / WRITENESTSOURCES (9.vb).
+-- WRITENESTGROUPS / WRITENESTSOURCES (ComplexTypes.PensionsAndAEAudit.vb).
 CREATE TABLE [NESTGroups] (
     [ID] LONG,
     [Description] TEXT(255),
@@ -514,7 +514,7 @@ CREATE TABLE [NESTSources] (
     [Archived] YESNO DEFAULT 0
 );
 
--- WRITEPENSIONFUNDS (9.vb): OnlinePassword holds the decrypted password.
+-- WRITEPENSIONFUNDS (ComplexTypes.PensionsAndAEAudit.vb): OnlinePassword holds the decrypted password.
 CREATE TABLE [PensionFunds] (
     [FundNo] LONG,
     [Name] TEXT(255),
@@ -555,7 +555,7 @@ CREATE TABLE [PensionFunds] (
     [DefaultWorkerGroupID] TEXT(255)
 );
 
--- WriteEmployeeAEInfo (9.vb WriteAEAuditDetails).
+-- WriteEmployeeAEInfo (ComplexTypes.PensionsAndAEAudit.vb WriteAEAuditDetails).
 CREATE TABLE [EmployeeAEInfo] (
     [EmployeeNo] LONG,
     [PayrunPeriodNo] LONG,
@@ -566,7 +566,7 @@ CREATE TABLE [EmployeeAEInfo] (
     [ContribCeasedDate] DATETIME
 );
 
--- WRITEEMPLOYEES2 (10.vb).
+-- WRITEEMPLOYEES2 (ComplexTypes.Employees2.vb).
 CREATE TABLE [Employees2] (
     [EmployeeNo] LONG,
     [PAEJoinDate] DATETIME,
@@ -577,7 +577,7 @@ CREATE TABLE [Employees2] (
     [InitialPGL] CURRENCY
 );
 
--- WRITECOMPFIGS (11.vb): one row of monthly statutory payment totals.
+-- WRITECOMPFIGS (ComplexTypes.CompensationFigures.vb): one row of monthly statutory payment totals.
 CREATE TABLE [CompanyFigures] (
     [SSPTotal1] CURRENCY,
     [SSPReclaimed1] CURRENCY,
@@ -701,13 +701,13 @@ CREATE TABLE [CompanyFigures] (
     [ASPPReclaimed12] CURRENCY
 );
 
--- WRITEDEPARTMENTS (12.vb): DepartmentNo autonumber (1..n in PM DEPT order).
+-- WRITEDEPARTMENTS (ComplexTypes.PatternsAttachmentsAndBanks.vb): DepartmentNo autonumber (1..n in PM DEPT order).
 CREATE TABLE [Departments] (
     [DepartmentNo] INTEGER PRIMARY KEY AUTOINCREMENT,
     [DepartmentName] TEXT(255)
 );
 
--- WriteEmpDefaults (12.vb).
+-- WriteEmpDefaults (ComplexTypes.PatternsAttachmentsAndBanks.vb).
 CREATE TABLE [EmployeeDefaults] (
     [TemplateNo] LONG,
     [TemplateName] TEXT(255),
@@ -725,7 +725,7 @@ CREATE TABLE [EmployeeDefaults] (
     [FieldsUsed] TEXT(255)
 );
 
--- WRITEBANKS / WRITECOMPANYBANKS (12.vb WriteBanks).
+-- WRITEBANKS / WRITECOMPANYBANKS (ComplexTypes.PatternsAttachmentsAndBanks.vb WriteBanks).
 CREATE TABLE [Banks] (
     [Branch] TEXT(255),
     [SortCode] TEXT(255),
@@ -741,7 +741,7 @@ CREATE TABLE [CompanyBanks] (
     [IncludeInEPS] YESNO DEFAULT 0
 );
 
--- WRITECOMPANYPAYDEDS (14.vb): company pay codes, attachments and pension adjustments.
+-- WRITECOMPANYPAYDEDS (ComplexTypes.PayAndDeductions.vb): company pay codes, attachments and pension adjustments.
 CREATE TABLE [CompanyPayDeds] (
     [AdjustmentNo] LONG,
     [Description] TEXT(255),
@@ -771,7 +771,7 @@ CREATE TABLE [CompanyPayDeds] (
     [ErsNISaving] YESNO DEFAULT 0
 );
 
--- WRITEEMPLOYEESTANDARDPAYDEDS (14.vb).
+-- WRITEEMPLOYEESTANDARDPAYDEDS (ComplexTypes.PayAndDeductions.vb).
 CREATE TABLE [EmployeeStandardPayDeds] (
     [EmployeeNo] LONG,
     [AdjustmentNo] SHORT,
@@ -785,7 +785,7 @@ CREATE TABLE [EmployeeStandardPayDeds] (
     [AEOOriginalValue] CURRENCY
 );
 
--- GETTAXVERSION (8.vb, SELECT): no rows in the blank file, so version 1 is written to Company.
+-- GETTAXVERSION (ComplexTypes.Company.vb, SELECT): no rows in the blank file, so version 1 is written to Company.
 CREATE TABLE [TaxVersion] (
     [TaxVersionNo] BYTE,
     [Expires] DATETIME
