@@ -1,6 +1,5 @@
 Imports Brarozo.App.Conversion.Common
 Imports Brarozo.App.Conversion.DAL
-Imports Brarozo.App.Conversion.BusinessFactory
 Imports Brarozo.App.Conversion.ExceptionHandler
 
 

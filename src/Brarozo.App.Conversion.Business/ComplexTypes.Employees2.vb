@@ -5,7 +5,6 @@ Imports System.Data.SqlClient
 Imports System.Data.OleDb
 Imports System.Text
 Imports Brarozo.App.Conversion.Common
-Imports Brarozo.App.Conversion.Common.ConversionTableNames
 Imports Brarozo.App.Conversion.DAL
 Imports Brarozo.App.Conversion.ExceptionHandler
 Partial Public Class ComplexTypes

@@ -1,7 +1,6 @@
 Imports Brarozo.App.Conversion.Common
 Imports Brarozo.App.Conversion
 Imports Brarozo.App.Conversion.DAL
-Imports Brarozo.App.Conversion.DAL.DalTables
 Imports Brarozo.App.Conversion.ExceptionHandler
 
 Partial Public Class ComplexTypes

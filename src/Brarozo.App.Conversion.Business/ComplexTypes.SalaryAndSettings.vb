@@ -26,7 +26,6 @@ Partial Public Class ComplexTypes
         Dim drEmployee As DataRow
         Dim sEmployeeId As String
         Dim sPayFrequency As String
-        Dim nPeriodsInYear As Integer
         Dim dStdAnnualHours As Decimal
         Dim drEmployeeIDs As DataRow
         Dim nEmployeeNumber As Integer
