@@ -33,41 +33,41 @@ Partial Public Class ComplexTypes
                 strBankSortCode As String = "",
                 strBankActNo As String = "",
                 strBankActName As String = "",
-                strUtlPayref As String = "",
+                strBankName As String = "",
                 strBACSPayref As String = "",
                 strBoSAcNo As String = "",
                 strLastPayRun As String = "",
                 intPrvTaxWk As Integer = 0,
-                strPayrollFrequency As String = "", strP45PayFrequency As String = "",
-                strMarStat As String = "", strBACSMaritalStatus As String = "",
+                strPayrollFrequency As String = "", strActiveStatus As String = "",
+                strMarStat As String = "", strFinishDate As String = "",
                 sblnMaleEmployee As Boolean = False,
                 strNextPayrollFrequency As String = "",
                 decBACSCurrentSalary As Decimal,
-                decPrvTDPayForm3 As Decimal, strPrvTDPayForm3 As String = "",
-                decPrvTD_TaxForm3 As Decimal, strPrvTD_TaxForm3 As String = "",
-                decPrvTDNICodrF3 As Decimal, strPrvNICodrF3 As String = "", strPrvTDNICodrF3 As String = "",
-                strNINumbr As String = "", strStartDate As String = "",
-                strNextBuildCode As String = "",
+                decPrvTDPayForm3 As Decimal, strPrvTaxWk As String = "",
+                decPrvTD_TaxForm3 As Decimal, strPrvTaxCode As String = "",
+                decPrvTDNIPayForm3 As Decimal, strPrvLeftDate As String = "", strPrvPeriod As String = "",
+                strDOB As String = "", strStartDate As String = "",
+                strTaxCode As String = "",
                 strNextPayMethod As String = "",
-                sintCurrentTaxWeek As Short,
+                sintStudentLoanEngaged As Short,
                 sblnTerminated As Boolean, blnTerminated As Boolean = False,
                 objTemp As Object,
                 intDept As Short,
                 sblnNewEmployee As Boolean,
-                strDirectorsource As String = "",
+                strStudentLoanEndDate As String = "",
                 sintDirectorPeriodNo As Integer,
                 strDirectorPeriod As String = "",
-                strAppropriatePensionYear As String = "", sblnAltDir As Boolean,
+                strSconNo As String = "", sblnAltDir As Boolean,
                 sblnNormalDir As Boolean,
-                strNINormalLetter As String = "",
-                strPrvWk1Mth1Basis As String = "",
-                strP46StmntCode As String = "",
+                strPensionStartDate As String = "",
+                strP45Type As String = "",
+                strSSPQualifyingPattern As String = "",
                 decEETDP1 As Decimal, decNIRTDP1 As Decimal,
                 decNI1ATDP1 As Decimal, decNI1BTDP1 As Decimal, decNI1CTDP1 As Decimal,
-                decNI1D As Decimal, decNI1E As Decimal, decNI1F As Decimal,
-                decNI1A As Decimal,
-                sizebdRTIBenTaxedViaPayYTD As Decimal,
-                sizebdRTIPenContPAIDYTD As Decimal, sizebdRTIPenContNOTPAIDYTD As Decimal,
+                decNI1D As Decimal, decNI1F As Decimal, decNI1G As Decimal,
+                decStudentLoanYTD As Decimal,
+                decRTIBenTaxedViaPayYTD As Decimal,
+                decRTIPenContPAIDYTD As Decimal, decRTIPenContNOTPAIDYTD As Decimal,
                 blnP46ExpatEEACit As Boolean, blnP46Expatepm6Status As Boolean,
                 strEMailAddress As String = ""
 
@@ -260,7 +260,7 @@ Partial Public Class ComplexTypes
                         strBankSortCode = ""
                         strBankActNo = ""
                         strBankActName = ""
-                        strUtlPayref = ""
+                        strBankName = ""
 
                         ' A BankCode that is blank or exactly "--" is treated as no bank details,
                         ' and the sort code and account number stay empty.
@@ -288,9 +288,9 @@ Partial Public Class ComplexTypes
                             End If
                         End If
 
-                        ' BankName is held in strUtlPayref, and BSocAcno goes to the BankReference
+                        ' BankName is held in strBankName, and BSocAcno goes to the BankReference
                         ' column.
-                        strUtlPayref = CType(dbEntry.Value, DataRow).Item("BankName").ToString
+                        strBankName = CType(dbEntry.Value, DataRow).Item("BankName").ToString
                         strBankActName = CType(dbEntry.Value, DataRow).Item("PAYEE").ToString
                         strBoSAcNo = CType(dbEntry.Value, DataRow).Item("BSocAcno").ToString
 
@@ -325,10 +325,10 @@ Partial Public Class ComplexTypes
                         ' tax on the P45.
                         decPrvTD_TaxForm3 = decPrvTD_TaxForm3 + CDec(CType(dbEntry.Value, DataRow).Item("TaxP45"))
 
-                        decPrvTDNICodrF3 = CType(dbEntry.Value, DataRow).Item("NIPayTD")
+                        decPrvTDNIPayForm3 = CType(dbEntry.Value, DataRow).Item("NIPayTD")
                         ' NIable pay is NIPayTD plus TaxPayP45, and it is written to
                         ' InitialGrossNIableYTD.
-                        decPrvTDNICodrF3 = decPrvTDNICodrF3 + CDec(CType(dbEntry.Value, DataRow).Item("TaxPayP45"))
+                        decPrvTDNIPayForm3 = decPrvTDNIPayForm3 + CDec(CType(dbEntry.Value, DataRow).Item("TaxPayP45"))
 
                         ' A salary is calculated only when RateInd is "A" or "W", or when the pay
                         ' frequency is "M". Every other employee gets 0.
@@ -397,15 +397,15 @@ Partial Public Class ComplexTypes
                             objTemp = CType(dbEntry.Value, DataRow).Item("LastPayment")
                             If (Not IsDBNull(objTemp)) Then
                                 If Not CStr(objTemp).Trim = "" Then
-                                    strPrvTDPayForm3 = CStr(objTemp)
-                                    strPrvTDPayForm3 = strPrvTDPayForm3.Substring(1)
+                                    strPrvTaxWk = CStr(objTemp)
+                                    strPrvTaxWk = strPrvTaxWk.Substring(1)
                                 Else
-                                    strPrvTDPayForm3 = CType(dbEntry.Value, DataRow).Item("LastTax")
+                                    strPrvTaxWk = CType(dbEntry.Value, DataRow).Item("LastTax")
                                 End If
                             Else
-                                strPrvTDPayForm3 = CType(dbEntry.Value, DataRow).Item("LastTax")
+                                strPrvTaxWk = CType(dbEntry.Value, DataRow).Item("LastTax")
                             End If
-                            intPrvTaxWk = CInt(Val(strPrvTDPayForm3))
+                            intPrvTaxWk = CInt(Val(strPrvTaxWk))
                         End If
 
                         ' LastPayRun is the tax year, then "1" for monthly or "0" for any other
@@ -429,16 +429,16 @@ Partial Public Class ComplexTypes
 
                         ' Lstatus is mapped to the ActiveStatus code: 8 becomes 3, 9 becomes 2, 10
                         ' becomes 4, and any other value, including an empty one, becomes 1.
-                        strP45PayFrequency = CType(dbEntry.Value, DataRow).Item("Lstatus").ToString
-                        Select Case strP45PayFrequency
+                        strActiveStatus = CType(dbEntry.Value, DataRow).Item("Lstatus").ToString
+                        Select Case strActiveStatus
                             Case "8"
-                                strP45PayFrequency = "3"
+                                strActiveStatus = "3"
                             Case "9"
-                                strP45PayFrequency = "2"
+                                strActiveStatus = "2"
                             Case "10"
-                                strP45PayFrequency = "4"
+                                strActiveStatus = "4"
                             Case Else
-                                strP45PayFrequency = "1"
+                                strActiveStatus = "1"
                         End Select
 
                         ' This is the reverse of blnTerminated: only an employee who is absent
@@ -467,14 +467,14 @@ Partial Public Class ComplexTypes
 
                         ' Only the codes D3 and D4 are replaced, by F40 and F60. Every other code,
                         ' including its original padding, is copied as it is.
-                        strNextBuildCode = CType(dbEntry.Value, DataRow).Item("TaxCode")
-                        If strNextBuildCode.Trim = "D3" Then
-                            strNextBuildCode = "F40"
-                        ElseIf strNextBuildCode.Trim = "D4" Then
-                            strNextBuildCode = "F60"
+                        strTaxCode = CType(dbEntry.Value, DataRow).Item("TaxCode")
+                        If strTaxCode.Trim = "D3" Then
+                            strTaxCode = "F40"
+                        ElseIf strTaxCode.Trim = "D4" Then
+                            strTaxCode = "F60"
                         End If
 
-                        strAppropriatePensionYear = CType(dbEntry.Value, DataRow).Item("SconNO")
+                        strSconNo = CType(dbEntry.Value, DataRow).Item("SconNO")
 
                         ' Any HoldPay value other than "N" sets the current pay frequency to "H"
                         ' instead of the employee's normal frequency.
@@ -509,18 +509,18 @@ Partial Public Class ComplexTypes
 
                         ' Bdate, Jdate and Ldate feed the DOB, StartDate and FinishDate columns in
                         ' that order.
-                        strNINumbr = CType(dbEntry.Value, DataRow).Item("Bdate").ToString
+                        strDOB = CType(dbEntry.Value, DataRow).Item("Bdate").ToString
                         strStartDate = CType(dbEntry.Value, DataRow).Item("Jdate").ToString
-                        strBACSMaritalStatus = CType(dbEntry.Value, DataRow).Item("Ldate").ToString
+                        strFinishDate = CType(dbEntry.Value, DataRow).Item("Ldate").ToString
 
                         ' Characters 1–4, then 5–6, then 7–8 are joined with dashes, so an
                         ' eight-character year-month-day value becomes year-month-day, which the
                         ' Date column reads the same in any culture. A blank value becomes Nothing,
                         ' and a non-blank value shorter than eight characters makes Substring throw.
-                        If Not strNINumbr.Trim = "" Then
-                            strNINumbr = String.Concat(strNINumbr.Substring(0, 4), "-", strNINumbr.Substring(4, 2), "-", strNINumbr.Substring(6, 2))
+                        If Not strDOB.Trim = "" Then
+                            strDOB = String.Concat(strDOB.Substring(0, 4), "-", strDOB.Substring(4, 2), "-", strDOB.Substring(6, 2))
                         Else
-                            strNINumbr = Nothing
+                            strDOB = Nothing
                         End If
 
                         If Not strStartDate.Trim = "" Then
@@ -529,64 +529,64 @@ Partial Public Class ComplexTypes
                             strStartDate = Nothing
                         End If
 
-                        If Not strBACSMaritalStatus.Trim = "" Then
-                            strBACSMaritalStatus = String.Concat(strBACSMaritalStatus.Substring(0, 4), "-", strBACSMaritalStatus.Substring(4, 2), "-", strBACSMaritalStatus.Substring(6, 2))
+                        If Not strFinishDate.Trim = "" Then
+                            strFinishDate = String.Concat(strFinishDate.Substring(0, 4), "-", strFinishDate.Substring(4, 2), "-", strFinishDate.Substring(6, 2))
                         Else
-                            strBACSMaritalStatus = Nothing
+                            strFinishDate = Nothing
                         End If
 
                         ' The previous leaving date is reformatted in the same way, for
                         ' P45PrevLeft.
-                        strPrvNICodrF3 = CType(dbEntry.Value, DataRow).Item("PrevLDate").ToString
-                        If Not strPrvNICodrF3.Trim = "" Then
-                            strPrvNICodrF3 = String.Concat(strPrvNICodrF3.Substring(0, 4), "-", strPrvNICodrF3.Substring(4, 2), "-", strPrvNICodrF3.Substring(6, 2))
+                        strPrvLeftDate = CType(dbEntry.Value, DataRow).Item("PrevLDate").ToString
+                        If Not strPrvLeftDate.Trim = "" Then
+                            strPrvLeftDate = String.Concat(strPrvLeftDate.Substring(0, 4), "-", strPrvLeftDate.Substring(4, 2), "-", strPrvLeftDate.Substring(6, 2))
                         Else
-                            strPrvNICodrF3 = Nothing
+                            strPrvLeftDate = Nothing
                         End If
 
                         ' The pension start date is reformatted in the same way, for
                         ' P46PenPensionStartDate.
-                        strNINormalLetter = CType(dbEntry.Value, DataRow).Item("P46PenDatePensionStarted").ToString
-                        If Not strNINormalLetter.Trim = "" Then
-                            strNINormalLetter = String.Concat(strNINormalLetter.Substring(0, 4), "-", strNINormalLetter.Substring(4, 2), "-", strNINormalLetter.Substring(6, 2))
+                        strPensionStartDate = CType(dbEntry.Value, DataRow).Item("P46PenDatePensionStarted").ToString
+                        If Not strPensionStartDate.Trim = "" Then
+                            strPensionStartDate = String.Concat(strPensionStartDate.Substring(0, 4), "-", strPensionStartDate.Substring(4, 2), "-", strPensionStartDate.Substring(6, 2))
                         Else
-                            strNINormalLetter = Nothing
+                            strPensionStartDate = Nothing
                         End If
 
-                        strPrvTD_TaxForm3 = CType(dbEntry.Value, DataRow).Item("PrevTaxCode").ToString
+                        strPrvTaxCode = CType(dbEntry.Value, DataRow).Item("PrevTaxCode").ToString
                         ' When PrevWeek1Basis is "True", the trimmed previous tax code gets an "X"
                         ' suffix, so "1250L" becomes "1250LX".
-                        If CType(dbEntry.Value, DataRow).Item("PrevWeek1Basis").ToString = "True" Then strPrvTD_TaxForm3 = strPrvTD_TaxForm3.Trim + "X"
-                        strPrvTDNICodrF3 = CType(dbEntry.Value, DataRow).Item("PrevPeriod").ToString
+                        If CType(dbEntry.Value, DataRow).Item("PrevWeek1Basis").ToString = "True" Then strPrvTaxCode = strPrvTaxCode.Trim + "X"
+                        strPrvPeriod = CType(dbEntry.Value, DataRow).Item("PrevPeriod").ToString
                         ' The previous period becomes "M" or "W" followed by the period number, so
                         ' Month and 6 give "M6". Any non-blank value other than "MONTH" counts as
                         ' weekly. A blank period stays blank.
-                        If Not strPrvTDNICodrF3.Trim = "" Then
-                            If strPrvTDNICodrF3.ToUpper = "MONTH" Then
-                                strPrvTDNICodrF3 = "M" + CType(dbEntry.Value, DataRow).Item("PrevPeriodNo").ToString
+                        If Not strPrvPeriod.Trim = "" Then
+                            If strPrvPeriod.ToUpper = "MONTH" Then
+                                strPrvPeriod = "M" + CType(dbEntry.Value, DataRow).Item("PrevPeriodNo").ToString
                             Else
-                                strPrvTDNICodrF3 = "W" + CType(dbEntry.Value, DataRow).Item("PrevPeriodNo").ToString
+                                strPrvPeriod = "W" + CType(dbEntry.Value, DataRow).Item("PrevPeriodNo").ToString
                             End If
                         End If
 
                         ' P45Type is set to "7" only when a previous tax code exists. Without one
                         ' it is left empty.
-                        If Not strPrvTD_TaxForm3.Trim = "" Then
-                            strPrvWk1Mth1Basis = "7"
+                        If Not strPrvTaxCode.Trim = "" Then
+                            strP45Type = "7"
                         Else
-                            strPrvWk1Mth1Basis = ""
+                            strP45Type = ""
                         End If
 
-                        sizebdRTIBenTaxedViaPayYTD = CType(dbEntry.Value, DataRow).Item("RTIBenTaxedViaPayYTD")
-                        sizebdRTIPenContPAIDYTD = CType(dbEntry.Value, DataRow).Item("RTIPenContPAIDYTD")
-                        sizebdRTIPenContNOTPAIDYTD = CType(dbEntry.Value, DataRow).Item("RTIPenContNOTPAIDYTD")
+                        decRTIBenTaxedViaPayYTD = CType(dbEntry.Value, DataRow).Item("RTIBenTaxedViaPayYTD")
+                        decRTIPenContPAIDYTD = CType(dbEntry.Value, DataRow).Item("RTIPenContPAIDYTD")
+                        decRTIPenContNOTPAIDYTD = CType(dbEntry.Value, DataRow).Item("RTIPenContNOTPAIDYTD")
 
                         ' The student-loan fields are reset for every employee, so anyone without
                         ' a type 1 attachment is imported with no loan, not engaged, and no end
                         ' date.
-                        strDirectorsource = ""
-                        sintCurrentTaxWeek = 0
-                        decNI1A = 0.0#
+                        strStudentLoanEndDate = ""
+                        sintStudentLoanEngaged = 0
+                        decStudentLoanYTD = 0.0#
                         If AttachmentsTable.Count > 0 Then
                             If AttachmentsTable.Contains((lngEmpNo.ToString)) Then
                                 Dim intAttachType As Short
@@ -597,21 +597,21 @@ Partial Public Class ComplexTypes
                                 Select Case intAttachType
                                     Case 1 'Student Loan Borrower
                                         If CStr(AttachmentsTableRow(lngEmpNo.ToString).Item("Status")).ToUpper = "A" Then
-                                            sintCurrentTaxWeek = 1
+                                            sintStudentLoanEngaged = 1
                                         Else
-                                            sintCurrentTaxWeek = 0
+                                            sintStudentLoanEngaged = 0
                                         End If
-                                        decNI1A = CDec(AttachmentsTableRow(lngEmpNo.ToString).Item("AmtDedYTD"))
-                                        strDirectorsource = AttachmentsTableRow(lngEmpNo.ToString).Item("EndDate").ToString
+                                        decStudentLoanYTD = CDec(AttachmentsTableRow(lngEmpNo.ToString).Item("AmtDedYTD"))
+                                        strStudentLoanEndDate = AttachmentsTableRow(lngEmpNo.ToString).Item("EndDate").ToString
                                 End Select
                             End If
                         End If
                         ' The loan end date is reformatted in the same way as the other dates,
                         ' becoming year-month-day, or Nothing when it is blank.
-                        If Trim(strDirectorsource) <> "" Then
-                            strDirectorsource = String.Concat(strDirectorsource.Substring(0, 4), "-", strDirectorsource.Substring(4, 2), "-", strDirectorsource.Substring(6, 2))
+                        If Trim(strStudentLoanEndDate) <> "" Then
+                            strStudentLoanEndDate = String.Concat(strStudentLoanEndDate.Substring(0, 4), "-", strStudentLoanEndDate.Substring(4, 2), "-", strStudentLoanEndDate.Substring(6, 2))
                         Else
-                            strDirectorsource = Nothing
+                            strStudentLoanEndDate = Nothing
                         End If
 
                         strEMailAddress = CType(dbEntry.Value, DataRow).Item("EMailAddress").ToString
@@ -627,18 +627,18 @@ Partial Public Class ComplexTypes
                     ' Position 0 holds "1", and positions 1 to 7 stand for Sunday to Saturday.
                     ' Each qualifying day's space is replaced with "Y", so Monday and Wednesday
                     ' give "1 Y Y   ".
-                    strP46StmntCode = "1       "
+                    strSSPQualifyingPattern = "1       "
                     ' A failure while reading the pattern is logged, and the row keeps whatever
                     ' days were already marked.
                     Try
                         If QualifyingPatternTable.ContainsKey(lngEmpNo.ToString) Then
-                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Sunday") Then strP46StmntCode = strP46StmntCode.Substring(0, 1) + "Y" + strP46StmntCode.Substring(2)
-                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Monday") Then strP46StmntCode = strP46StmntCode.Substring(0, 2) + "Y" + strP46StmntCode.Substring(3)
-                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Tuesday") Then strP46StmntCode = strP46StmntCode.Substring(0, 3) + "Y" + strP46StmntCode.Substring(4)
-                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Wednesday") Then strP46StmntCode = strP46StmntCode.Substring(0, 4) + "Y" + strP46StmntCode.Substring(5)
-                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Thursday") Then strP46StmntCode = strP46StmntCode.Substring(0, 5) + "Y" + strP46StmntCode.Substring(6)
-                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Friday") Then strP46StmntCode = strP46StmntCode.Substring(0, 6) + "Y" + strP46StmntCode.Substring(7)
-                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Saturday") Then strP46StmntCode = strP46StmntCode.Substring(0, 7) + "Y"
+                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Sunday") Then strSSPQualifyingPattern = strSSPQualifyingPattern.Substring(0, 1) + "Y" + strSSPQualifyingPattern.Substring(2)
+                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Monday") Then strSSPQualifyingPattern = strSSPQualifyingPattern.Substring(0, 2) + "Y" + strSSPQualifyingPattern.Substring(3)
+                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Tuesday") Then strSSPQualifyingPattern = strSSPQualifyingPattern.Substring(0, 3) + "Y" + strSSPQualifyingPattern.Substring(4)
+                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Wednesday") Then strSSPQualifyingPattern = strSSPQualifyingPattern.Substring(0, 4) + "Y" + strSSPQualifyingPattern.Substring(5)
+                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Thursday") Then strSSPQualifyingPattern = strSSPQualifyingPattern.Substring(0, 5) + "Y" + strSSPQualifyingPattern.Substring(6)
+                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Friday") Then strSSPQualifyingPattern = strSSPQualifyingPattern.Substring(0, 6) + "Y" + strSSPQualifyingPattern.Substring(7)
+                            If QualifyingPatternTableRow(lngEmpNo.ToString)("Saturday") Then strSSPQualifyingPattern = strSSPQualifyingPattern.Substring(0, 7) + "Y"
                         End If
                     Catch ex As Exception
                         ExceptionLogger.LogException(ex)
@@ -646,7 +646,7 @@ Partial Public Class ComplexTypes
                     End Try
                     ' When no day was marked, or the employee has no pattern row, the default "1
                     ' YYYYY " is used. This marks Monday to Friday.
-                    If strP46StmntCode.EndsWith("       ") Then strP46StmntCode = "1 YYYYY "
+                    If strSSPQualifyingPattern.EndsWith("       ") Then strSSPQualifyingPattern = "1 YYYYY "
 
                     ' NI year-to-date figures are taken only when NILettP1 is blank. Earnings1DTD
                     ' comes from the NI earnings lookup, or 0 when there is no entry. With a
@@ -665,8 +665,8 @@ Partial Public Class ComplexTypes
                         ' NI1FTD and NI1GTD are not written on their own. They are subtracted from
                         ' the employee and employer NI totals in the row, so an employee NI of 500
                         ' with an NI1FTD of 50 gives 450.
-                        decNI1E = CType(dbEntry.Value, DataRow).Item("NI1FTD")
-                        decNI1F = CType(dbEntry.Value, DataRow).Item("NI1GTD")
+                        decNI1F = CType(dbEntry.Value, DataRow).Item("NI1FTD")
+                        decNI1G = CType(dbEntry.Value, DataRow).Item("NI1GTD")
                     Else
                         decEETDP1 = 0.0#
                         decNIRTDP1 = 0.0#
@@ -674,8 +674,8 @@ Partial Public Class ComplexTypes
                         decNI1BTDP1 = 0.0#
                         decNI1CTDP1 = 0.0#
                         decNI1D = 0.0#
-                        decNI1E = 0.0#
                         decNI1F = 0.0#
+                        decNI1G = 0.0#
                     End If
 
                     ' For an employee still in the payments table, every NI, taxable pay, tax,
@@ -683,27 +683,27 @@ Partial Public Class ComplexTypes
                     ' from that table keep the figures worked out above.
                     If blnTerminated Then
                         decEETDP1 = 0.0#
-                        decNI1E = 0.0#
-                        decNIRTDP1 = 0.0#
                         decNI1F = 0.0#
+                        decNIRTDP1 = 0.0#
+                        decNI1G = 0.0#
                         decNI1ATDP1 = 0.0#
                         decNI1BTDP1 = 0.0#
                         decNI1CTDP1 = 0.0#
                         decNI1D = 0.0#
                         decPrvTDPayForm3 = 0.0#
                         decPrvTD_TaxForm3 = 0.0#
-                        decPrvTDNICodrF3 = 0.0#
-                        decNI1A = 0.0#
+                        decPrvTDNIPayForm3 = 0.0#
+                        decStudentLoanYTD = 0.0#
                     End If
                     Dim strp46NCode As String = ""
-                    Dim strNICodrF3Mofh As String = ""
+                    Dim strP46ExpatSection As String = ""
                     strp46NCode = CType(dbEntry.Value, DataRow).Item("P46Statement").ToString
                     ' A statement letter from A to D goes to P46ExpatSection when LastIYMOption is
                     ' 5, and P46Section is left blank. Otherwise the letter stays in P46Section.
                     ' Any other value leaves both fields empty.
                     Select Case strp46NCode
                         Case "A", "B", "C", "D"
-                            If (GetSafeInt(CType(dbEntry.Value, DataRow).Item("LastIYMOption"))) = 5 Then strNICodrF3Mofh = strp46NCode : strp46NCode = "" Else strp46NCode = strp46NCode
+                            If (GetSafeInt(CType(dbEntry.Value, DataRow).Item("LastIYMOption"))) = 5 Then strP46ExpatSection = strp46NCode : strp46NCode = "" Else strp46NCode = strp46NCode
                         Case Else
                             strp46NCode = ""
                     End Select
@@ -804,48 +804,48 @@ Partial Public Class ComplexTypes
                               strLastPayRun,
                               strLastPayRun,
                               CType(dbEntry.Value, DataRow).Item("NILett"),
-                              decEETDP1 - decNI1E,
-                              decNIRTDP1 - decNI1F,
+                              decEETDP1 - decNI1F,
+                              decNIRTDP1 - decNI1G,
                               decNI1ATDP1,
                               decNI1BTDP1,
                               decNI1CTDP1,
                               decNI1D,
-                              strP45PayFrequency,
+                              strActiveStatus,
                               sblnNewEmployee,
                               sblnMaleEmployee,
-                              strAppropriatePensionYear,
+                              strSconNo,
                               strMarStat,
                               strNextPayrollFrequency,
                               strNextPayMethod,
-                              strNINumbr,
+                              strDOB,
                               strStartDate,
-                              strBACSMaritalStatus,
-                              strP46StmntCode,
+                              strFinishDate,
+                              strSSPQualifyingPattern,
                               1,
                               1,
-                              decNI1A,
-                              strDirectorsource,
-                              sintCurrentTaxWeek,
+                              decStudentLoanYTD,
+                              strStudentLoanEndDate,
+                              sintStudentLoanEngaged,
                               strBoSAcNo,
                               intDept,
                               decPrvTDPayForm3,
                               decPrvTD_TaxForm3,
-                              decPrvTDNICodrF3,
+                              decPrvTDNIPayForm3,
                               "",
                               "D",
                               1,
                               "",
                               strDirectorPeriod,
-                              strNextBuildCode,
+                              strTaxCode,
                               strBACSPayref,
-                              strPrvWk1Mth1Basis,
+                              strP45Type,
                               CType(dbEntry.Value, DataRow).Item("PrevOfficeNo"),
                               CType(dbEntry.Value, DataRow).Item("PrevOfficeRef"),
                               CType(dbEntry.Value, DataRow).Item("P46PenPreviousEmployerName"),
-                              strPrvNICodrF3,
-                              strPrvTD_TaxForm3,
-                              strPrvTDNICodrF3,
-                              strNINormalLetter,
+                              strPrvLeftDate,
+                              strPrvTaxCode,
+                              strPrvPeriod,
+                              strPensionStartDate,
                               CType(dbEntry.Value, DataRow).Item("P46PenAnnualPension"),
                               CType(dbEntry.Value, DataRow).Item("P46PenRecentlyBereaved"),
                               strp46NCode,
@@ -869,7 +869,7 @@ Partial Public Class ComplexTypes
                               dtmNESTDatePaySourceChanged,
                               strP46Country,
                               dtmRTIFPSLeaveDate,
-                              strNICodrF3Mofh,
+                              strP46ExpatSection,
                               blnP46ExpatEEACit,
                               blnP46Expatepm6Status,
                               sblnAltDir,
