@@ -32,18 +32,18 @@ Partial Public Class ComplexTypes
     Dim decCodeRates() As Decimal
 
     Dim strPayCodes As String
-    Dim strCompPayThing As String
-    Dim strCCCSLoanNo As String
+    Dim strAdjustmentKeyList As String
+    Dim strAdjustmentKey As String
     Dim intPayType As Integer
-    Dim intParameters As Integer
+    Dim intAdjNoOffset As Integer
     Dim intRateNo As Integer
     Dim intEmployeeNo As Integer
     Dim booValue() As Boolean
     Dim drowEmployee As DataRow
     Dim strEmpID As String
-    Dim strFactors As String
-    Dim strRates As String
-    Dim intFactoryNo As Integer
+    Dim strRatePayCodes As String
+    Dim strFactorValues As String
+    Dim intPayCodeRateNo As Integer
     Dim tmpEmployeeRates As DataTable
     Dim tmpAuthorities As DataTable
     Dim tmpEmpRates As DataTable
@@ -52,7 +52,7 @@ Partial Public Class ComplexTypes
     Dim tmpCompFactors As DataTable
     Dim tmpEmpPayDeds As DataTable
     Dim tmpCompRateFacNarrs As DataTable
-    Dim intFixedRateNo As Integer
+    Dim intFactorNo As Integer
     Dim decEmployeeRate As Decimal ' This is for the employee's basic rate.
     Dim tmpAttachments As DataTable
     Dim tmpPENs As DataTable
@@ -65,7 +65,7 @@ Partial Public Class ComplexTypes
     Dim strCodeType As String
     Dim intFundNo As Integer
     Dim intAdjNo As Integer
-    Dim strUnknown As String
+    Dim strClearDown As String
     Dim blnPercentOfSalary As Boolean
     Dim strPeriods As String
     Dim strCalcBasis As String
@@ -101,12 +101,12 @@ Partial Public Class ComplexTypes
     intEmployeeNo = 0
     strEmpID = ""
     intRateNo = 0
-    ' strRates and strFactors are lookup lists scanned with InStr. strRates holds 7-character
+    ' strFactorValues and strRatePayCodes are lookup lists scanned with InStr. strFactorValues holds 7-character
     ' slots of a multiplier times 10000 in six digits, so the seed "010000#" is multiplier 1 as
-    ' factor slot 1. strFactors holds 4-character slots of three-digit pay codes, and its seed
+    ' factor slot 1. strRatePayCodes holds 4-character slots of three-digit pay codes, and its seed
     ' takes rate slot 1.
-    strRates = "010000#"
-    strFactors = "001#"
+    strFactorValues = "010000#"
+    strRatePayCodes = "001#"
     strCSARef = ""
     tmpComPayDeds = New DataTable()
     tmpEmpPayDeds = New DataTable()
@@ -329,8 +329,8 @@ Partial Public Class ComplexTypes
           .Rows.Clear()
         End With
 
-        ' Each row's RateNo receives intFactoryNo, the pay code's slot in strFactors. Its
-        ' FactorNo receives intFixedRateNo, the multiplier's slot in strRates.
+        ' Each row's RateNo receives intPayCodeRateNo, the pay code's slot in strRatePayCodes. Its
+        ' FactorNo receives intFactorNo, the multiplier's slot in strFactorValues.
         With tmpEmpRates
           .Columns.Add("EmployeeNo", GetType(System.Int16))
           .Columns.Add("RateNo", GetType(System.Int16))
@@ -350,11 +350,11 @@ Partial Public Class ComplexTypes
           decVarValue = 0
           decCalValue = 0
           intPayCodePos = 0
-          intFactoryNo = 0
+          intPayCodeRateNo = 0
           ' Narrative IDs handed out here start after 3, so the first narrative created is 4. ID
           ' 3 itself is reused as the narrative of the padding factors.
           intNarrVal = 3
-          intFixedRateNo = 1
+          intFactorNo = 1
           strCodeType = ""
           decEmployeeRate = 0
           ' Each employee row carries up to 15 pay slots, PayCod01 to PayCod15, each with
@@ -396,14 +396,14 @@ Partial Public Class ComplexTypes
                       decCalValue = -decCalValue
                     End If
 
-                    ' Finds or adds the pay code's slot in strFactors. A new code appends
+                    ' Finds or adds the pay code's slot in strRatePayCodes. A new code appends
                     ' "NNN#", and its rate number is the slot count: "001#" plus "015#" is 8
                     ' characters, and 8 / 4 = 2. New codes also get a narrative holding the
                     ' code's description and a company rate row.
-                    intPayCodePos = InStr(strFactors, Format(intRateNo, "000"))
+                    intPayCodePos = InStr(strRatePayCodes, Format(intRateNo, "000"))
                     If intPayCodePos = 0 Then
-                      strFactors = strFactors & Format(intRateNo, "000") & "#"
-                      intFactoryNo = strFactors.Length / 4
+                      strRatePayCodes = strRatePayCodes & Format(intRateNo, "000") & "#"
+                      intPayCodeRateNo = strRatePayCodes.Length / 4
                       intNarrVal = intNarrVal + 1
                       strCodeType = FindDescription(m_CompPayDeds, intRateNo, "PayNo", "PayDesc")
                       ' These flags read PayQE and PayPF despite their names, and by position
@@ -419,27 +419,27 @@ Partial Public Class ComplexTypes
                       strCodeType = SafeSQL(strCodeType)
 
                       tmpCompRateFacNarrs.LoadDataRow(New Object() {intNarrVal, strCodeType}, True)
-                      tmpCompRates.LoadDataRow(New Object() {intFactoryNo, intNarrVal, blnPercentOfOTHours, blnPercentOfBasicHours}, True)
+                      tmpCompRates.LoadDataRow(New Object() {intPayCodeRateNo, intNarrVal, blnPercentOfOTHours, blnPercentOfBasicHours}, True)
                     Else
                       ' InStr returns the 1-based start of the match and each slot is four
                       ' characters, so the slot is the position divided by 4, rounded by CInt,
                       ' plus 1. Example: "015" at position 5 gives CInt(1.25) + 1 = 2, and
                       ' position 9 gives 3.
-                      intFactoryNo = CInt(intPayCodePos / 4) + 1
+                      intPayCodeRateNo = CInt(intPayCodePos / 4) + 1
                     End If
 
-                    ' The multiplier is found the same way, in 7-character slots of strRates.
+                    ' The multiplier is found the same way, in 7-character slots of strFactorValues.
                     ' Example: 1.5 formats as "015000", and appended to the seed it makes 14
                     ' characters, so it becomes factor 14 / 7 = 2.
-                    intPayCodePos = InStr(strRates, Format(decVarValue * 10000, "000000"))
+                    intPayCodePos = InStr(strFactorValues, Format(decVarValue * 10000, "000000"))
                     If intPayCodePos = 0 Then
-                      strRates = strRates & Format(decVarValue * 10000, "000000") & "#"
-                      intFixedRateNo = strRates.Length / 7
+                      strFactorValues = strFactorValues & Format(decVarValue * 10000, "000000") & "#"
+                      intFactorNo = strFactorValues.Length / 7
                       ' Only 12 factors are kept. A 13th or later multiplier is still appended
-                      ' to strRates, but it gets no narrative or factor row, and the employee is
+                      ' to strFactorValues, but it gets no narrative or factor row, and the employee is
                       ' pointed at factor 12.
-                      If intFixedRateNo > 12 Then
-                        intFixedRateNo = 12
+                      If intFactorNo > 12 Then
+                        intFactorNo = 12
                       Else
                         ' A new multiplier within the limit takes the next narrative ID, with
                         ' text from FindFactorNarr, and gets a factor row holding the raw
@@ -447,20 +447,20 @@ Partial Public Class ComplexTypes
                         intNarrVal = intNarrVal + 1
                         ' Need to write it here for buggy narratives but safe anyway.
                         tmpCompRateFacNarrs.LoadDataRow(New Object() {intNarrVal, FindFactorNarr(decVarValue)}, True)
-                        tmpCompFactors.LoadDataRow(New Object() {intFixedRateNo, intNarrVal, decVarValue}, True)
+                        tmpCompFactors.LoadDataRow(New Object() {intFactorNo, intNarrVal, decVarValue}, True)
                       End If
                     Else
                       ' Example: a match at position 8 gives CInt(8 / 7) + 1 = 2. Matches beyond
                       ' the 12th slot are capped to 12, as for new values.
-                      intFixedRateNo = CInt(intPayCodePos / 7) + 1
-                      If intFixedRateNo > 12 Then
-                        intFixedRateNo = 12
+                      intFactorNo = CInt(intPayCodePos / 7) + 1
+                      If intFactorNo > 12 Then
+                        intFactorNo = 12
                       End If
                     End If
                     ' Each employee hours line carries the employee's basic rate from
                     ' FindEmployeeRate, the signed hours, and both slot numbers.
                     decEmployeeRate = FindEmployeeRate(tmpEmployeeRates, intEmployeeNo)
-                    tmpEmpRates.LoadDataRow(New Object() {intEmployeeNo, intFactoryNo, decCalValue, decEmployeeRate, intFixedRateNo}, True)
+                    tmpEmpRates.LoadDataRow(New Object() {intEmployeeNo, intPayCodeRateNo, decCalValue, decEmployeeRate, intFactorNo}, True)
                   Else ' No not hours so the calculation value is a straight value.
                     decValue = GetSafeDecimal(dRe("PayAmt" & Format(i, "00")))
                     Dim objRet() As Object
@@ -505,16 +505,16 @@ Partial Public Class ComplexTypes
         Dim strAttachPriority As String
 
         ' Working values are reset before the attachments. For this section only,
-        ' strCompPayThing collects "#" plus a seven-character key plus a three-digit
+        ' strAdjustmentKeyList collects "#" plus a seven-character key plus a three-digit
         ' AdjustmentNo for each attachment code created, so attachments that share a key share
         ' one company code.
-        strCompPayThing = ""
+        strAdjustmentKeyList = ""
         strCodeType = ""
         strStartDate = ""
         strPeriods = ""
         strCalcBasis = ""
-        strUnknown = ""
-        strCCCSLoanNo = ""
+        strClearDown = ""
+        strAdjustmentKey = ""
         strAttachType = ""
         strDescription = ""
         intAdjNo = 0
@@ -571,7 +571,7 @@ Partial Public Class ComplexTypes
                 blnCSA = False
                 blnCSA60PEP = False
                 ' Each type fixes four key parts: code type, periods, calculation basis and
-                ' strUnknown. They fill Category, RangeSetting, CalculationBasis and ClearDown
+                ' strClearDown. They fill Category, RangeSetting, CalculationBasis and ClearDown
                 ' and also build the key. Here blnPercentOfBasicHours only decides whether a
                 ' zero remaining balance still gets a row.
                 Select Case CInt(drowEmp("Type"))
@@ -579,7 +579,7 @@ Partial Public Class ComplexTypes
                     strCodeType = "03"  ' DSCourt Order Code (small claims)
                     strPeriods = "9"    ' DSCourt Deduction Code. 9 = Other (unspecified)
                     strCalcBasis = "06"
-                    strUnknown = "0"
+                    strClearDown = "0"
                     strAttachType = "DEO"
                     blnPercentOfBasicHours = False 'Clear because there will be three transactions.
                     blnCSA = True
@@ -587,7 +587,7 @@ Partial Public Class ComplexTypes
                     strCodeType = "03"
                     strPeriods = "9"
                     strCalcBasis = "06"
-                    strUnknown = "0"
+                    strClearDown = "0"
                     strAttachType = "DEO"
                     blnPercentOfBasicHours = False
                     blnCSA60PEP = True
@@ -607,28 +607,28 @@ Partial Public Class ComplexTypes
                     End If
                     strPeriods = "0"  'Only one value 0 = N/A. Ref number does not need to be the same as DSCourt.
                     strCalcBasis = "01" ' Arreas deduction in full payments.
-                    strUnknown = "0"
+                    strClearDown = "0"
                     strAttachType = "Council Tax"
                     blnPercentOfBasicHours = True 'Set True because there will be multiple transactions.
                   Case 5 ' Earnings Arrestment  ORG 10 + Ref No of Employer's Court Order Form No
                     strCodeType = "10"
                     strPeriods = "0"
                     strCalcBasis = "00" ' Post Tax.
-                    strUnknown = "0"
+                    strClearDown = "0"
                     strAttachType = "Earnings Arrestment"
                     blnPercentOfBasicHours = True 'Set True because there will be multiple transactions.
                   Case 6 ' Fines
                     strCodeType = "14" ' DSCourt Order Code (Warrant & charging ord)
                     strPeriods = "0" 'Only one value 0 = N/A. Ref number does not need to be the same as DSCourt.
                     strCalcBasis = "01" ' Normal Arreas deduction in full each period
-                    strUnknown = "0"
+                    strClearDown = "0"
                     strAttachType = "Fines"
                     blnPercentOfBasicHours = True 'Set True because there will be multiple transactions.
                   Case 7 ' Priority Order Earnings       Fed Ref is the RefNo from the Court Order.
                     strCodeType = "03"
                     strPeriods = "9" 'DSCourt Deduction code = Other (unspecified) cos  can't see Child Suppts.
                     strCalcBasis = "00" ' Variable pct/amt  DSCourt Deduction code = 00 Post-tax Deduction
-                    strUnknown = "7" 'Normal Arreas DSCourt ('DSCourt Payment to Creditor Code')
+                    strClearDown = "7" 'Normal Arreas DSCourt ('DSCourt Payment to Creditor Code')
                     strAttachType = "Priority Order"
                     blnPercentOfBasicHours = True ' Set to True because multiple DataStart transactions.
                   ' Type 11 with AmtPct 0 is a fixed value, with code "19" and basis "06". A
@@ -649,14 +649,14 @@ Partial Public Class ComplexTypes
                       strCalcBasis = "01"
                     End If
                     strPeriods = "0" 'Only one value 0 = N/A.
-                    strUnknown = "0"
+                    strClearDown = "0"
                     blnPercentOfBasicHours = True 'Set True because multiple DataStart transactions.
                   ' Any type not listed above lands here.
                   Case Else ' PEO
                     strCodeType = "03" 'DSCourt Order Code (small claims)
                     strPeriods = "8" 'DSCourt Deduction Code 8 = protected earnings
                     strCalcBasis = "06"
-                    strUnknown = "6"
+                    strClearDown = "6"
                     strAttachType = "Protected Earnings"
                     blnPercentOfBasicHours = True 'Set true because multiple DataStart transactions.
                 End Select
@@ -667,13 +667,13 @@ Partial Public Class ComplexTypes
                 If CDec(drowEmp("AmtRemaining")) <> 0 Or blnPercentOfBasicHours = False Then
 
                   ' Key layout: code type (2 characters), periods (1), calculation basis (2),
-                  ' strUnknown (1) and priority (1), 7 characters in all. Example: type 2 at
+                  ' strClearDown (1) and priority (1), 7 characters in all. Example: type 2 at
                   ' priority 1 gives "0390601".
-                  strCCCSLoanNo = strCodeType & strPeriods & strCalcBasis & strUnknown & strAttachPriority
+                  strAdjustmentKey = strCodeType & strPeriods & strCalcBasis & strClearDown & strAttachPriority
 
                   ' InStr finds the "#" that starts a matching entry; 0 means no code has this
                   ' key yet.
-                  intAdjNo = InStr(strCompPayThing, "#" & strCCCSLoanNo)
+                  intAdjNo = InStr(strAdjustmentKeyList, "#" & strAdjustmentKey)
 
                   If intAdjNo = 0 Then
                     ' The description falls back from the authority name to Ref to the
@@ -696,18 +696,18 @@ Partial Public Class ComplexTypes
                     ' CalculationBasis take the numeric key parts, and blnCSA and blnCSA60PEP
                     ' fill the CSA and CSA60PEP columns.
                     tmpComPayDeds.LoadDataRow(New Object _
-                            () {intCount, strDescription, CType(strCodeType, Integer), 1, intCount, CType(strPeriods, Integer), CType(strUnknown, Integer), "", "", CType(strCalcBasis, Integer) _
+                            () {intCount, strDescription, CType(strCodeType, Integer), 1, intCount, CType(strPeriods, Integer), CType(strClearDown, Integer), "", "", CType(strCalcBasis, Integer) _
                                 , False, False, False, False, False, False, 0, False, False, 0, 0, 0, 0, blnCSA, blnCSA60PEP}, True)
 
                     ' Each entry is 11 characters. Example: key "0390601" created as
                     ' AdjustmentNo 25 appends "#0390601025".
-                    strCompPayThing = strCompPayThing & "#" & strCCCSLoanNo & Format(intCount, "000")
+                    strAdjustmentKeyList = strAdjustmentKeyList & "#" & strAdjustmentKey & Format(intCount, "000")
                     intAdjNo = intCount
                   Else
                     ' The AdjustmentNo starts 8 characters after the "#", just past the
                     ' 7-character key. Example: a match at 1 reads characters 9 to 11, "025",
                     ' which Val turns into 25.
-                    intAdjNo = Val(Mid(strCompPayThing, intAdjNo + 8, 3))
+                    intAdjNo = Val(Mid(strAdjustmentKeyList, intAdjNo + 8, 3))
                   End If
 
                   decAmtToDeduct = drowEmp("AmtToDeduct")
@@ -739,9 +739,9 @@ Partial Public Class ComplexTypes
 
         End If
 
-        ' strCompPayThing is emptied, so pension keys are matched only against pension codes.
-        strCompPayThing = ""
-        strCCCSLoanNo = ""
+        ' strAdjustmentKeyList is emptied, so pension keys are matched only against pension codes.
+        strAdjustmentKeyList = ""
+        strAdjustmentKey = ""
         strAttachType = ""
         strDescription = ""
         strPriority = ""
@@ -750,9 +750,9 @@ Partial Public Class ComplexTypes
         strCSARef = ""
         strIsDEO = ""
         intFundNo = 0
-        ' intParameters is the offset from the "#" of a pension entry to its AdjustmentNo: the
+        ' intAdjNoOffset is the offset from the "#" of a pension entry to its AdjustmentNo: the
         ' "#" plus a 13-character key.
-        intParameters = 14
+        intAdjNoOffset = 14
 
         blnEarlierStatus = blnEarlierStatus And blnReturnStatus
         blnReturnStatus = GetPMEntities("GetEmployeePEN", Nothing)
@@ -841,9 +841,9 @@ Partial Public Class ComplexTypes
                   ' Key layout: code type (2), priority (1), basis (2), periods (1), subtract
                   ' tax (1), "FN", a three-digit fund number and "M". Example: a normal
                   ' percentage scheme on fund 5 gives "0110100FN005M", 13 characters.
-                  strCCCSLoanNo = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & "M"
+                  strAdjustmentKey = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & "M"
 
-                  intAdjNo = InStr(strCompPayThing, "#" & strCCCSLoanNo)
+                  intAdjNo = InStr(strAdjustmentKeyList, "#" & strAdjustmentKey)
 
                   If intAdjNo = 0 Then
                     ' The description falls back from the fund name to SchemeRef to the scheme
@@ -863,7 +863,7 @@ Partial Public Class ComplexTypes
                     tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " Ees", CType(strCodeType, Int32), 1, intCount, CType(strPeriods, Int32), 6, strCSARef, strIsDEO, CType(strCalcBasis, Int32), blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, 1, strSubtractTax = "1", True, intFundNo, 0, 0, 0}, True)
                     ' Only the Ees number is stored. The Ers code is always created straight
                     ' after it, so employee rows reach it as intAdjNo + 1.
-                    strCompPayThing = strCompPayThing & "#" & strCCCSLoanNo & Format(intCount, "000")
+                    strAdjustmentKeyList = strAdjustmentKeyList & "#" & strAdjustmentKey & Format(intCount, "000")
                     intAdjNo = intCount
                     intCount = intCount + 1
 
@@ -882,7 +882,7 @@ Partial Public Class ComplexTypes
                   Else
                     ' Example: for the entry "#0110100FN005M030" found at 1, characters 15 to 17
                     ' are "030", giving 30.
-                    intAdjNo = Val(Mid(strCompPayThing, intAdjNo + intParameters, 3))
+                    intAdjNo = Val(Mid(strAdjustmentKeyList, intAdjNo + intAdjNoOffset, 3))
                   End If
                   ' Year-to-date values are stored negated in ValueTodate. The second row goes
                   ' to intAdjNo + 1, the paired Ers code.
@@ -918,9 +918,9 @@ Partial Public Class ComplexTypes
                   End If
                   strPriority = "1"
 
-                  strCCCSLoanNo = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & "A"
+                  strAdjustmentKey = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & "A"
 
-                  intAdjNo = InStr(strCompPayThing, "#" & strCCCSLoanNo)
+                  intAdjNo = InStr(strAdjustmentKeyList, "#" & strAdjustmentKey)
 
                   If intAdjNo = 0 Then
                     ' The description falls back from the AVC fund name to the main fund name,
@@ -939,7 +939,7 @@ Partial Public Class ComplexTypes
                     intCount = intCount + 1
 
                     tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " AVC Ees", CType(strCodeType, Int32), 1, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, 1, strSubtractTax = "1", True, intFundNo, 0, 0, 0}, True)
-                    strCompPayThing = strCompPayThing & "#" & strCCCSLoanNo & Format(intCount, "000")
+                    strAdjustmentKeyList = strAdjustmentKeyList & "#" & strAdjustmentKey & Format(intCount, "000")
                     intAdjNo = intCount
                     intCount = intCount + 1
                     If CBool(drow("AVCERPercent")) = True Then
@@ -951,7 +951,7 @@ Partial Public Class ComplexTypes
                     End If
                     tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " AVC Ers", 4, 0, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, 2, False, True, intFundNo, 0, 0, 0}, True)
                   Else
-                    intAdjNo = Val(Mid(strCompPayThing, intAdjNo + intParameters, 3))
+                    intAdjNo = Val(Mid(strAdjustmentKeyList, intAdjNo + intAdjNoOffset, 3))
                   End If
                   ' AVC employee rows leave LoLimit and HiLimit blank.
                   tmpEmpPayDeds.LoadDataRow(New Object() {intEmployeeNo, intAdjNo, drow("AVCEEContrib"), -CDec(drow("AVCEEYTD")), 0, "", ""}, True)
@@ -984,9 +984,9 @@ Partial Public Class ComplexTypes
                   End If
                   strPriority = "1"
 
-                  strCCCSLoanNo = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & "F"
+                  strAdjustmentKey = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & "F"
 
-                  intAdjNo = InStr(strCompPayThing, "#" & strCCCSLoanNo)
+                  intAdjNo = InStr(strAdjustmentKeyList, "#" & strAdjustmentKey)
 
                   If intAdjNo = 0 Then
                     strDescription = FindDescription(tmpFunds, CInt(drow("FAVCFundNo")), "FundNo", "FundName")
@@ -1003,7 +1003,7 @@ Partial Public Class ComplexTypes
                     intCount = intCount + 1
 
                     tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " FSAVC Ees", CType(strCodeType, Int32), 1, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, 1, strSubtractTax = "1", True, intFundNo, 0, 0, 0}, True)
-                    strCompPayThing = strCompPayThing & "#" & strCCCSLoanNo & Format(intCount, "000")
+                    strAdjustmentKeyList = strAdjustmentKeyList & "#" & strAdjustmentKey & Format(intCount, "000")
                     intAdjNo = intCount
                     intCount = intCount + 1
                     If CBool(drow("FAVCERPercent")) = True Then
@@ -1015,7 +1015,7 @@ Partial Public Class ComplexTypes
                     End If
                     tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " FSAVC Ers", 4, 0, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, 2, False, True, intFundNo, 0, 0, 0}, True)
                   Else
-                    intAdjNo = Val(Mid(strCompPayThing, intAdjNo + intParameters, 3))
+                    intAdjNo = Val(Mid(strAdjustmentKeyList, intAdjNo + intAdjNoOffset, 3))
                   End If
                   tmpEmpPayDeds.LoadDataRow(New Object() {intEmployeeNo, intAdjNo, drow("FAVCEEContrib"), -CDec(drow("FAVCEEYTD")), 0, "", "0"}, True)
                   tmpEmpPayDeds.LoadDataRow(New Object() {intEmployeeNo, intAdjNo + 1, drow("FAVCERContrib"), -CDec(drow("FAVCERYTD")), 0, "", "", ""}, True)
@@ -1047,9 +1047,9 @@ Partial Public Class ComplexTypes
                   End If
                   strPriority = "1"
 
-                  strCCCSLoanNo = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & "S"
+                  strAdjustmentKey = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & "S"
 
-                  intAdjNo = InStr(strCompPayThing, "#" & strCCCSLoanNo)
+                  intAdjNo = InStr(strAdjustmentKeyList, "#" & strAdjustmentKey)
 
                   If intAdjNo = 0 Then
                     strDescription = FindDescription(tmpFunds, CInt(drow("STKHFundNo")), "FundNo", "FundName")
@@ -1066,7 +1066,7 @@ Partial Public Class ComplexTypes
                     intCount = intCount + 1
 
                     tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " SH Ees", CType(strCodeType, Int32), 1, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, 12, strSubtractTax = "1", True, intFundNo, 0, 0, 0}, True)
-                    strCompPayThing = strCompPayThing & "#" & strCCCSLoanNo & Format(intCount, "000")
+                    strAdjustmentKeyList = strAdjustmentKeyList & "#" & strAdjustmentKey & Format(intCount, "000")
                     intAdjNo = intCount
                     intCount = intCount + 1
                     If CBool(drow("STKHERPercent")) = True Then
@@ -1078,7 +1078,7 @@ Partial Public Class ComplexTypes
                     End If
                     tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " SH Ers", 4, 0, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, blnPercentOfBasicHours, 13, False, True, intFundNo, 0, 0, 0}, True)
                   Else
-                    intAdjNo = Val(Mid(strCompPayThing, intAdjNo + intParameters, 3))
+                    intAdjNo = Val(Mid(strAdjustmentKeyList, intAdjNo + intAdjNoOffset, 3))
                   End If
                   tmpEmpPayDeds.LoadDataRow(New Object() {intEmployeeNo, intAdjNo, drow("STKHEEContrib"), -CDec(drow("STKHEEYTD")), 0, "", ""}, True)
                   tmpEmpPayDeds.LoadDataRow(New Object() {intEmployeeNo, intAdjNo + 1, drow("STKHERContrib"), -CDec(drow("STKHERYTD")), 0, "", "", ""}, True)
@@ -1150,9 +1150,9 @@ Partial Public Class ComplexTypes
                   End If
                   ' Same 13-character layout, ending in "A", or in "N" for an employee with NI
                   ' savings, whose codes are followed by the saving code, and found again with
-                  ' intParameters.
-                  strCCCSLoanNo = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & IIf(blnEmpNISavings, "N", "A")
-                  intAdjNo = InStr(strCompPayThing, "#" & strCCCSLoanNo)
+                  ' intAdjNoOffset.
+                  strAdjustmentKey = strCodeType & strPriority & strCalcBasis & strPeriods & strSubtractTax & "FN" & Format(intFundNo, "000") & IIf(blnEmpNISavings, "N", "A")
+                  intAdjNo = InStr(strAdjustmentKeyList, "#" & strAdjustmentKey)
                   If intAdjNo = 0 Then
                     'Pension Ees
                     strDescription = FindDescription(tmpFunds, CInt(drow("AUTOFundNo")), "FundNo", "FundName")
@@ -1169,7 +1169,7 @@ Partial Public Class ComplexTypes
                     ' ReportGroup. The Ers code is Type 1, unlike other employer codes, and
                     ' carries ContERContrib and intSeq + 1.
                     tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " " & strAUTOName & " Ees", CType(strCodeType, Int32), 1, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnContEEPercent, blnContEEPercent, blnContEEPercent, blnContEEPercent, blnContEEPercent, blnContEEPercent, intSeq, strSubtractTax = "1", True, intFundNo, decContEEContrib, 0, 0}, True)
-                    strCompPayThing = strCompPayThing & "#" & strCCCSLoanNo & Format(intCount, "000")
+                    strAdjustmentKeyList = strAdjustmentKeyList & "#" & strAdjustmentKey & Format(intCount, "000")
                     intAdjNo = intCount
                     intCount = intCount + 1
                     tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " " & strAUTOName & " Ers", 4, 1, intCount, CType(strPeriods, Int32), 6, "", "", CType(strCalcBasis, Int32), blnContERPercent, blnContERPercent, blnContERPercent, blnContERPercent, blnContERPercent, blnContERPercent, (intSeq + 1), False, True, intFundNo, decContERContrib, 0, 0}, True)
@@ -1179,7 +1179,7 @@ Partial Public Class ComplexTypes
                     ' EmpNISavingPercent as DefaultValue and sets ErsNISaving. A second key
                     ' entry is also added, holding the Ers number.
                     If blnEmpNISavings Then ' This is for Part3 of the EA Project : i.e if an employee subject to AE decides not to be contracted out state scheme rebate.
-                      strCompPayThing = strCompPayThing & "#" & strCCCSLoanNo & Format(intCount, "000")
+                      strAdjustmentKeyList = strAdjustmentKeyList & "#" & strAdjustmentKey & Format(intCount, "000")
                       intCount = intCount + 1
                       tmpComPayDeds.LoadDataRow(New Object() {intCount, strDescription & " " & strAUTOName & " Ers Saving", 4, 1, intCount, 0, 6, "", "", 2 _
                                            , True, True, True, True, True, True, 2, False, True, intFundNo, decEmpNISavingPercent _
@@ -1187,7 +1187,7 @@ Partial Public Class ComplexTypes
 
                     End If
                   Else
-                    intAdjNo = Val(Mid(strCompPayThing, intAdjNo + intParameters, 3))
+                    intAdjNo = Val(Mid(strAdjustmentKeyList, intAdjNo + intAdjNoOffset, 3))
                   End If
 
                   ' Standard holds the contribution only when it is flagged as a percentage, and
@@ -1213,12 +1213,12 @@ Partial Public Class ComplexTypes
         End If
         'Added to cope with rate factor narrartive error.
         intRateRange = 1
-        ' Pads strRates to 12 slots (84 characters) with zero multipliers. Each padded slot adds
+        ' Pads strFactorValues to 12 slots (84 characters) with zero multipliers. Each padded slot adds
         ' a factor row with narrative 3 and value 0. Example: with 3 slots in use, factors 4 to
         ' 12 are added; with 12 or more, nothing is added.
-        While strRates.Length < 84 '12 LenRate
-          strRates = strRates & "000000#"
-          intRateRange = strRates.Length / 7
+        While strFactorValues.Length < 84 '12 LenRate
+          strFactorValues = strFactorValues & "000000#"
+          intRateRange = strFactorValues.Length / 7
           tmpCompFactors.LoadDataRow(New Object() {intRateRange, 3, 0}, True)
         End While
 
@@ -1287,7 +1287,7 @@ Partial Public Class ComplexTypes
         Next
         arrCompRateFacNarrs = Nothing
 
-        ' Company rates, one per pay code slot in strFactors.
+        ' Company rates, one per pay code slot in strRatePayCodes.
         arrCompRates = m_DALService.InputData
 
         arrCompRates.DataTable = New DataTable
