@@ -38,10 +38,10 @@ Partial Public Class ComplexTypes
         Dim sPayFrequency As String = ""
         ' Filled from TaxPayTD alone, without the P45 figure, and written to GrossTaxableTP on the
         ' first row only; rows two to four carry 0 in that column.
-        Dim dTaxPaidYTD As Decimal
+        Dim dGrossTaxableTP As Decimal
         ' Filled from TaxTD alone and written to TaxPaidTP on the first row only; rows two to four
         ' carry 0 in that column.
-        Dim dTaxCarriedForward As Decimal
+        Dim dTaxPaidTP As Decimal
         ' True for every pay frequency except "M" in either case. It also decides the digit
         ' appended to the tax year in sPeriodDate.
         Dim bWeeklyPay As Boolean = False
@@ -54,7 +54,7 @@ Partial Public Class ComplexTypes
         Dim sPeriodDate As String = ""
         ' Double, because Val returns Double; period sums are built in Double and converted into
         ' the Decimal columns when a row is loaded.
-        Dim dTaxablePayThisPeriod As Double = 0
+        Dim dNIablePayThisPeriod As Double = 0
         Dim dPeriodNo As Double = 0
         ' Reset to 0 for each employee and then assigned inside the row loops. Its value
         ' therefore carries over from the last m_NIGrossTable row read across that employee's NI
@@ -82,7 +82,7 @@ Partial Public Class ComplexTypes
         Dim dValueForPeriod As New ArrayList(3)
         ' Per-slot total of NIPayTP read from m_NIGrossTable for that slot's letter; it becomes
         ' GrossNIableTP of the matching row.
-        Dim dGetTotalTaxablePayForThisPeriod As New ArrayList(3)
+        Dim dGrossNIableTP As New ArrayList(3)
 
         Dim dSWFCFHC As Decimal = 0
         Dim dSWFCAPP As Decimal = 0
@@ -92,11 +92,11 @@ Partial Public Class ComplexTypes
         ' instead of updating one.
         Dim MyIPPDT As DataTable = New DataTable
 
-        ' dWorkingTaxPaidYTD holds TaxPayTD plus TaxPayP45 and goes to GrossTaxableYTD;
-        ' dWorkingTaxDueYTD holds TaxTD plus TaxP45 and goes to TaxPaidYTD. Both are the same on
+        ' dGrossTaxableYTD holds TaxPayTD plus TaxPayP45 and goes to GrossTaxableYTD;
+        ' dTaxPaidYTD holds TaxTD plus TaxP45 and goes to TaxPaidYTD. Both are the same on
         ' every row of one employee.
-        Dim dWorkingTaxPaidYTD As Decimal = 0
-        Dim dWorkingTaxDueYTD As Decimal = 0
+        Dim dGrossTaxableYTD As Decimal = 0
+        Dim dTaxPaidYTD As Decimal = 0
         Dim dSL1 As Decimal = 0
         Dim dSL12 As Decimal = 0
 
@@ -208,7 +208,7 @@ Partial Public Class ComplexTypes
                     dNI1F.Add(0)
                     dNI1G.Add(0)
                     dValueForPeriod.Add(0)
-                    dGetTotalTaxablePayForThisPeriod.Add(0)
+                    dGrossNIableTP.Add(0)
                 Next
 
                 ' Class-level total, reset once per call and then added to by each employee that
@@ -237,7 +237,7 @@ Partial Public Class ComplexTypes
                             dNI1F(iCounterA) = 0
                             dNI1G(iCounterA) = 0
                             dValueForPeriod(iCounterA) = 0
-                            dGetTotalTaxablePayForThisPeriod(iCounterA) = 0
+                            dGrossNIableTP(iCounterA) = 0
                         Next
                         dPreviousPeriodNo = 0
 
@@ -303,21 +303,21 @@ Partial Public Class ComplexTypes
                         End If
 
                         ' Taxable pay to date including the previous employment
-                        dWorkingTaxPaidYTD = DirectCast(CType(de.Value, DataRow)("TaxPayTD"), Decimal)
+                        dGrossTaxableYTD = DirectCast(CType(de.Value, DataRow)("TaxPayTD"), Decimal)
                         ' Example: TaxPayTD 12000 and TaxPayP45 3000 give 15000, written to
                         ' GrossTaxableYTD on each row.
-                        dWorkingTaxPaidYTD = dWorkingTaxPaidYTD + DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal)
+                        dGrossTaxableYTD = dGrossTaxableYTD + DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal)
 
                         ' Tax to date including the previous employment
-                        dWorkingTaxDueYTD = DirectCast(CType(de.Value, DataRow)("TaxTD"), Decimal)
+                        dTaxPaidYTD = DirectCast(CType(de.Value, DataRow)("TaxTD"), Decimal)
                         ' Example: TaxTD 2000 and TaxP45 500 give 2500, written to TaxPaidYTD on
                         ' each row.
-                        dWorkingTaxDueYTD = dWorkingTaxDueYTD + DirectCast(CType(de.Value, DataRow)("TaxP45"), Decimal)
+                        dTaxPaidYTD = dTaxPaidYTD + DirectCast(CType(de.Value, DataRow)("TaxP45"), Decimal)
 
                         ' These two keep only the current-employment figures, without P45, and
                         ' feed the first row's this-period tax columns.
-                        dTaxPaidYTD = DirectCast(CType(de.Value, DataRow)("TaxPayTD"), Decimal)
-                        dTaxCarriedForward = DirectCast(CType(de.Value, DataRow)("TaxTD"), Decimal)
+                        dGrossTaxableTP = DirectCast(CType(de.Value, DataRow)("TaxPayTD"), Decimal)
+                        dTaxPaidTP = DirectCast(CType(de.Value, DataRow)("TaxTD"), Decimal)
 
                         ' Col 16 tax code
                         sTaxCode = DirectCast(CType(de.Value, DataRow)("TaxCode"), String)
@@ -434,7 +434,7 @@ Partial Public Class ComplexTypes
 
                             For iNILettCounter As Integer = 0 To 3
 
-                                dTaxablePayThisPeriod = 0.0 ' Initialize the Period 
+                                dNIablePayThisPeriod = 0.0 ' Initialize the Period 
                                 dPeriodNo = 0
 
                                 ' Get the individual DataRows in the NIGrossTable for the EmpID and the correct NILett
@@ -456,14 +456,14 @@ Partial Public Class ComplexTypes
                                     If DirectCast(CType(de.Value, DataRow)("Director"), Boolean) = True Then
                                         ' Compute the number of periods elapsed since the last Gross NIABLE YTD
                                         ' Then extrapolate for this elapsed time
-                                        dTaxablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString) * (dPeriodNo - dPreviousPeriodNo)
+                                        dNIablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString) * (dPeriodNo - dPreviousPeriodNo)
                                     Else
-                                        dTaxablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString)
+                                        dNIablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString)
                                     End If
 
                                     ' Val reads the slot's running total, 0 or an earlier Double,
                                     ' before this row's pay is added to it.
-                                    dGetTotalTaxablePayForThisPeriod(iNILettCounter) = Val(dGetTotalTaxablePayForThisPeriod(iNILettCounter)) + dTaxablePayThisPeriod
+                                    dGrossNIableTP(iNILettCounter) = Val(dGrossNIableTP(iNILettCounter)) + dNIablePayThisPeriod
                                     ' Remembered for the director gap on the next row, whichever
                                     ' of this employee's letters that row belongs to. Rows are
                                     ' taken in the order Select returns them.
@@ -531,7 +531,7 @@ Partial Public Class ComplexTypes
 
                             For iNILettCounter As Integer = 0 To 2
 
-                                dTaxablePayThisPeriod = 0.0 ' Initialize the Period 
+                                dNIablePayThisPeriod = 0.0 ' Initialize the Period 
                                 dPeriodNo = 0
 
                                 ' Get the individual DataRows in the NIGrossTable for the EmpID and the correct NILett
@@ -545,12 +545,12 @@ Partial Public Class ComplexTypes
                                     If DirectCast(CType(de.Value, DataRow)("Director"), Boolean) = True Then
                                         ' Compute the number of periods elapsed since the last Gross NIABLE YTD
                                         ' Then extrapolate for this elapsed time
-                                        dTaxablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString) * (dPeriodNo - dPreviousPeriodNo)
+                                        dNIablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString) * (dPeriodNo - dPreviousPeriodNo)
                                     Else
-                                        dTaxablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString)
+                                        dNIablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString)
                                     End If
 
-                                    dGetTotalTaxablePayForThisPeriod(iNILettCounter) = Val(dGetTotalTaxablePayForThisPeriod(iNILettCounter)) + dTaxablePayThisPeriod
+                                    dGrossNIableTP(iNILettCounter) = Val(dGrossNIableTP(iNILettCounter)) + dNIablePayThisPeriod
                                     dPreviousPeriodNo = Val(drNIDataRow(iRowNo)("Prd").ToString)
                                 Next
                             Next
@@ -596,7 +596,7 @@ Partial Public Class ComplexTypes
 
                             For iNILettCounter As Integer = 0 To 1
 
-                                dTaxablePayThisPeriod = 0.0 ' Initialize the Period 
+                                dNIablePayThisPeriod = 0.0 ' Initialize the Period 
                                 dPeriodNo = 0
 
                                 ' Get the individual DataRows in the NIGrossTable for the EmpID and the correct NILett
@@ -609,12 +609,12 @@ Partial Public Class ComplexTypes
                                     If DirectCast(CType(de.Value, DataRow)("Director"), Boolean) = True Then
                                         ' Compute the number of periods elapsed since the last Gross NIABLE YTD
                                         ' Then extrapolate for this elapsed time
-                                        dTaxablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString) * (dPeriodNo - dPreviousPeriodNo)
+                                        dNIablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString) * (dPeriodNo - dPreviousPeriodNo)
                                     Else
-                                        dTaxablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString)
+                                        dNIablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString)
                                     End If
 
-                                    dGetTotalTaxablePayForThisPeriod(iNILettCounter) = Val(dGetTotalTaxablePayForThisPeriod(iNILettCounter)) + dTaxablePayThisPeriod
+                                    dGrossNIableTP(iNILettCounter) = Val(dGrossNIableTP(iNILettCounter)) + dNIablePayThisPeriod
                                     dPreviousPeriodNo = Val(drNIDataRow(iRowNo)("Prd").ToString)
                                 Next
                             Next
@@ -651,12 +651,12 @@ Partial Public Class ComplexTypes
                                 If DirectCast(CType(de.Value, DataRow)("Director"), Boolean) = True Then
                                     ' Compute the number of periods elapsed since the last Gross NIABLE YTD
                                     ' Then extrapolate for this elapsed time
-                                    dTaxablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString) * (dPeriodNo - dPreviousPeriodNo)
+                                    dNIablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString) * (dPeriodNo - dPreviousPeriodNo)
                                 Else
-                                    dTaxablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString)
+                                    dNIablePayThisPeriod = Val(drNIDataRow(iRowNo)("NIPayTP").ToString)
                                 End If
 
-                                dGetTotalTaxablePayForThisPeriod(0) = Val(dGetTotalTaxablePayForThisPeriod(0)) + dTaxablePayThisPeriod
+                                dGrossNIableTP(0) = Val(dGrossNIableTP(0)) + dNIablePayThisPeriod
                                 dPreviousPeriodNo = Val(drNIDataRow(iRowNo)("Prd").ToString)
                             Next
                         End If
@@ -673,9 +673,9 @@ Partial Public Class ComplexTypes
                             1, 1,
                             DirectCast(CType(de.Value, DataRow)("Director"), Boolean),
                             sTaxCode, DateTime.Now, 1, m_SCONCOMP,
-                            dWorkingTaxPaidYTD,
+                            dGrossTaxableYTD,
                             Val(dValueForPeriod(0).ToString) + DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal),
-                            dWorkingTaxDueYTD,
+                            dTaxPaidYTD,
                             DirectCast(CType(de.Value, DataRow)("SSPTD"), Decimal),
                             DirectCast(CType(de.Value, DataRow)("SMPTD"), Decimal),
                             0, 0, 0,
@@ -686,10 +686,10 @@ Partial Public Class ComplexTypes
                             dNI1A(0), dNI1B(0), dNI1C(0), dNI1D(0),
                             Val(dEmployeeNIAmounts(0).ToString) - Val(dNI1F(0).ToString),
                             Val(dEmployerNIAmounts(0).ToString) - Val(dNI1G(0).ToString),
-                            dGetTotalTaxablePayForThisPeriod(0),
+                            dGrossNIableTP(0),
                             DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal),
                             DirectCast(CType(de.Value, DataRow)("TaxP45"), Decimal),
-                            iDepartmentNo, dTaxCarriedForward, dTaxPaidYTD,
+                            iDepartmentNo, dTaxPaidTP, dGrossTaxableTP,
                             dSWFCFHC, dSWFCAPP, dSWFCSMP,
                             dSL1 + dSL12, dSL1, dSL12}
 
@@ -717,9 +717,9 @@ Partial Public Class ComplexTypes
                                 1, 1,
                                 DirectCast(CType(de.Value, DataRow)("Director"), Boolean),
                                 sTaxCode, DateTime.Now, 1, m_SCONCOMP,
-                                dWorkingTaxPaidYTD,
+                                dGrossTaxableYTD,
                                 Val(dValueForPeriod(0).ToString) + Val(dValueForPeriod(1).ToString) + DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal),
-                                dWorkingTaxDueYTD,
+                                dTaxPaidYTD,
                                 DirectCast(CType(de.Value, DataRow)("SSPTD"), Decimal),
                                 DirectCast(CType(de.Value, DataRow)("SMPTD"), Decimal),
                                 0, 0, 0,
@@ -730,7 +730,7 @@ Partial Public Class ComplexTypes
                                 dNI1A(1), dNI1B(1), dNI1C(1), dNI1D(1),
                                 Val(dEmployeeNIAmounts(1).ToString) - Val(dNI1F(1).ToString),
                                 Val(dEmployerNIAmounts(1).ToString) - Val(dNI1G(1).ToString),
-                                dGetTotalTaxablePayForThisPeriod(1),
+                                dGrossNIableTP(1),
                                 DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal),
                                 DirectCast(CType(de.Value, DataRow)("TaxP45"), Decimal),
                                 iDepartmentNo, 0, 0,
@@ -759,9 +759,9 @@ Partial Public Class ComplexTypes
                                 1, 1,
                                 DirectCast(CType(de.Value, DataRow)("Director"), Boolean),
                                 sTaxCode, DateTime.Now, 1, m_SCONCOMP,
-                                dWorkingTaxPaidYTD,
+                                dGrossTaxableYTD,
                                 Val(dValueForPeriod(0).ToString) + Val(dValueForPeriod(1).ToString) + Val(dValueForPeriod(2).ToString) + DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal),
-                                dWorkingTaxDueYTD,
+                                dTaxPaidYTD,
                                 DirectCast(CType(de.Value, DataRow)("SSPTD"), Decimal),
                                 DirectCast(CType(de.Value, DataRow)("SMPTD"), Decimal),
                                 0, 0, 0,
@@ -772,7 +772,7 @@ Partial Public Class ComplexTypes
                                 dNI1A(2), dNI1B(2), dNI1C(2), dNI1D(2),
                                 Val(dEmployeeNIAmounts(2).ToString) - Val(dNI1F(2).ToString),
                                 Val(dEmployerNIAmounts(2).ToString) - Val(dNI1G(2).ToString),
-                                dGetTotalTaxablePayForThisPeriod(2),
+                                dGrossNIableTP(2),
                                 DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal),
                                 DirectCast(CType(de.Value, DataRow)("TaxP45"), Decimal),
                                 iDepartmentNo, 0, 0,
@@ -801,9 +801,9 @@ Partial Public Class ComplexTypes
                                 1, 1,
                                 DirectCast(CType(de.Value, DataRow)("Director"), Boolean),
                                 sTaxCode, DateTime.Now, 1, m_SCONCOMP,
-                                dWorkingTaxPaidYTD,
+                                dGrossTaxableYTD,
                                 Val(dValueForPeriod(0).ToString) + Val(dValueForPeriod(1).ToString) + Val(dValueForPeriod(2).ToString) + Val(dValueForPeriod(3).ToString) + DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal),
-                                dWorkingTaxDueYTD,
+                                dTaxPaidYTD,
                                 DirectCast(CType(de.Value, DataRow)("SSPTD"), Decimal),
                                 DirectCast(CType(de.Value, DataRow)("SMPTD"), Decimal),
                                 0, 0, 0,
@@ -814,7 +814,7 @@ Partial Public Class ComplexTypes
                                 dNI1A(3), dNI1B(3), dNI1C(3), dNI1D(3),
                                 Val(dEmployeeNIAmounts(3).ToString) - Val(dNI1F(3).ToString),
                                 Val(dEmployerNIAmounts(3).ToString) - Val(dNI1G(3).ToString),
-                                dGetTotalTaxablePayForThisPeriod(3),
+                                dGrossNIableTP(3),
                                 DirectCast(CType(de.Value, DataRow)("TaxPayP45"), Decimal),
                                 DirectCast(CType(de.Value, DataRow)("TaxP45"), Decimal),
                                 iDepartmentNo, 0, 0,
