@@ -21,7 +21,7 @@ Partial Public Class ComplexTypes
         Dim rowEmpNo As DataRow
         Dim strEmpNo As String
         Dim intEmpNo As Integer
-        Dim intStartPeriod As Integer
+        Dim intPreviousYear As Integer
         Dim strPayFreq As String
         Dim intPeriods As Integer = 0
         Dim intLastTaxPeriod As Integer = 0
@@ -34,19 +34,19 @@ Partial Public Class ComplexTypes
         Dim intEndPeriod As Integer = 0
         Dim arlWeeklyGross As ArrayList
         Dim intLastPeriod As Integer
-        Dim g_DataTable As DataTable
+        Dim dtSSPGross As DataTable
 
         Dim blnPreviousGross As Boolean = True
         Dim rowInputData As InputData
         Dim blnWeeklyPay As Boolean = False
 
         arlWeeklyGross = New ArrayList
-        g_DataTable = New DataTable
+        dtSSPGross = New DataTable
 
         Try
             ' Columns are in the order LoadDataRow fills them below: employee, period, end and
             ' start of the block, gross, and the weekly flag.
-            With g_DataTable
+            With dtSSPGross
                 .Columns.Add("EmployeeNo", GetType(Integer))
                 .Columns.Add("PeriodNo", GetType(Integer))
                 .Columns.Add("PaidUpTo", GetType(Integer))
@@ -88,7 +88,7 @@ Partial Public Class ComplexTypes
                     ' itself.
                     intLastTaxPeriod = CInt(CType(objEmp.Value, DataRow).Item("LastTax").ToString) + intPeriods
                     ' The year before, used for periods that wrap back past period 1.
-                    intStartPeriod = CInt(m_TaxYear) - 1
+                    intPreviousYear = m_TaxYear - 1
                     ' this for monthly we need to convert the numbers to YYYY1MM
                     If strPayFreq = "M" Then
                         strTempYear = m_TaxYear.ToString & "1" & intLastTaxPeriod.ToString("00")
@@ -116,10 +116,10 @@ Partial Public Class ComplexTypes
                         If intPeriodFix < 1 Then
                             If strPayFreq = "M" Then
                                 intPeriodFix = 12 + intPeriodFix
-                                strPeriod = (intStartPeriod.ToString & "1" & intPeriodFix.ToString)
+                                strPeriod = (intPreviousYear.ToString & "1" & intPeriodFix.ToString)
                             Else
                                 intPeriodFix = 52 + intPeriodFix
-                                strPeriod = (intStartPeriod.ToString & "0" & intPeriodFix.ToString)
+                                strPeriod = (intPreviousYear.ToString & "0" & intPeriodFix.ToString)
                             End If
                             intLastPeriod = CInt(strPeriod)
                         Else
@@ -140,7 +140,7 @@ Partial Public Class ComplexTypes
                         intEmpNo = CInt(Val(rowEmpNo.Item("EmployeeNo").ToString()))
                         ' Passing True accepts the row at once, so it is not left pending as an
                         ' added change.
-                        g_DataTable.LoadDataRow(New Object() {intEmpNo, intLastPeriod, intEndPeriod, intPeriodToStart, arlWeeklyGross(intCurrentPeriod - 1), blnWeeklyPay}, True)
+                        dtSSPGross.LoadDataRow(New Object() {intEmpNo, intLastPeriod, intEndPeriod, intPeriodToStart, arlWeeklyGross(intCurrentPeriod - 1), blnWeeklyPay}, True)
                     Catch ex As Exception
                         ExceptionHandler.ExceptionLogger.LogException(ex)
                         blnPreviousGross = False
@@ -152,7 +152,7 @@ Partial Public Class ComplexTypes
             ' with the same InputData reused for every call.
             rowInputData = m_DALService.InputData
             rowInputData.DataTable = New DataTable
-            rowInputData.DataTable = g_DataTable.Copy()
+            rowInputData.DataTable = dtSSPGross.Copy()
             rowInputData.DataRequirement = "WRITESSPGROSS"
             rowInputData.Company = m_Company
             ' A failing row is logged and flagged, but the remaining rows are still written.
@@ -181,7 +181,7 @@ Partial Public Class ComplexTypes
     Private Function WritePayrollCalendar() As Boolean
 
         Dim intMaxPeriod As Integer
-        Dim intOldStartDate As Integer
+        Dim intMonthEndNo As Integer
         Dim rowTempRow() As Object
         Dim rowTemp As DataRow
         Dim drEmployees() As DataRow
@@ -294,11 +294,11 @@ Partial Public Class ComplexTypes
         If m_LastWeeklyDate <> "01/01/0001" Then
             drEmployees = m_BlankEmployeeTable.Select("PayFreq = 'W'")
             If drEmployees.Length > 0 Then
-                intOldStartDate = GetMonthEndMonthNumberUsingPayDate(CDate(m_LastWeeklyDate))
+                intMonthEndNo = GetMonthEndMonthNumberUsingPayDate(CDate(m_LastWeeklyDate))
                 ' Keeps the smallest month number, treating 0 as not yet set: monthly 7 and weekly
                 ' 6 give 6.
-                If intOldStartDate < m_lastMonthEndNo Or m_lastMonthEndNo = 0 Then
-                    m_lastMonthEndNo = intOldStartDate
+                If intMonthEndNo < m_lastMonthEndNo Or m_lastMonthEndNo = 0 Then
+                    m_lastMonthEndNo = intMonthEndNo
                 End If
             End If
         End If
@@ -306,9 +306,9 @@ Partial Public Class ComplexTypes
         If m_Last2WeeklyDate <> "01/01/0001" Then
             drEmployees = m_BlankEmployeeTable.Select("PayFreq = '2'")
             If drEmployees.Length > 0 Then
-                intOldStartDate = GetMonthEndMonthNumberUsingPayDate(CDate(m_Last2WeeklyDate))
-                If intOldStartDate < m_lastMonthEndNo Or m_lastMonthEndNo = 0 Then
-                    m_lastMonthEndNo = intOldStartDate
+                intMonthEndNo = GetMonthEndMonthNumberUsingPayDate(CDate(m_Last2WeeklyDate))
+                If intMonthEndNo < m_lastMonthEndNo Or m_lastMonthEndNo = 0 Then
+                    m_lastMonthEndNo = intMonthEndNo
                 End If
             End If
         End If
@@ -316,9 +316,9 @@ Partial Public Class ComplexTypes
         If m_last4WeeklyDate <> "01/01/0001" Then
             drEmployees = m_BlankEmployeeTable.Select("PayFreq = '4'")
             If drEmployees.Length > 0 Then
-                intOldStartDate = GetMonthEndMonthNumberUsingPayDate(CDate(m_last4WeeklyDate))
-                If intOldStartDate < m_lastMonthEndNo Or m_lastMonthEndNo = 0 Then
-                    m_lastMonthEndNo = intOldStartDate
+                intMonthEndNo = GetMonthEndMonthNumberUsingPayDate(CDate(m_last4WeeklyDate))
+                If intMonthEndNo < m_lastMonthEndNo Or m_lastMonthEndNo = 0 Then
+                    m_lastMonthEndNo = intMonthEndNo
                 End If
             End If
         End If
