@@ -52,9 +52,9 @@ Partial Public Class ComplexTypes
         Dim dEmpAllowanceAmount As Decimal = 0
         Dim dtReEnrolmentDate As Date = Nothing
         Dim dtPreviousReEnrolmentDate As Date = Nothing
-        Dim iDeferPeriod As Integer = 0
+        Dim iDeferPeriodType As Integer = 0
         Dim iDeferPeriodLength As Integer = 0
-        Dim iDeferEligibleIneligibleLength As Integer = 0
+        Dim iDeferPeriodEligibleType As Integer = 0
         Dim iDeferPeriodEligible As Integer = 0
 
         Dim iOEWarning As Integer = 0
@@ -197,9 +197,9 @@ Partial Public Class ComplexTypes
                                     dtStagingDate = DataUtilities.GetSafeDateTime(drComp("WPRStagingDate"))
                                     dtReEnrolmentDate = DataUtilities.GetSafeDateTime(drComp("WPRReEnrolmentDate"))
                                     dtPreviousReEnrolmentDate = DataUtilities.GetSafeDateTime(drComp("WPRPreviousReEnrolmentDate"))
-                                    iDeferPeriod = DataUtilities.GetSafeInt(drComp("WPRDeferralPeriodType"))
+                                    iDeferPeriodType = DataUtilities.GetSafeInt(drComp("WPRDeferralPeriodType"))
                                     iDeferPeriodLength = DataUtilities.GetSafeInt(drComp("WPRDeferralPeriod"))
-                                    iDeferEligibleIneligibleLength = DataUtilities.GetSafeInt(drComp("WPRDeferralPeriodEligibleType"))
+                                    iDeferPeriodEligibleType = DataUtilities.GetSafeInt(drComp("WPRDeferralPeriodEligibleType"))
                                     iDeferPeriodEligible = DataUtilities.GetSafeInt(drComp("WPRDeferralPeriodEligible"))
                                     iFundNo = DataUtilities.GetSafeInt(drComp("WPRPensionFundId"))
                                     ' A stored fund id of -1 is written as 0.
@@ -361,10 +361,10 @@ Partial Public Class ComplexTypes
                 newCompRow(9) = " "
                 newCompRow(10) = dtStagingDate
 
-                newCompRow(11) = iDeferPeriod
+                newCompRow(11) = iDeferPeriodType
                 newCompRow(12) = iDeferPeriodLength
                 'NEST-1076 - Set Enrolment Deferral and Eligible Temp Workers together
-                newCompRow(13) = iDeferEligibleIneligibleLength
+                newCompRow(13) = iDeferPeriodEligibleType
                 newCompRow(14) = iDeferPeriodEligible
 
                 newCompRow(15) = iFundNo

@@ -268,7 +268,7 @@ Partial Public Class ComplexTypes
     ''' ending the loop.
     ''' </summary>
     Private Function WriteEmployeeDefaults() As Boolean
-        Dim deptNo As Integer = 0
+        Dim templateNo As Integer = 0
         Dim array As New ArrayList
         Dim blnPass As Boolean = True
         Try
@@ -312,7 +312,7 @@ Partial Public Class ComplexTypes
                 .Columns.Add("FieldsUsed", GetType(String))
                 .Rows.Clear()
                 Dim Sex As Boolean
-                Dim NIcode As String
+                Dim payMethod As String
                 For Each row As DataRow In array
                     ' Rows with a DBNull WorkingDays value are skipped, and they do not use up a
                     ' template number.
@@ -333,22 +333,22 @@ Partial Public Class ComplexTypes
                         ' else, including an empty value, gives 1.
                         Select Case row("PayMeth").ToString
                             Case "G", "B", "A"
-                                NIcode = "2"
+                                payMethod = "2"
                             Case "Q"
-                                NIcode = "3"
+                                payMethod = "3"
                             Case "X"
-                                NIcode = "4"
+                                payMethod = "4"
                             Case Else
-                                NIcode = "1"
+                                payMethod = "1"
                         End Select
                         ' Numbers the templates from 1 in the order they are written. It counts
                         ' only rows that pass the WorkingDays check.
-                        deptNo += 1
+                        templateNo += 1
                         Try
                             ' The values follow the column order above. CBool and CDec on text
                             ' throw for values they cannot parse, and such a row is logged and
                             ' left out. Passing False leaves each row in the Added state.
-                            .LoadDataRow(New Object(13) {deptNo,
+                            .LoadDataRow(New Object(13) {templateNo,
                                                     "Default",
                                                         row("Title").ToString,
                                                         Sex,
@@ -358,7 +358,7 @@ Partial Public Class ComplexTypes
                                                         row("NILett").ToString,
                                                         False,
                                                         row("PayFreq").ToString,
-                                                        NIcode,
+                                                        payMethod,
                                                         CDec(row("HolsAll").ToString),
                                                         1,
                                                         "*1**2**3**4**5**6**7**8**9**10**18*"}, False)

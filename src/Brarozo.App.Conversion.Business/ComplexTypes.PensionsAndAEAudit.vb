@@ -239,7 +239,7 @@ Partial Public Class ComplexTypes
         ' included-employees code gets 0 rather than the previous fund's value.
         Dim fundIncludeType As Integer
         'TFS 16332 - NEST Pensions Summary file, automatic enrolment category should be populated  from pension fund screen, when creating a new pension fund
-        Dim pchEmployeesOption As Integer
+        Dim intProviderID As Integer
         Dim success As Boolean = True
         'TFS ID 12647 – Pms Pass word needs to be decrypted before we move to Brarozo '
         Dim PMSPasword As String
@@ -320,21 +320,21 @@ Partial Public Class ComplexTypes
                             ' code falls to 0.
                             Select Case outputType
                                 Case 1
-                                    pchEmployeesOption = 3
+                                    intProviderID = 3
                                 Case 3
-                                    pchEmployeesOption = 1
+                                    intProviderID = 1
                                 Case 4
-                                    pchEmployeesOption = 2
+                                    intProviderID = 2
                                 Case 5
-                                    pchEmployeesOption = 4
+                                    intProviderID = 4
                                 Case 6
-                                    pchEmployeesOption = 5
+                                    intProviderID = 5
                                 Case 7
-                                    pchEmployeesOption = 7
+                                    intProviderID = 7
                                 Case 8
-                                    pchEmployeesOption = 8
+                                    intProviderID = 8
                                 Case Else
-                                    pchEmployeesOption = 0
+                                    intProviderID = 0
                             End Select
 
                             'TFS 16332 - NEST Pensions Summary file, automatic enrolment category should be populated  from pension fund screen, when creating a new pension fund
@@ -369,7 +369,7 @@ Partial Public Class ComplexTypes
                                     sRowValues(6) = DataUtilities.GetSafeString(.Item("Pcode"))                     ' nvarchar(50), 
                                     ' ProviderID takes the translated output file code, not a
                                     ' provider value read from the source row.
-                                    sRowValues(7) = pchEmployeesOption                          ' int ,
+                                    sRowValues(7) = intProviderID                          ' int ,
                                     sRowValues(8) = DataUtilities.GetSafeString(.Item("Tel"))                       ' nvarchar(50),
                                     sRowValues(9) = DataUtilities.GetSafeString(.Item("Contact"))                   ' nvarchar(50),
                                     sRowValues(10) = DataUtilities.GetSafeString(.Item("SchemeRef"))                 ' nvarchar(50),
