@@ -26,11 +26,11 @@ Partial Public Class ComplexTypes
         Dim drEmployee As DataRow
         Dim sEmployeeId As String
         Dim sPayFrequency As String
-        Dim dStdAnnualHours As Decimal
+        Dim dStdHours As Decimal
         Dim drEmployeeIDs As DataRow
         Dim nEmployeeNumber As Integer
         Dim bMonthlyHours As Boolean
-        Dim dtNewEmployeeTable As DataTable
+        Dim dtEmployeeRates As DataTable
 
         Try
 
@@ -86,11 +86,11 @@ Partial Public Class ComplexTypes
                 End With
 
                 'Setup Employee Hours/Rates Table for DAL
-                dtNewEmployeeTable = New DataTable
+                dtEmployeeRates = New DataTable
 
                 ' Column order here must match the object arrays passed to LoadDataRow below.
                 ' The table has no primary key, so every LoadDataRow call appends a new row.
-                With dtNewEmployeeTable
+                With dtEmployeeRates
                     .Columns.Add("EmployeeNo", GetType(System.Int32))
                     .Columns.Add("RateNo", GetType(System.Int16))
                     .Columns.Add("Hours", GetType(System.Decimal))
@@ -108,26 +108,26 @@ Partial Public Class ComplexTypes
                             ' throws, which is logged, clears bSuccess and skips only this
                             ' entry.
                             sPayFrequency = DirectCast((CType(entry.Value, DataRow))("PayFreq"), String)
-                            dStdAnnualHours = DirectCast((CType(entry.Value, DataRow))("StdHours"), Decimal)
+                            dStdHours = DirectCast((CType(entry.Value, DataRow))("StdHours"), Decimal)
                             ' For PayFreq "2" or "4", the hours are multiplied by that number.
                             ' For example, StdHours 37.5 with PayFreq "2" becomes 75.
                             If sPayFrequency = "2" Or sPayFrequency = "4" Then
-                                dStdAnnualHours *= CInt(sPayFrequency)
+                                dStdHours *= CInt(sPayFrequency)
                             End If
                             bMonthlyHours = False
                             ' dPayrate may be converted to an hourly rate below. The hours
-                            ' value then sent is the adjusted dStdAnnualHours, not the stored
+                            ' value then sent is the adjusted dStdHours, not the stored
                             ' StdHours.
                             Dim dPayrate As Decimal = DirectCast(CType(entry.Value, DataRow)("PayRate"), Decimal)
                             If sPayFrequency = "M" And (Not DirectCast(CType(entry.Value, DataRow)("RateInd"), String) = "H") Then
-                                If dStdAnnualHours > 0 And dPayrate > 0 Then
+                                If dStdHours > 0 And dPayrate > 0 Then
                                     ' Divides the monthly pay by the hours and truncates to
                                     ' four decimal places, then sends zero hours. For example,
                                     ' PayRate 2000 and StdHours 162.5 give 12.30769…; times
                                     ' 10000 that is 123076.9, Int gives 123076, and divided
                                     ' back the result is 12.3076.
-                                    dPayrate = Int(((dPayrate / dStdAnnualHours) * 10000)) / 10000
-                                    dStdAnnualHours = 0
+                                    dPayrate = Int(((dPayrate / dStdHours) * 10000)) / 10000
+                                    dStdHours = 0
                                 Else
                                     ' If hours or rate is zero or negative, the flag is set
                                     ' and no rate row is written for this employee at all.
@@ -139,7 +139,7 @@ Partial Public Class ComplexTypes
                             ' Monthly employees with RateInd "H" keep their PayRate unchanged
                             ' and are always sent with zero hours.
                             If sPayFrequency = "M" And DirectCast(CType(entry.Value, DataRow)("RateInd"), String) = "H" Then
-                                dStdAnnualHours = 0
+                                dStdHours = 0
                             End If
 
 
@@ -157,7 +157,7 @@ Partial Public Class ComplexTypes
                                 ' Every employee row is written as rate number 1 with factor
                                 ' number 1. The True argument accepts the row, so it is not
                                 ' marked as added.
-                                .LoadDataRow(New Object() {nEmployeeNumber, 1, dStdAnnualHours, dPayrate, 1}, True)
+                                .LoadDataRow(New Object() {nEmployeeNumber, 1, dStdHours, dPayrate, 1}, True)
 
                             End If
 
@@ -244,7 +244,7 @@ Partial Public Class ComplexTypes
                         .DataTable = New DataTable
                         ' The New DataTable on the line above is replaced at once by this
                         ' copy. The copy keeps the DAL from holding the locally built table.
-                        .DataTable = dtNewEmployeeTable.Copy
+                        .DataTable = dtEmployeeRates.Copy
                         .DataRequirement = "WRITERATES"
                         .Company = m_Company
 
@@ -442,11 +442,11 @@ Partial Public Class ComplexTypes
 
                     'Rename the contact, assess, earnings, postpone, declaration and output milestone flags
                     '----------------------------------------------------------------------------------------
-                    bContactComplete = CType(DataUtilities.GetSafeBoolean(drCompany("AW_NominateContactComplete")), Boolean)
-                    bAssessComplete = CType(DataUtilities.GetSafeBoolean(drCompany("AW_AssessWorkforceComplete")), Boolean)
-                    bEarningsComplete = CType(DataUtilities.GetSafeBoolean(drCompany("AW_EarningsComplete")), Boolean)
-                    bPostponeComplete = CType(DataUtilities.GetSafeBoolean(drCompany("AW_PostponementPeriodComplete")), Boolean)
-                    bDeclareComplete = CType(DataUtilities.GetSafeBoolean(drCompany("AW_DeclarationComplianceComplete")), Boolean)
+                    bContactComplete = DataUtilities.GetSafeBoolean(drCompany("AW_NominateContactComplete"))
+                    bAssessComplete = DataUtilities.GetSafeBoolean(drCompany("AW_AssessWorkforceComplete"))
+                    bEarningsComplete = DataUtilities.GetSafeBoolean(drCompany("AW_EarningsComplete"))
+                    bPostponeComplete = DataUtilities.GetSafeBoolean(drCompany("AW_PostponementPeriodComplete"))
+                    bDeclareComplete = DataUtilities.GetSafeBoolean(drCompany("AW_DeclarationComplianceComplete"))
 
                     'Write the AEW Admin milestone record to the dataTable
                     '-----------------------------------------------------
@@ -648,7 +648,7 @@ Partial Public Class ComplexTypes
 
                     'Write the NEST AE file flag
                     '----------------------------
-                    bNEST = CType(DataUtilities.GetSafeBoolean(drCompany("WPRSendNESTFile")), Boolean)
+                    bNEST = DataUtilities.GetSafeBoolean(drCompany("WPRSendNESTFile"))
 
                     'Write the NEST AE flag
                     '-----------------------------------------------------
