@@ -17,7 +17,7 @@ Partial Public Class ComplexTypes
         Dim isSucceeded As Boolean = True
         Dim sPayFreq As String = ""
         Dim sLastPaid As String = ""
-        Dim NewNICode As String = ""
+        Dim sEmpNo As String = ""
         Dim EmployeeNo As Integer = 0
         Dim IsDirector As Boolean
         Dim DataRow As Data.DataRow
@@ -84,13 +84,13 @@ Partial Public Class ComplexTypes
                     NIEarningsLastAmountsArray.Item(3) = CType(item.Value, Data.DataRow).Item("NI1FTDP3")
                     NIEarningsPreviousAmountsArray.Item(3) = CType(item.Value, Data.DataRow).Item("NI1GTDP3")
 
-                    ' NewNICode takes the EmpNo value, which serves as the key both for finding
+                    ' sEmpNo takes the EmpNo value, which serves as the key both for finding
                     ' the new employee number and for the earnings lookup below.
-                    NewNICode = CType(item.Value, Data.DataRow).Item("EmpNo").ToString
+                    sEmpNo = CType(item.Value, Data.DataRow).Item("EmpNo").ToString
                     ' Find returns Nothing when no row matches; the next line then throws, sending
                     ' control to the outer catch, so the method returns False with no rows
                     ' written.
-                    DataRow = m_EmployeeIDs.Rows.Find(NewNICode.Trim)
+                    DataRow = m_EmployeeIDs.Rows.Find(sEmpNo.Trim)
 
                     ' Val reads the leading number of the text and gives 0 for non-numeric text;
                     ' the resulting Double is narrowed to Integer.
@@ -113,7 +113,7 @@ Partial Public Class ComplexTypes
                         Else
                             ' NIEarningsTableRow is keyed by the same EmpNo value; DirectCast
                             ' needs a Decimal here, so a null column throws.
-                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(NewNICode).Item("P3Earnings1DTD"), Decimal)
+                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(sEmpNo).Item("P3Earnings1DTD"), Decimal)
                         End If
                         ' dtNIAdjustment has no primary key, so LoadDataRow always appends, and
                         ' True leaves the row Unchanged. Employee NI is NIEETDP3 less NI1FTDP3,
@@ -124,21 +124,21 @@ Partial Public Class ComplexTypes
                         If (Val(CType(item.Value, Data.DataRow).Item("NI1ATDP2").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1BTDP2").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1CTDP2").ToString)) = 0 Then
                             P3Earnings1DTD = 0.0
                         Else
-                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(NewNICode).Item("P2Earnings1DTD"), Decimal)
+                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(sEmpNo).Item("P2Earnings1DTD"), Decimal)
                         End If
                         ' P2 figures take the second suffix, 02, and subtract list index 2.
                         dtNIAdjustment.LoadDataRow(New Object() {EmployeeNo, CInt(sLastPaid + "02"), CInt(sLastPaid + "02"), (CType(item.Value, Data.DataRow).Item("NILettP2")), (CType(item.Value, Data.DataRow).Item("NI1ATDP2")), (CType(item.Value, Data.DataRow).Item("NI1BTDP2")), (CType(item.Value, Data.DataRow).Item("NI1CTDP2")), P3Earnings1DTD, (Val(CType(item.Value, Data.DataRow).Item("NIEETDP2")) - Val(NIEarningsLastAmountsArray.Item(2))), (Val(CType(item.Value, Data.DataRow).Item("NIERTDP2")) - Val(NIEarningsPreviousAmountsArray.Item(2))), True, IsDirector, 0}, True)
                         If (Val(CType(item.Value, Data.DataRow).Item("NI1ATDP1").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1BTDP1").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1CTDP1").ToString)) = 0 Then
                             P3Earnings1DTD = 0.0
                         Else
-                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(NewNICode).Item("P1Earnings1DTD"), Decimal)
+                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(sEmpNo).Item("P1Earnings1DTD"), Decimal)
                         End If
                         ' P1 figures take suffix 03 and subtract list index 1.
                         dtNIAdjustment.LoadDataRow(New Object() {EmployeeNo, CInt(sLastPaid + "03"), CInt(sLastPaid + "03"), (CType(item.Value, Data.DataRow).Item("NILettP1")), (CType(item.Value, Data.DataRow).Item("NI1ATDP1")), (CType(item.Value, Data.DataRow).Item("NI1BTDP1")), (CType(item.Value, Data.DataRow).Item("NI1CTDP1")), P3Earnings1DTD, (Val(CType(item.Value, Data.DataRow).Item("NIEETDP1")) - Val(NIEarningsLastAmountsArray.Item(1))), (Val(CType(item.Value, Data.DataRow).Item("NIERTDP1")) - Val(NIEarningsPreviousAmountsArray.Item(1))), True, IsDirector, 0}, True)
                         If (Val(CType(item.Value, Data.DataRow).Item("NI1ATD").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1BTD").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1CTD").ToString)) = 0 Then
                             P3Earnings1DTD = 0.0
                         Else
-                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(NewNICode).Item("Earnings1DTD"), Decimal)
+                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(sEmpNo).Item("Earnings1DTD"), Decimal)
                         End If
                         ' The current period is the fourth row here, with suffix 04, the NILett
                         ' letter and index 0 of both lists.
@@ -150,19 +150,19 @@ Partial Public Class ComplexTypes
                         If (Val(CType(item.Value, Data.DataRow).Item("NI1ATDP2").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1BTDP2").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1CTDP2").ToString)) = 0 Then
                             P3Earnings1DTD = 0.0
                         Else
-                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(NewNICode).Item("P2Earnings1DTD"), Decimal)
+                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(sEmpNo).Item("P2Earnings1DTD"), Decimal)
                         End If
                         dtNIAdjustment.LoadDataRow(New Object() {EmployeeNo, CInt(sLastPaid + "01"), CInt(sLastPaid + "01"), (CType(item.Value, Data.DataRow).Item("NILettP2")), (CType(item.Value, Data.DataRow).Item("NI1ATDP2")), (CType(item.Value, Data.DataRow).Item("NI1BTDP2")), (CType(item.Value, Data.DataRow).Item("NI1CTDP2")), P3Earnings1DTD, (Val(CType(item.Value, Data.DataRow).Item("NIEETDP2")) - Val(NIEarningsLastAmountsArray.Item(2))), (Val(CType(item.Value, Data.DataRow).Item("NIERTDP2")) - Val(NIEarningsPreviousAmountsArray.Item(2))), True, IsDirector, 0}, True)
                         If (Val(CType(item.Value, Data.DataRow).Item("NI1ATDP1").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1BTDP1").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1CTDP1").ToString)) = 0 Then
                             P3Earnings1DTD = 0.0
                         Else
-                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(NewNICode).Item("P1Earnings1DTD"), Decimal)
+                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(sEmpNo).Item("P1Earnings1DTD"), Decimal)
                         End If
                         dtNIAdjustment.LoadDataRow(New Object() {EmployeeNo, CInt(sLastPaid + "02"), CInt(sLastPaid + "02"), (CType(item.Value, Data.DataRow).Item("NILettP1")), (CType(item.Value, Data.DataRow).Item("NI1ATDP1")), (CType(item.Value, Data.DataRow).Item("NI1BTDP1")), (CType(item.Value, Data.DataRow).Item("NI1CTDP1")), P3Earnings1DTD, (Val(CType(item.Value, Data.DataRow).Item("NIEETDP1")) - Val(NIEarningsLastAmountsArray.Item(1))), (Val(CType(item.Value, Data.DataRow).Item("NIERTDP1")) - Val(NIEarningsPreviousAmountsArray.Item(1))), True, IsDirector, 0}, True)
                         If (Val(CType(item.Value, Data.DataRow).Item("NI1ATD").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1BTD").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1CTD").ToString)) = 0 Then
                             P3Earnings1DTD = 0.0
                         Else
-                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(NewNICode).Item("Earnings1DTD"), Decimal)
+                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(sEmpNo).Item("Earnings1DTD"), Decimal)
                         End If
                         dtNIAdjustment.LoadDataRow(New Object() {EmployeeNo, CInt(sLastPaid + "03"), CInt(sLastPaid + "03"), (CType(item.Value, Data.DataRow).Item("NILett")), (CType(item.Value, Data.DataRow).Item("NI1ATD")), (CType(item.Value, Data.DataRow).Item("NI1BTD")), (CType(item.Value, Data.DataRow).Item("NI1CTD")), P3Earnings1DTD, (Val(CType(item.Value, Data.DataRow).Item("NIEETD")) - Val(NIEarningsLastAmountsArray.Item(0))), (Val(CType(item.Value, Data.DataRow).Item("NIERTD")) - Val(NIEarningsPreviousAmountsArray.Item(0))), True, IsDirector, 0}, True)
                     ElseIf CType(item.Value, Data.DataRow).Item("NILettP1").ToString.Trim.Length > 0 Then
@@ -170,13 +170,13 @@ Partial Public Class ComplexTypes
                         If (Val(CType(item.Value, Data.DataRow).Item("NI1ATDP1").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1BTDP1").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1CTDP1").ToString)) = 0 Then
                             P3Earnings1DTD = 0.0
                         Else
-                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(NewNICode).Item("P1Earnings1DTD"), Decimal)
+                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(sEmpNo).Item("P1Earnings1DTD"), Decimal)
                         End If
                         dtNIAdjustment.LoadDataRow(New Object() {EmployeeNo, CInt(sLastPaid + "01"), CInt(sLastPaid + "01"), (CType(item.Value, Data.DataRow).Item("NILettP1")), (CType(item.Value, Data.DataRow).Item("NI1ATDP1")), (CType(item.Value, Data.DataRow).Item("NI1BTDP1")), (CType(item.Value, Data.DataRow).Item("NI1CTDP1")), P3Earnings1DTD, (Val(CType(item.Value, Data.DataRow).Item("NIEETDP1")) - Val(NIEarningsLastAmountsArray.Item(1))), (Val(CType(item.Value, Data.DataRow).Item("NIERTDP1")) - Val(NIEarningsPreviousAmountsArray.Item(1))), True, IsDirector, 0}, True)
                         If (Val(CType(item.Value, Data.DataRow).Item("NI1ATD").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1BTD").ToString) + Val(CType(item.Value, Data.DataRow).Item("NI1CTD").ToString)) = 0 Then
                             P3Earnings1DTD = 0.0
                         Else
-                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(NewNICode).Item("Earnings1DTD"), Decimal)
+                            P3Earnings1DTD = DirectCast(NIEarningsTableRow(sEmpNo).Item("Earnings1DTD"), Decimal)
                         End If
                         dtNIAdjustment.LoadDataRow(New Object() {EmployeeNo, CInt(sLastPaid + "02"), CInt(sLastPaid + "02"), (CType(item.Value, Data.DataRow).Item("NILett")), (CType(item.Value, Data.DataRow).Item("NI1ATD")), (CType(item.Value, Data.DataRow).Item("NI1BTD")), (CType(item.Value, Data.DataRow).Item("NI1CTD")), P3Earnings1DTD, (Val(CType(item.Value, Data.DataRow).Item("NIEETD")) - Val(NIEarningsLastAmountsArray.Item(0))), (Val(CType(item.Value, Data.DataRow).Item("NIERTD")) - Val(NIEarningsPreviousAmountsArray.Item(0))), True, IsDirector, 0}, True)
                     End If

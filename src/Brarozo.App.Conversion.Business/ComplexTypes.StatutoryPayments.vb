@@ -56,7 +56,7 @@ Partial Public Class ComplexTypes
 
                 Dim weeksToMatch As Integer = 0
 
-                Dim NoDays As Int16 = 0
+                Dim NoWeeks As Int16 = 0
                 Dim MPPDateFrom As Date
                 Dim MPPDateTo As Date
                 Dim InitialSMPWeeksPaid As Integer
@@ -71,21 +71,21 @@ Partial Public Class ComplexTypes
                 For Each row In outputPMAbsences.Rows
                     ' startWeek is borrowed here to hold the parsed absence type; it is reassigned
                     ' later for non-neonatal rows. If Type does not parse or matches no case,
-                    ' StatutoryType and NoDays keep the values from the previous row.
+                    ' StatutoryType and NoWeeks keep the values from the previous row.
                     If Integer.TryParse(Convert.ToString(row.Item("Type")), startWeek) Then
                         Select Case startWeek
                             Case 1 ' Adoption
                                 StatutoryType = 2
-                                NoDays = 39
+                                NoWeeks = 39
                             Case 2 ' Maternity
                                 StatutoryType = 1
-                                NoDays = 39
+                                NoWeeks = 39
                             Case 3 ' Paternity
                                 StatutoryType = 4
-                                NoDays = 2
+                                NoWeeks = 2
                             Case 4 ' Shared Parental
                                 StatutoryType = 3
-                                NoDays = 2
+                                NoWeeks = 2
                             Case 6 ' Neonatal Leave
                                 StatutoryType = 6
                             Case 7 ' Neonatal Pay
@@ -156,10 +156,10 @@ Partial Public Class ComplexTypes
                             InitialSMPWeeksPaid = NoHighPaid
                             NoHighPaid = 0
                             NoLowPaid = 0
-                            NoDays = CShort(row.Item("ASPPWeeks").ToString)
+                            NoWeeks = CShort(row.Item("ASPPWeeks").ToString)
                             outputPMPeriods.LoadDataRow(New Object() {EmployeeNo, CByte(StatutoryType),
                                                                     CByte(NoHighPaid), CByte(InitialSMPWeeksPaid), ArrivalDate,
-                                                                    HighValue, ANDate, SPStartDate, SMPAveragePay, NoDays,
+                                                                    HighValue, ANDate, SPStartDate, SMPAveragePay, NoWeeks,
                                                                     CByte(InitialSMPWeeksPaid), MPPDateFrom, MPPDateTo,
                                                                     CInt(row.Item("MPPWeeks").ToString), CBool(row.Item("MPPStillBorn")),
                                                                     CInt(row.Item("KITDays").ToString)}, True)
@@ -168,8 +168,8 @@ Partial Public Class ComplexTypes
                             ' startWeek is the number of weeks already used out of the
                             ' entitlement. For example, maternity has 39 weeks, so with 10 unpaid
                             ' periods left it is 29; it is floored at zero when more periods
-                            ' remain than NoDays.
-                            startWeek = NoDays - weeksToMatch
+                            ' remain than NoWeeks.
+                            startWeek = NoWeeks - weeksToMatch
                             If startWeek < 0 Then startWeek = 0
                             ' At most six paid periods count as high-rate; the surplus moves to
                             ' the low count. For example, 8 high and 2 low becomes 6 high and 4
@@ -180,7 +180,7 @@ Partial Public Class ComplexTypes
                             End If
                             outputPMPeriods.LoadDataRow(New Object() {EmployeeNo, CByte(StatutoryType),
                                                                     CByte(NoHighPaid), CByte(NoHighPaid + NoLowPaid), ArrivalDate,
-                                                                    HighValue, ANDate, SPStartDate, SMPAveragePay, NoDays,
+                                                                    HighValue, ANDate, SPStartDate, SMPAveragePay, NoWeeks,
                                                                     CByte(startWeek), MPPDateFrom, MPPDateTo, 0, False, 0}, True)
                         End If
                     End If
