@@ -285,14 +285,14 @@ Partial Public Class ComplexTypes
 
         ' Each frequency counts only when some employee is paid at it.
         If m_LastMonthlyDate <> "01/01/0001" Then
-            drEmployees = m_BlankEmployeeTable.Select("PayFreq = 'M'")
+            drEmployees = m_EmployeeImportTable.Select("PayFreq = 'M'")
             If drEmployees.Length > 0 Then
                 m_lastMonthEndNo = GetMonthEndMonthNumberUsingPayDate(CDate(m_LastMonthlyDate))
             End If
         End If
 
         If m_LastWeeklyDate <> "01/01/0001" Then
-            drEmployees = m_BlankEmployeeTable.Select("PayFreq = 'W'")
+            drEmployees = m_EmployeeImportTable.Select("PayFreq = 'W'")
             If drEmployees.Length > 0 Then
                 intMonthEndNo = GetMonthEndMonthNumberUsingPayDate(CDate(m_LastWeeklyDate))
                 ' Keeps the smallest month number, treating 0 as not yet set: monthly 7 and weekly
@@ -304,7 +304,7 @@ Partial Public Class ComplexTypes
         End If
 
         If m_Last2WeeklyDate <> "01/01/0001" Then
-            drEmployees = m_BlankEmployeeTable.Select("PayFreq = '2'")
+            drEmployees = m_EmployeeImportTable.Select("PayFreq = '2'")
             If drEmployees.Length > 0 Then
                 intMonthEndNo = GetMonthEndMonthNumberUsingPayDate(CDate(m_Last2WeeklyDate))
                 If intMonthEndNo < m_lastMonthEndNo Or m_lastMonthEndNo = 0 Then
@@ -314,7 +314,7 @@ Partial Public Class ComplexTypes
         End If
 
         If m_last4WeeklyDate <> "01/01/0001" Then
-            drEmployees = m_BlankEmployeeTable.Select("PayFreq = '4'")
+            drEmployees = m_EmployeeImportTable.Select("PayFreq = '4'")
             If drEmployees.Length > 0 Then
                 intMonthEndNo = GetMonthEndMonthNumberUsingPayDate(CDate(m_last4WeeklyDate))
                 If intMonthEndNo < m_lastMonthEndNo Or m_lastMonthEndNo = 0 Then

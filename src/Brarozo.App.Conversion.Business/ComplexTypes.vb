@@ -77,7 +77,7 @@ Partial Public Class ComplexTypes
     Private m_EmpAttachmentsTable As New Hashtable()
     Private m_EarningsTable As New Hashtable()
     Private m_EmployeeWPRHashTable As New Hashtable()
-    Private m_BlankEmployeeTable As New DataTable
+    Private m_EmployeeImportTable As New DataTable
     Private m_CompanyDetailsTable As New DataTable
     Private m_NIGrossTable As New DataTable
     Private m_EmployeeTable As New DataTable
@@ -157,11 +157,11 @@ Partial Public Class ComplexTypes
                 m_CompTable = Nothing
             End If
 
-            If Not m_BlankEmployeeTable Is Nothing Then
-                m_BlankEmployeeTable.Clear()
-                m_BlankEmployeeTable.Dispose()
+            If Not m_EmployeeImportTable Is Nothing Then
+                m_EmployeeImportTable.Clear()
+                m_EmployeeImportTable.Dispose()
             Else
-                m_BlankEmployeeTable = Nothing
+                m_EmployeeImportTable = Nothing
             End If
 
             If Not m_DepartmentTable Is Nothing Then
@@ -573,8 +573,8 @@ Partial Public Class ComplexTypes
             If ret = True Then
                 ' The rows are copied because the next GetPMEntities call clears
                 ' OutputData.DataTable.
-                m_BlankEmployeeTable = m_DALService.OutputData.DataTable.Copy
-                For Each targetTableRow In m_BlankEmployeeTable.Rows
+                m_EmployeeImportTable = m_DALService.OutputData.DataTable.Copy
+                For Each targetTableRow In m_EmployeeImportTable.Rows
                     Try
                         ' The same DataRow object is registered under its EmpNo in both
                         ' collections. If either Add throws, the error is logged, the step is
