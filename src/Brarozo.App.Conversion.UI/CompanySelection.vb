@@ -363,11 +363,11 @@ Public Class CompanySelection
     ''' an empty string on cancel or error. A chosen path that fails CheckFolderExists is still
     ''' returned after the message.
     ''' </summary>
-    Private Function OpenFileDiaglog() As String
+    Private Function OpenFolderDialog() As String
         Dim openFolder As String = ""
-        Dim fileDiaglog As New FolderBrowserDialog
+        Dim folderDialog As New FolderBrowserDialog
         Try
-            With fileDiaglog
+            With folderDialog
                 .RootFolder = Environment.SpecialFolder.MyComputer
 
                 .SelectedPath = Utilities.GetAppPath
@@ -382,7 +382,7 @@ Public Class CompanySelection
         Catch ex As Exception
             MessageBox.Show("Error Locating Company Path " & ex.ToString, "Earnie Company Path Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
-        fileDiaglog.Dispose()
+        folderDialog.Dispose()
         Return openFolder
     End Function
 
@@ -534,7 +534,7 @@ Public Class CompanySelection
                     If isDoubleClick Then
                         If CompanySelectionGrid.Item(m_lastRow, CompanySelectionColumns.PMDataLocation).ToString.Length > 0 Then
 
-                            Dim openFolder As String = OpenFileDiaglog()
+                            Dim openFolder As String = OpenFolderDialog()
                             ' The question is asked only the first time a non-empty folder is
                             ' chosen; dlgr stays No on every later call, so later choices
                             ' apply to one row.
