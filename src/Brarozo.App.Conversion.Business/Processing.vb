@@ -5,7 +5,7 @@ Imports Brarozo.App.Conversion.ExceptionHandler
 ''' <summary>
 ''' Runs the whole conversion. It reads the selected companies and, for each one, runs the
 ''' simple-types stage, then the complex-types stage only if the simple stage validated, then
-''' reports through events. ConversionInitliase must run first, because the CompletedStage handler
+''' reports through events. ConversionInitialise must run first, because the CompletedStage handler
 ''' reads m_stages.Count.
 ''' </summary>
 Public Class Processing
@@ -74,7 +74,7 @@ Public Class Processing
     ''' Builds the stage table and raises ProcessStarted. It must be called before Convert, and the
     ''' table it returns is the same one Convert returns.
     ''' </summary>
-    Public Function ConversionInitliase() As Hashtable
+    Public Function ConversionInitialise() As Hashtable
         SetUpStages()
 
         RaiseEvent ProcessStarted(Me, m_eventArgs)

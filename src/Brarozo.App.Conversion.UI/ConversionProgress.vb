@@ -60,7 +60,7 @@ Public Class ConversionProgress
         AddHandler m_ConversionBusinessProcess.ProcessComplete, AddressOf ProcessCompleteUI
         AddHandler m_ConversionBusinessProcess.CompaniesSelected, AddressOf CompaniesSelectedUI
         AddHandler m_ConversionBusinessProcess.TypeStageComplete, AddressOf CompletedStageUI
-        m_Stages = m_ConversionBusinessProcess.ConversionInitliase()
+        m_Stages = m_ConversionBusinessProcess.ConversionInitialise()
         ' This is a provisional maximum of one step per stage, set before the company count is
         ' known.
         ProgressIndicator.Maximum = m_Stages.Count()

@@ -390,7 +390,7 @@ Public Class ComplexTypesRunTests
             AddHandler conversion.TypeStageComplete, Sub(sender, e)
                                                          If TypeOf sender Is ComplexTypes Then m_Stages.Add(e.StageDescription & "|" & e.ConversionResult.ToString())
                                                      End Sub
-            conversion.ConversionInitliase()
+            conversion.ConversionInitialise()
             conversion.Convert()
             conversion.CleanUp()
         Finally

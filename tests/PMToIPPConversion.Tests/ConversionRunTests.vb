@@ -148,7 +148,7 @@ Public Class ConversionRunTests
     Private Sub RunConversion()
         Dim conversion As New Processing
         AddHandler conversion.TypeStageComplete, AddressOf StageCompleted
-        conversion.ConversionInitliase()
+        conversion.ConversionInitialise()
         conversion.Convert()
         conversion.CleanUp()
     End Sub
