@@ -60,11 +60,11 @@ Public Class DataSQLXMLCache
     ''' </summary>
     Private Shared Sub StoreXMLCache(ByVal dataRequirement As String)
 
-        Dim datatorageDocument As XPathDocument = Nothing
-        Dim datatorageNavigator As XPathNavigator
-        Dim datatorageIterator As XPathNodeIterator
-        Dim datatorageIterator2 As XPathNodeIterator
-        Dim datatorageIterator3 As XPathNodeIterator
+        Dim configDocument As XPathDocument = Nothing
+        Dim configNavigator As XPathNavigator
+        Dim serviceTypeIterator As XPathNodeIterator
+        Dim childIterator As XPathNodeIterator
+        Dim grandchildIterator As XPathNodeIterator
         Dim strServiceTypeDescription As String = ""
         Dim strDataRequirement As String = ""
         Dim foundDataRequirements As Boolean = False
@@ -76,33 +76,33 @@ Public Class DataSQLXMLCache
             readerSettings.DtdProcessing = DtdProcessing.Ignore
             readerSettings.XmlResolver = Nothing
             Using configReader As XmlReader = XmlReader.Create(m_ConversionXMLPath, readerSettings)
-                datatorageDocument = New XPathDocument(configReader)
+                configDocument = New XPathDocument(configReader)
             End Using
         Catch ex As Exception
             Throw New ConversionException(ex.ToString, ex, "", "", "", "Brarozo.App.Conversion.DataStorage.DataSQLXMLCache: StoreXMLCache()")
         End Try
 
-        datatorageNavigator = datatorageDocument.CreateNavigator
-        datatorageIterator = datatorageNavigator.Select("/ServiceData/ServiceType")
+        configNavigator = configDocument.CreateNavigator
+        serviceTypeIterator = configNavigator.Select("/ServiceData/ServiceType")
 
         ' And evaluates both sides, so MoveNext runs once more after a match. The flag is checked
         ' only between ServiceTypes, so the matching ServiceType's later children are still read.
-        Do While datatorageIterator.MoveNext And Not foundDataRequirements
+        Do While serviceTypeIterator.MoveNext And Not foundDataRequirements
             Try
-                If datatorageIterator.Current.HasChildren Then
-                    datatorageIterator2 = datatorageIterator.Current.SelectChildren(XPathNodeType.Element)
-                    Do While datatorageIterator2.MoveNext
+                If serviceTypeIterator.Current.HasChildren Then
+                    childIterator = serviceTypeIterator.Current.SelectChildren(XPathNodeType.Element)
+                    Do While childIterator.MoveNext
                         Try
-                            If datatorageIterator2.Current.Name.Equals("DataRequirement") Then
+                            If childIterator.Current.Name.Equals("DataRequirement") Then
 
                                 ' DataRequirement is expected as the first child. On a mismatch,
                                 ' Exit Do skips the rest of that ServiceType, but any children
                                 ' placed before it would already have gone to GetNodeInfo.
-                                If datatorageIterator2.Current.Value.Equals(dataRequirement) Then
+                                If childIterator.Current.Value.Equals(dataRequirement) Then
                                     ' A fresh DataSQL with empty lists replaces the shared one
                                     ' only on a match.
                                     m_DataSQLInstance = New DataSQL
-                                    strDataRequirement = datatorageIterator2.Current.Value
+                                    strDataRequirement = childIterator.Current.Value
                                     foundDataRequirements = True
                                 Else
                                     Exit Do
@@ -111,8 +111,8 @@ Public Class DataSQLXMLCache
                                 ' Value is the concatenated text of the element and all its
                                 ' descendants, so a wrapper element is passed here too; its name
                                 ' matches no case and is ignored.
-                                If datatorageIterator2.Current.Value.Length > 0 Then
-                                    GetNodeInfo(datatorageIterator2.Current.Name, datatorageIterator2.Current.Value, strDataRequirement)
+                                If childIterator.Current.Value.Length > 0 Then
+                                    GetNodeInfo(childIterator.Current.Name, childIterator.Current.Value, strDataRequirement)
                                 End If
                             End If
                         Catch ex As Exception
@@ -121,11 +121,11 @@ Public Class DataSQLXMLCache
                         Try
                             ' Leaf children of a wrapper are handled here, one level down only;
                             ' e.g. a wrapper holding two DataEntity elements adds both, in order.
-                            If datatorageIterator2.Current.HasChildren Then
-                                datatorageIterator3 = datatorageIterator2.Current.SelectChildren(XPathNodeType.Element)
-                                Do While datatorageIterator3.MoveNext
-                                    If datatorageIterator3.Current.Value.Length > 0 Then
-                                        GetNodeInfo(datatorageIterator3.Current.Name, datatorageIterator3.Current.Value, strDataRequirement)
+                            If childIterator.Current.HasChildren Then
+                                grandchildIterator = childIterator.Current.SelectChildren(XPathNodeType.Element)
+                                Do While grandchildIterator.MoveNext
+                                    If grandchildIterator.Current.Value.Length > 0 Then
+                                        GetNodeInfo(grandchildIterator.Current.Name, grandchildIterator.Current.Value, strDataRequirement)
                                     End If
                                 Loop
                             End If
@@ -139,9 +139,9 @@ Public Class DataSQLXMLCache
             End Try
         Loop
 
-        datatorageDocument = Nothing
-        datatorageNavigator = Nothing
-        datatorageIterator = Nothing
+        configDocument = Nothing
+        configNavigator = Nothing
+        serviceTypeIterator = Nothing
 
     End Sub
 
